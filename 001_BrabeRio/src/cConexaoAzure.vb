@@ -177,7 +177,7 @@ Public Class cConexaoAzure
     Public Sub New()
         ' Only this constructor copies the string to gStringConexaoAzure; setting ConnectionString
         ' later does not update it.
-        ConnectionString = "Data Source=servidor.example;Initial Catalog=banco_principal;Persist Security Info=True;User ID=usuario@servidor;Password=<senha>"
+        ConnectionString = System.Configuration.ConfigurationManager.ConnectionStrings("banco_principal").ConnectionString
         gBdFuncoesDiversas.gStringConexaoAzure = ConnectionString
 
     End Sub

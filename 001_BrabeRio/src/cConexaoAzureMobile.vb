@@ -179,7 +179,7 @@ Public Class cConexaoAzureMobile
     End Function
 
     Public Sub New()
-        ConnectionString = "Data Source=servidor.example;Initial Catalog=mobile;Persist Security Info=True;User ID=usuario@servidor;Password=<senha>"
+        ConnectionString = System.Configuration.ConfigurationManager.ConnectionStrings("mobile").ConnectionString
         gBdFuncoesDiversas.gStringConexaoAzureMobile = ConnectionString
 
     End Sub

@@ -53,7 +53,7 @@ Public Class cFuncoesDiversas
         End If
     End Function
 
-    Public Sub CriaLog(pLinhaDeLog As String, pMensagemErro As String, pDetalhe As String)
+    Public Sub CriaLog(pLinhaDeLog As String, Optional pMensagemErro As String = "", Optional pDetalhe As String = "")
         Try
             Dim qNomeArquivoLog As String = gDiretorioSpedFiscal + "Log\" + "SpedFiscal_" + Format(Now, "dd") + "_" + Format(Now, "MM") + "_" + Format(Now, "yyyy") + ".LOG"
 

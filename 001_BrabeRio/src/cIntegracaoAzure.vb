@@ -19,14 +19,14 @@ Public Class cIntegracaoAzure
             Dim blobContainerReference = blobClient.GetContainerReference(pNomeContainer)
 
             ' Create the container if it does not already exist.
-            blobContainerReference.CreateIfNotExists(Nothing, Nothing)
+            blobContainerReference.CreateIfNotExists(CType(Nothing, Blob.BlobRequestOptions), Nothing)
 
             Dim permissões = blobContainerReference.GetPermissions()
             permissões.PublicAccess = Blob.BlobContainerPublicAccessType.Container
             blobContainerReference.SetPermissions(permissões)
 
             Dim ReferenciaDoArquivo As Blob.CloudBlockBlob = blobContainerReference.GetBlockBlobReference(mFileInfo.Name)
-            ReferenciaDoArquivo.UploadFromStream(mSourceArquivo, Nothing, Nothing, Nothing)
+            ReferenciaDoArquivo.UploadFromStream(mSourceArquivo, CType(Nothing, AccessCondition), Nothing, Nothing)
 
             Upload = True
 

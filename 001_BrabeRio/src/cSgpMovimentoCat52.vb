@@ -96,7 +96,7 @@ Public Class cSgpMovimentoCat52
         End Try
     End Function
 
-    Function GravaArquivosNoHD(ByVal pEmpresa As Integer, ByVal pDataInicial As Date, ByVal pDataFinal As Date, ByVal pDiretorio As String, ByVal pOperador As String, ByVal pNomeArquivo As String) As Boolean
+    Function GravaArquivosNoHD(ByVal pEmpresa As Integer, ByVal pDataInicial As Date, ByVal pDataFinal As Date, ByVal pDiretorio As String, Optional ByVal pOperador As String = "", Optional ByVal pNomeArquivo As String = "") As Boolean
         ' ----------------------------------------------------------------------------------
         '   Descrição: Executar o comando Select passado na tabela MovimentoCat52
         '   Parametro: pEmpresa = Empresa
@@ -195,7 +195,7 @@ Public Class cSgpMovimentoCat52
     ''' This loads the first matching row into the properties. The filters follow the same rules
     ''' as the export, plus an optional register code.
     ''' </summary>
-    Function LocalizarCodigo(ByVal pEmpresa As Integer, ByVal pCodigoECF As Integer, ByVal pData As Date, ByVal pOperador As String, ByVal pNomeArquivo As String) As Boolean
+    Function LocalizarCodigo(ByVal pEmpresa As Integer, ByVal pCodigoECF As Integer, ByVal pData As Date, Optional ByVal pOperador As String = "", Optional ByVal pNomeArquivo As String = "") As Boolean
         ' --------------------------------------------------------------------------
         '   Descrição: Executar o comando Select passado na tabela MovimentoCat52
         '   Parametro: pEmpresa = Empresa

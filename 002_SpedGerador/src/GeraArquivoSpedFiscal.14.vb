@@ -29,7 +29,7 @@ Partial Public Class GeraArquivoSpedFiscal
             lSbSQL.Append("[Codigo da ECF] = ")
             lSbSQL.Append(pEcfNumero.ToString)
             lSbSQL.Append(" AND Data = ")
-            lSbSQL.Append(PreparaData(pData, bdEnumAzure))
+            lSbSQL.Append(gFuncoesDiversas.PreparaData(pData, gFuncoesDiversas.bdEnumAzure))
             lSbSQL.Append(" AND [Numero do Cupom] = ")
             lSbSQL.Append(pNumeroCupom.ToString)
             ' The filter stays on the table's DefaultView after this method returns, so later
@@ -84,14 +84,14 @@ Partial Public Class GeraArquivoSpedFiscal
 
             Else
 
-                CriaLog(Me.GetType.Name & ".GeraRegistroC470 Nao foi possivel gerar registro C470.", "", "Numero do Cupom=" & pNumeroCupom.ToString)
+                gFuncoesDiversas.CriaLog(Me.GetType.Name & ".GeraRegistroC470 Nao foi possivel gerar registro C470.", "", "Numero do Cupom=" & pNumeroCupom.ToString)
 
             End If
 
         Catch ex As Exception
 
             lErroGerarArquivo = True
-            CriaLog(Me.GetType.Name & ".GeraRegistroC470 Erro ao gerar registro C470.", Err.Description, "lSbSQL=" & lSbSQL.ToString)
+            gFuncoesDiversas.CriaLog(Me.GetType.Name & ".GeraRegistroC470 Erro ao gerar registro C470.", Err.Description, "lSbSQL=" & lSbSQL.ToString)
 
         End Try
 
@@ -127,7 +127,7 @@ Partial Public Class GeraArquivoSpedFiscal
                 lSbSQL.Append("[Codigo da ECF] = ")
                 lSbSQL.Append(pEcfNumero.ToString)
                 lSbSQL.Append(" AND Data = ")
-                lSbSQL.Append(PreparaData(pData, bdEnumAzure))
+                lSbSQL.Append(gFuncoesDiversas.PreparaData(pData, gFuncoesDiversas.bdEnumAzure))
                 lDv.RowFilter = lSbSQL.ToString
 
             Else
@@ -136,10 +136,10 @@ Partial Public Class GeraArquivoSpedFiscal
                 ' VL_OPR is the item total minus the discount, counting only non-cancelled items.
                 lSbSQL.Append("SELECT [Codigo da Ecf], Data, [CST ICMS], CFOP, [Aliquota ICMS], SUM([Valor Total] - [Valor do Desconto]) AS VL_OPR")
                 lSbSQL.Append(" FROM MovimentoCupomFiscalItem")
-                lSbSQL.Append(" WHERE Empresa = " & gEmpresaAzure.ToString)
+                lSbSQL.Append(" WHERE Empresa = " & gFuncoesDiversas.gEmpresaAzure.ToString)
                 lSbSQL.Append("   AND [Codigo da Ecf] = " & pEcfNumero.ToString)
-                lSbSQL.Append("   AND Data = " & PreparaData(pData, bdEnumAzure))
-                lSbSQL.Append("   AND [Item Cancelado] = " & PreparaBooleano(False, bdEnumAzure))
+                lSbSQL.Append("   AND Data = " & gFuncoesDiversas.PreparaData(pData, gFuncoesDiversas.bdEnumAzure))
+                lSbSQL.Append("   AND [Item Cancelado] = " & gFuncoesDiversas.PreparaBooleano(False, gFuncoesDiversas.bdEnumAzure))
                 lSbSQL.Append("   AND [Numero do Cupom] >= " & pContadorOperacaoInicial.ToString)
                 lSbSQL.Append("   AND [Numero do Cupom] <= " & pContadorOperacaoFinal.ToString)
                 lSbSQL.Append(" GROUP BY [Codigo da Ecf], Data, [CST ICMS], CFOP, [Aliquota ICMS]")
@@ -203,7 +203,7 @@ Partial Public Class GeraArquivoSpedFiscal
         Catch ex As Exception
 
             lErroGerarArquivo = True
-            CriaLog(Me.GetType.Name & ".GeraRegistroC490 Erro ao gerar registro C490.", Err.Description, "lSbSQL=" & lSbSQL.ToString)
+            gFuncoesDiversas.CriaLog(Me.GetType.Name & ".GeraRegistroC490 Erro ao gerar registro C490.", Err.Description, "lSbSQL=" & lSbSQL.ToString)
 
         End Try
 
@@ -227,11 +227,11 @@ Partial Public Class GeraArquivoSpedFiscal
 
             lSbSQL.Clear()
             lSbSQL.Append("[Codigo do Modelo] = ")
-            lSbSQL.Append(PreparaTexto("06", bdEnumAzure))
+            lSbSQL.Append(gFuncoesDiversas.PreparaTexto("06", gFuncoesDiversas.bdEnumAzure))
             lSbSQL.Append(" OR [Codigo do Modelo] = ")
-            lSbSQL.Append(PreparaTexto("28", bdEnumAzure))
+            lSbSQL.Append(gFuncoesDiversas.PreparaTexto("28", gFuncoesDiversas.bdEnumAzure))
             lSbSQL.Append(" OR [Codigo do Modelo] = ")
-            lSbSQL.Append(PreparaTexto("29", bdEnumAzure))
+            lSbSQL.Append(gFuncoesDiversas.PreparaTexto("29", gFuncoesDiversas.bdEnumAzure))
             lDv.RowFilter = lSbSQL.ToString
 
             If lDv.Count > 0 Then
@@ -310,7 +310,7 @@ Partial Public Class GeraArquivoSpedFiscal
         Catch ex As Exception
 
             lErroGerarArquivo = True
-            CriaLog(Me.GetType.Name & ".GeraRegistroC500 Erro ao gerar registro C500.", Err.Description, "lSbSQL=" & lSbSQL.ToString)
+            gFuncoesDiversas.CriaLog(Me.GetType.Name & ".GeraRegistroC500 Erro ao gerar registro C500.", Err.Description, "lSbSQL=" & lSbSQL.ToString)
 
         End Try
 
@@ -343,18 +343,18 @@ Partial Public Class GeraArquivoSpedFiscal
             lSbSQL.Append("SUM([Valor IPI]) AS VL_IPI")
             lSbSQL.Append(" FROM MovimentoNotaFiscalCabecalho")
             ' Company 77 also includes bills stored under company 78.
-            If gEmpresaAzure = 77 Then
-                lSbSQL.Append(" WHERE ( Empresa = " & gEmpresaAzure.ToString)
+            If gFuncoesDiversas.gEmpresaAzure = 77 Then
+                lSbSQL.Append(" WHERE ( Empresa = " & gFuncoesDiversas.gEmpresaAzure.ToString)
                 lSbSQL.Append("    OR Empresa = 78 )")
             Else
-                lSbSQL.Append(" WHERE Empresa = " & gEmpresaAzure.ToString)
+                lSbSQL.Append(" WHERE Empresa = " & gFuncoesDiversas.gEmpresaAzure.ToString)
             End If
-            lSbSQL.Append("   AND [Data da Emissao] = " & PreparaData(pData, bdEnumAzure))
-            lSbSQL.Append("   AND [Codigo do Modelo] = " & PreparaTexto(pCodigoModelo, bdEnumAzure))
-            lSbSQL.Append("   AND Serie = " & PreparaTexto(pSerie, bdEnumAzure))
-            lSbSQL.Append("   AND Numero = " & PreparaTexto(pNumero, bdEnumAzure))
+            lSbSQL.Append("   AND [Data da Emissao] = " & gFuncoesDiversas.PreparaData(pData, gFuncoesDiversas.bdEnumAzure))
+            lSbSQL.Append("   AND [Codigo do Modelo] = " & gFuncoesDiversas.PreparaTexto(pCodigoModelo, gFuncoesDiversas.bdEnumAzure))
+            lSbSQL.Append("   AND Serie = " & gFuncoesDiversas.PreparaTexto(pSerie, gFuncoesDiversas.bdEnumAzure))
+            lSbSQL.Append("   AND Numero = " & gFuncoesDiversas.PreparaTexto(pNumero, gFuncoesDiversas.bdEnumAzure))
             lSbSQL.Append("   AND [Codigo do Participante] = " & pCodigoParticipante.ToString)
-            lSbSQL.Append("   AND Cancelada = " & PreparaBooleano(False, bdEnumAzure))
+            lSbSQL.Append("   AND Cancelada = " & gFuncoesDiversas.PreparaBooleano(False, gFuncoesDiversas.bdEnumAzure))
             lSbSQL.Append(" GROUP BY [Agua Energia Gas Telefone]")
             lSbSQL.Append(" ORDER BY [Agua Energia Gas Telefone]")
             lDv = gConexaoAzure.MontaDS(lSbSQL.ToString, "MovimentoNotaFiscalCabecalho").Tables(0).DefaultView
@@ -366,7 +366,7 @@ Partial Public Class GeraArquivoSpedFiscal
                     lLinha.Clear()
                     lLinha.Append("|C590|")
                     ' Company 83 writes CST "090"; every other company writes "000".
-                    If gEmpresaAzure = 83 Then
+                    If gFuncoesDiversas.gEmpresaAzure = 83 Then
                         lLinha.Append("090")
                         lLinha.Append("|")
                     Else
@@ -450,7 +450,7 @@ Partial Public Class GeraArquivoSpedFiscal
         Catch ex As Exception
 
             lErroGerarArquivo = True
-            CriaLog(Me.GetType.Name & ".GeraRegistroC590 Erro ao gerar registro C590.", Err.Description, "lSbSQL=" & lSbSQL.ToString)
+            gFuncoesDiversas.CriaLog(Me.GetType.Name & ".GeraRegistroC590 Erro ao gerar registro C590.", Err.Description, "lSbSQL=" & lSbSQL.ToString)
 
         End Try
 

@@ -263,7 +263,7 @@ Partial Public Class GeraArquivoSpedFiscal
         lSbSQL.Clear()
         lSbSQL.Append("Numero = ")
         ' The number is quoted as text, so the Numero column is compared as a string.
-        lSbSQL.Append(gFuncoesDiversas.PreparaTexto(CStr(pNumeroNFe), cFuncoesDiversas.lBancoDados.bdAzure))
+        lSbSQL.Append(gFuncoesDiversas.PreparaTexto(CStr(pNumeroNFe), gFuncoesDiversas.bdEnumAzure))
         ' The filter stays on the table's default view after return and affects anyone else
         ' reading that view.
         lDV.RowFilter = lSbSQL.ToString
