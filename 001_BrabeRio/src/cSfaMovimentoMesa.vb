@@ -172,7 +172,7 @@ Public Class cSfaMovimentoMesa
         Dim xDA As New OleDb.OleDbDataAdapter
 
         Try
-            xDA = New System.Data.OleDb.OleDbDataAdapter(pSQL, gBdFuncoesDiversas.gConnSfa)
+            xDA = New OleDb.OleDbDataAdapter(pSQL, gBdFuncoesDiversas.gConnSfa)
             xDA.Fill(xDS, "Movimento_Mesa")
             Return xDS
         Catch xErro As Exception

@@ -127,7 +127,7 @@ Public Class cIntegracaoNuvem
         Dim gDsDados = New DataSet
 
         Try
-            Dim gDa = New System.Data.OleDb.OleDbDataAdapter(pSQL, gBdFuncoesDiversas.gConnSgpNuvem)
+            Dim gDa = New OleDb.OleDbDataAdapter(pSQL, gBdFuncoesDiversas.gConnSgpNuvem)
 
             ' Fills a table named IntegracaoNuvem.
             gDa.Fill(gDsDados, "IntegracaoNuvem")

@@ -1,0 +1,134 @@
+' Stand-in for System.Data.OleDb on Mono (which has no OleDb: every OleDbConnection throws, even
+' from its finalizer). The classes sit in the module Global.OleDb, which the code's
+' "OleDb.OleDbConnection" and, under "Imports System.Data.OleDb", its plain "OleDbCommand" bind to.
+' The SQLOLEDB connection string loses its PROVIDER and every call is handed on to
+' System.Data.SqlClient, so it reaches the SQL Server stand-in (stubs/SqlServer). Only the members
+' that the code calls.
+Imports System.Data
+Imports System.Data.Common
+Imports System.Data.SqlClient
+
+Namespace Global
+
+    Public Module OleDb
+
+        Public Class OleDbConnection
+            Implements IDisposable
+            Public ReadOnly Conexao As SqlConnection
+
+            Public Sub New(ByVal pStringDeConexao As String)
+                Dim lBuilder As New DbConnectionStringBuilder With {.ConnectionString = pStringDeConexao}
+                lBuilder.Remove("Provider")
+                Conexao = New SqlConnection(lBuilder.ConnectionString)
+            End Sub
+
+            Public Sub Open()
+                Conexao.Open()
+            End Sub
+
+            Public Sub Close()
+                Conexao.Close()
+            End Sub
+
+            Public Sub Dispose() Implements IDisposable.Dispose
+                Conexao.Dispose()
+            End Sub
+
+            Public ReadOnly Property State As ConnectionState
+                Get
+                    Return Conexao.State
+                End Get
+            End Property
+
+            Public ReadOnly Property ConnectionTimeout As Integer
+                Get
+                    Return Conexao.ConnectionTimeout
+                End Get
+            End Property
+
+            Public Function BeginTransaction() As SqlTransaction
+                Return Conexao.BeginTransaction()
+            End Function
+        End Class
+
+        Public Class OleDbCommand
+            Implements IDisposable
+            Private ReadOnly lCmd As New SqlCommand
+
+            Public Sub New()
+            End Sub
+
+            Public Sub New(ByVal pSQL As String, ByVal pConexao As OleDbConnection)
+                lCmd = New SqlCommand(pSQL, pConexao.Conexao)
+            End Sub
+
+            Public Property CommandTimeout As Integer
+                Get
+                    Return lCmd.CommandTimeout
+                End Get
+                Set(ByVal value As Integer)
+                    lCmd.CommandTimeout = value
+                End Set
+            End Property
+
+            Public Function ExecuteNonQuery() As Integer
+                Return lCmd.ExecuteNonQuery()
+            End Function
+
+            Public Function ExecuteReader() As OleDbDataReader
+                Return New OleDbDataReader(lCmd.ExecuteReader())
+            End Function
+
+            Public Function ExecuteScalar() As Object
+                Return lCmd.ExecuteScalar()
+            End Function
+
+            Public Sub Dispose() Implements IDisposable.Dispose
+                lCmd.Dispose()
+            End Sub
+        End Class
+
+        Public Class OleDbDataReader
+            Private ReadOnly lDr As SqlDataReader
+
+            Public Sub New(ByVal pDr As SqlDataReader)
+                lDr = pDr
+            End Sub
+
+            Default Public ReadOnly Property Item(ByVal pNome As String) As Object
+                Get
+                    Return lDr(pNome)
+                End Get
+            End Property
+
+            Public Function Read() As Boolean
+                Return lDr.Read()
+            End Function
+
+            Public Sub Close()
+                lDr.Close()
+            End Sub
+        End Class
+
+        Public Class OleDbDataAdapter
+            Private ReadOnly lDa As New SqlDataAdapter
+
+            Public Sub New()
+            End Sub
+
+            Public Sub New(ByVal pSQL As String, ByVal pConexao As OleDbConnection)
+                lDa = New SqlDataAdapter(pSQL, pConexao.Conexao)
+            End Sub
+
+            Public Function Fill(ByVal pDs As DataSet) As Integer
+                Return lDa.Fill(pDs)
+            End Function
+
+            Public Function Fill(ByVal pDs As DataSet, ByVal pTabela As String) As Integer
+                Return lDa.Fill(pDs, pTabela)
+            End Function
+        End Class
+
+    End Module
+
+End Namespace
