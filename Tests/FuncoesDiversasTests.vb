@@ -10,11 +10,11 @@ Public Class FuncoesDiversasTests
     <Fact>
     Public Sub ValoresDoInsertEDoUpdateNoFormatoDoAzure()
         Dim lAzure = gBdFuncoesDiversas.bdEnumAzure
-        Assert.Equal("'O''Brien', ", Monta(Sub() gBdFuncoesDiversas.sqlTextoSB(BANCO.BancoDados.sqlInsert, "O'Brien", ", ", lAzure)))
+        Assert.Equal("'O''Brien', ", Monta(Sub() gBdFuncoesDiversas.sqlTextoSB(Global.BANCO.BancoDados.sqlInsert, "O'Brien", ", ", lAzure)))
         Assert.Equal("'2024/03/25' )", Monta(Sub() gBdFuncoesDiversas.sqlDataSB(TIPO_CAMPO._1_CAMPO, CStr(#3/25/2024#), " )", lAzure)))
         Assert.Equal("Null, ", Monta(Sub() gBdFuncoesDiversas.sqlDataSB(TIPO_CAMPO._1_CAMPO, CStr(Date.MinValue), ", ", lAzure)))
         Assert.Equal("-000000007.1250, ", Monta(Sub() gBdFuncoesDiversas.sqlValorSB(TIPO_CAMPO._1_CAMPO, (-7.125D).ToString, ", ", lAzure)))
-        Assert.Equal(", Valor = 0000001234.5000", Monta(Sub() gBdFuncoesDiversas.sqlValorSB(BANCO.BancoDados.sqlUpdate, ", Valor = ", (1234.5D).ToString, lAzure)))
+        Assert.Equal(", Valor = 0000001234.5000", Monta(Sub() gBdFuncoesDiversas.sqlValorSB(Global.BANCO.BancoDados.sqlUpdate, ", Valor = ", (1234.5D).ToString, lAzure)))
         Assert.Equal(", Ativo = 1", Monta(Sub() gBdFuncoesDiversas.sqlBoleanoSB(TIPO_CAMPO._2_CAMPOS, ", Ativo = ", True.ToString, lAzure)))
         Assert.Equal(", Codigo = 14", Monta(Sub() gBdFuncoesDiversas.sqlNumeroSB(TIPO_CAMPO._2_CAMPOS, ", Codigo = ", "13,5", lAzure)))
     End Sub

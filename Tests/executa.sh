@@ -4,9 +4,9 @@ set -u
 cd "$(dirname "$0")/.."
 dotnet build Sped.sln -v q -nologo 2>&1 | grep -E " error |rror\(s\)" | sort -u
 runner="$(find "${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3" -name xunit.console.exe -path '*net472*' | head -1)"
-# Mono reads "c:\X\f.txt" as the relative path c:/X/f.txt: the tests run in /tmp/sped-testes, with the folders the code writes to.
-T=/tmp/sped-testes; mkdir -p "$T/c:/Bradeza.Net/SpedFiscal/Log" "$T/c:/Arquivos_SpedCerrado" "$T/c:/Arquivos_FendaNix"
-dll="$PWD/Tests/bin/Debug/net48/SpedTests.dll"; cd "$T"
+# Mono reads "c:\X\f.txt" as the relative path c:/X/f.txt, and the runner works in the folder of the tests' dll.
+T=Tests/bin/Debug/net48; mkdir -p /tmp/sped-testes "$T/c:/Bradeza.Net/SpedFiscal/Log" "$T/c:/Arquivos_SpedCerrado" "$T/c:/Arquivos_FendaNix"
+dll="$T/SpedTests.dll"
 LANG=pt_BR.UTF-8 LC_ALL=pt_BR.UTF-8 MONO_IOMAP=all xvfb-run -a -s "-screen 0 1280x1024x24" \
   mono "$runner" "$dll" -noshadow -xml /tmp/sped-testes/resultado.xml "$@" 2>&1 | tee /tmp/sped-testes/saida.txt | grep -vE "^\s+(at |\[)" | tail -60
 python3 - <<'PY'

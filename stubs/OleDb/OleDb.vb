@@ -54,6 +54,7 @@ Namespace Global
         Public Class OleDbCommand
             Implements IDisposable
             Private ReadOnly lCmd As New SqlCommand
+            Public ReadOnly Parameters As New OleDbParameterCollection
 
             Public Sub New()
             End Sub
@@ -72,19 +73,46 @@ Namespace Global
             End Property
 
             Public Function ExecuteNonQuery() As Integer
-                Return lCmd.ExecuteNonQuery()
+                Return Comando.ExecuteNonQuery()
             End Function
 
             Public Function ExecuteReader() As OleDbDataReader
-                Return New OleDbDataReader(lCmd.ExecuteReader())
+                Return New OleDbDataReader(Comando.ExecuteReader())
             End Function
 
             Public Function ExecuteScalar() As Object
-                Return lCmd.ExecuteScalar()
+                Return Comando.ExecuteScalar()
+            End Function
+
+            ' OLE DB binds the "?" markers by position: each one outside a quoted literal becomes @p1, @p2...
+            Friend Function Comando() As SqlCommand
+                If Parameters.Valores.Count > 0 AndAlso lCmd.Parameters.Count = 0 Then
+                    Dim lSQL As New System.Text.StringBuilder, lAspas As Boolean, lN As Integer
+                    For Each lC As Char In lCmd.CommandText
+                        If lC = "'"c Then lAspas = Not lAspas
+                        If lC = "?"c AndAlso Not lAspas Then
+                            lN += 1
+                            lSQL.Append("@p" & lN)
+                            lCmd.Parameters.AddWithValue("@p" & lN, If(Parameters.Valores(lN - 1), DBNull.Value))
+                        Else
+                            lSQL.Append(lC)
+                        End If
+                    Next
+                    lCmd.CommandText = lSQL.ToString
+                End If
+                Return lCmd
             End Function
 
             Public Sub Dispose() Implements IDisposable.Dispose
                 lCmd.Dispose()
+            End Sub
+        End Class
+
+        Public Class OleDbParameterCollection
+            Friend ReadOnly Valores As New List(Of Object)
+
+            Public Sub AddWithValue(ByVal pNome As String, ByVal pValor As Object)
+                Valores.Add(pValor)
             End Sub
         End Class
 
@@ -118,6 +146,10 @@ Namespace Global
 
             Public Sub New(ByVal pSQL As String, ByVal pConexao As OleDbConnection)
                 lDa = New SqlDataAdapter(pSQL, pConexao.Conexao)
+            End Sub
+
+            Public Sub New(ByVal pComando As OleDbCommand)
+                lDa = New SqlDataAdapter(pComando.Comando())
             End Sub
 
             Public Function Fill(ByVal pDs As DataSet) As Integer
