@@ -139,7 +139,7 @@ Public Class cSfanMovimentoMesa
     Public Function LocalizarCodigo(ByVal pIdMesa As Short, ByVal pData As DateTime) As Boolean
         LocalizarCodigo = False
         Dim xCondicao As String = "WHERE id_mesa = " & pIdMesa.ToString
-        xCondicao &= " AND data = " & gFuncoesDiversas.PreparaData(pData, gBdFuncoesDiversas.bdEnumSgp)
+        xCondicao &= " AND data = " & gFuncoesDiversas.PreparaData(pData, gBdFuncoesDiversas.bdEnumAzure)
 
         PreparaSbSQL(xCondicao)
         LocalizarCodigo = Localizar(1, True, True, True)
