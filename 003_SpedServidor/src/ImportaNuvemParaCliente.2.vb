@@ -16,8 +16,6 @@ Partial Public Class ImportaNuvemParaCliente
             cboEmpresa.DisplayMember = "Nome"
             cboEmpresa.ValueMember = "Codigo"
             cboEmpresa.DataSource = mServidorFuncoesDiversas.gConexaoAzure.MontaDS(lSQL, "Cliente").Tables(0).DefaultView
-
-            mServidorFuncoesDiversas.gConexaoAzure.FechaConexao()
         Else
             ' Without a cloud connection the screen cannot work, so after the message and log the
             ' End statement below terminates the whole application, not just this form.
@@ -36,6 +34,7 @@ Partial Public Class ImportaNuvemParaCliente
                 mServidorFuncoesDiversas.gFuncoesDiversas.gEmpresaBD = lEmpresa.CodigoBD
             End If
         End If
+        mServidorFuncoesDiversas.gConexaoAzure.FechaConexao()
 
         Me.ActiveControl = txtCodigo
     End Sub
