@@ -142,7 +142,8 @@ CREATE TABLE entradaprodutocabecalho (
   "valor outras despesas" numeric(18,4) NOT NULL DEFAULT 0, "valor bc icms" numeric(18,4) NOT NULL DEFAULT 0,
   "valor icms" numeric(18,4) NOT NULL DEFAULT 0, "valor bc icms st" numeric(18,4) NOT NULL DEFAULT 0,
   "valor icms st" numeric(18,4) NOT NULL DEFAULT 0, "valor ipi" numeric(18,4) NOT NULL DEFAULT 0,
-  cancelada boolean NOT NULL DEFAULT false);
+  cancelada boolean NOT NULL DEFAULT false, "codigo de consumo" varchar NOT NULL DEFAULT '',
+  "tipo de ligacao da energia" varchar NOT NULL DEFAULT '', "codigo grupo tensao da energia" varchar NOT NULL DEFAULT '');
 CREATE TABLE entradaprodutoitem (
   empresa smallint NOT NULL DEFAULT 0, "data da entrada" date, modelo varchar NOT NULL DEFAULT '',
   serie varchar NOT NULL DEFAULT '', "numero do documento" int NOT NULL DEFAULT 0,
@@ -154,3 +155,7 @@ CREATE TABLE entradaprodutoitem (
   "aliquota icms" numeric(18,4) NOT NULL DEFAULT 0, "valor icms" numeric(18,4) NOT NULL DEFAULT 0,
   "valor bc icms st" numeric(18,4) NOT NULL DEFAULT 0, "valor icms st" numeric(18,4) NOT NULL DEFAULT 0,
   "valor ipi" numeric(18,4) NOT NULL DEFAULT 0, cancelado boolean NOT NULL DEFAULT false);
+CREATE TABLE movimentonfecupom (
+  empresa smallint NOT NULL DEFAULT 0, data date, serie varchar NOT NULL DEFAULT '', numero int NOT NULL DEFAULT 0,
+  "codigo da ecf" smallint NOT NULL DEFAULT 0, "numero do cupom" int NOT NULL DEFAULT 0, "data do cupom" date,
+  "cupom nominal" boolean NOT NULL DEFAULT false, "valor total" numeric(18,4) NOT NULL DEFAULT 0);

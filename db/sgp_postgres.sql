@@ -17,10 +17,13 @@ CREATE TABLE produto (
   aliquota_estadual smallint NOT NULL DEFAULT 0, codigo_grupo smallint NOT NULL DEFAULT 0, data_alteracao timestamp);
 CREATE TABLE movimento_cabecalho_nota_fiscal_saida (
   empresa smallint NOT NULL DEFAULT 0, data_de_emissao date, serie_nf varchar NOT NULL DEFAULT '',
-  numero_nf int NOT NULL DEFAULT 0, codigo_do_cliente int NOT NULL DEFAULT 0, saida_dev varchar NOT NULL DEFAULT '');
+  numero_nf int NOT NULL DEFAULT 0, codigo_do_cliente int NOT NULL DEFAULT 0, saida_dev varchar NOT NULL DEFAULT '',
+  valor_total numeric(18,4) NOT NULL DEFAULT 0);
 CREATE TABLE movimento_nota_fiscal_saida (
   empresa smallint NOT NULL DEFAULT 0, data_de_emissao date, serie_da_nota varchar NOT NULL DEFAULT '',
   numero_da_nota int NOT NULL DEFAULT 0, sequencia smallint NOT NULL DEFAULT 0, codigo_do_produto int NOT NULL DEFAULT 0,
   codificacao_fiscal varchar NOT NULL DEFAULT '', codigo_situacao_tributaria varchar NOT NULL DEFAULT '',
   quantidade numeric(18,4) NOT NULL DEFAULT 0, valor_unitario numeric(18,4) NOT NULL DEFAULT 0,
   valor_total numeric(18,4) NOT NULL DEFAULT 0, desconto_produto numeric(18,4) NOT NULL DEFAULT 0);
+CREATE TABLE grupo (
+  codigo smallint NOT NULL DEFAULT 0, descricao varchar NOT NULL DEFAULT '');

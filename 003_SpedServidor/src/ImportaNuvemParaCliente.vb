@@ -64,7 +64,6 @@ Partial Public Class ImportaNuvemParaCliente
     Private lDvCupomFiscal As DataView
     Private lDvProduto As DataView
     Private lDvEntradaCab As DataView
-    Private lDvMovimentoCartao As DataView
     Private lDvReducaoZ As DataView
     Private lDvFornecedor As DataView
 

@@ -30,7 +30,6 @@ Partial Public Class MenuServidor
             cboEmpresa.DisplayMember = "Nome"
             cboEmpresa.ValueMember = "Codigo"
             cboEmpresa.DataSource = gConexaoAzure.MontaDS(lSQL, "Cliente").Tables(0).DefaultView
-            gConexaoAzure.FechaConexao()
 
         Else
             MessageBox.Show("Erro ao conectar com banco de dados Azure.", "Erro de Conexão com a Internet.", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -50,6 +49,7 @@ Partial Public Class MenuServidor
                 gFuncoesDiversas.gEmpresaBD = lEmpresa.CodigoBD
             End If
         End If
+        gConexaoAzure.FechaConexao()
 
         ' Focus starts on the code box so a company code can be typed right after loading.
         Me.ActiveControl = txtCodigo

@@ -62,7 +62,6 @@ Partial Public Class MenuServidor
 	Private lDvCupomFiscal As DataView
 	Private lDvProduto As DataView
 	Private lDvEntradaCab As DataView
-	Private lDvMovimentoCartao As DataView
 	Private lDvReducaoZ As DataView
 	Private lDvFornecedor As DataView
 	Private lDvMovimentoNFeCupom As DataView
