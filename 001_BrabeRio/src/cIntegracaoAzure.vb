@@ -2,7 +2,7 @@ Imports Microsoft.WindowsAzure.Storage
 
 Public Class cIntegracaoAzure
 
-    Private Shared CREDENCIAIS_AZURE As New Auth.StorageCredentials("YOUR_STORAGE_ACCOUNT", "YOUR_STORAGE_ACCOUNT_KEY")
+    Private Shared CONTA_AZURE As CloudStorageAccount = CloudStorageAccount.Parse(System.Configuration.ConfigurationManager.AppSettings("AzureStorage"))
 
     Private Function Upload(pPathArquivoLocal As String, pNomeContainer As String) As Boolean
 
@@ -13,7 +13,7 @@ Public Class cIntegracaoAzure
 
         Try
 
-            Dim storageAccount = New CloudStorageAccount(CREDENCIAIS_AZURE, False)
+            Dim storageAccount = CONTA_AZURE
 
             Dim blobClient = storageAccount.CreateCloudBlobClient()
             Dim blobContainerReference = blobClient.GetContainerReference(pNomeContainer)
@@ -72,8 +72,8 @@ Public Class cIntegracaoAzure
             Contabilista.LocalizarCodigo(Empresa.CodigoContabilista)
             ConexaoAzure.FechaConexao()
 
-            Dim SmtpMail As New System.Net.Mail.SmtpClient("smtp.mailhost.example", 587)
-            SmtpMail.Credentials = New System.Net.NetworkCredential("sped@mailhost.example", "YOUR_SMTP_PASSWORD")
+            Dim SmtpMail As New System.Net.Mail.SmtpClient(System.Configuration.ConfigurationManager.AppSettings("SmtpHost"), CInt(System.Configuration.ConfigurationManager.AppSettings("SmtpPorta")))
+            SmtpMail.Credentials = New System.Net.NetworkCredential(System.Configuration.ConfigurationManager.AppSettings("SmtpUsuario"), System.Configuration.ConfigurationManager.AppSettings("SmtpSenha"))
 
             For Each Email As cEmailPadrao In Emails
 
@@ -87,7 +87,7 @@ Public Class cIntegracaoAzure
                 If mRnFuncoesDiversas.ValidaEmail(EmailDestinatario) Then
                     Dim MyMail As New System.Net.Mail.MailMessage
 
-                    MyMail.From = New System.Net.Mail.MailAddress("sped@mailhost.example")
+                    MyMail.From = New System.Net.Mail.MailAddress(System.Configuration.ConfigurationManager.AppSettings("SmtpUsuario"))
                     MyMail.To.Add(EmailDestinatario)
 
                     MyMail.Subject = Email.Assunto.Replace("NOME_DA_EMPRESA", Empresa.RazaoSocial.Trim())

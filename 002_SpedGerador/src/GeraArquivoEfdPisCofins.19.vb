@@ -134,6 +134,41 @@ Partial Public Class GeraArquivoEfdPisCofins
         End If
     End Function
 
+    ''' <summary>
+    ''' Recalculates every invoice item of the chosen company in the period from its product's
+    ''' group. Opens and closes the Azure connection itself, as the button's handler does not.
+    ''' </summary>
+    Private Sub LoopRecalculaPisCofins()
+        Dim lDsItem As New DataSet
+        Try
+            If gConexaoAzure.AbreConexao Then
+                lblMensagem.Text = "Aguarde... Recalculando PIS/COFINS!"
+                Application.DoEvents()
+                Dim lCmd As New SqlClient.SqlCommand("SELECT [Data da Emissao], [Codigo do Modelo], Serie, Numero, [Codigo do Participante], Ordem FROM MovimentoNotaFiscalItem WHERE Empresa = @Empresa AND [Data da Emissao] >= @DataInicial AND [Data da Emissao] <= @DataFinal", gBdFuncoesDiversas.gConnAzure)
+                lCmd.Parameters.AddWithValue("@Empresa", gFuncoesDiversas.gEmpresaAzure)
+                lCmd.Parameters.AddWithValue("@DataInicial", CDate(txtDataInicial.Text))
+                lCmd.Parameters.AddWithValue("@DataFinal", CDate(txtDataFinal.Text))
+                Dim lDataAdapter As New SqlClient.SqlDataAdapter(lCmd)
+                lDataAdapter.Fill(lDsItem, "MovimentoNotaFiscalItem")
+                For Each lItem As DataRow In lDsItem.Tables(0).Rows
+                    If lMovimentoNotaFiscalItem.LocalizarCodigo(gFuncoesDiversas.gEmpresaAzure, lItem("Data da Emissao"), lItem("Codigo do Modelo"), lItem("Serie"), lItem("Numero"), lItem("Codigo do Participante"), lItem("Ordem")) Then
+                        If lProdutoGrupo.LocalizarCodigo(gFuncoesDiversas.gEmpresaAzure, lProduto.TrazCodigoGrupo(gFuncoesDiversas.gEmpresaAzure, lMovimentoNotaFiscalItem.CodigoProduto)) Then
+                            RecalculaPisCofins(lMovimentoNotaFiscalItem.Entrada, lMovimentoNotaFiscalItem.CSTPIS, lItem("Data da Emissao"), lItem("Codigo do Modelo"), lItem("Serie"), lItem("Numero"), lItem("Codigo do Participante"), lItem("Ordem"))
+                        End If
+                    End If
+                Next
+                MessageBox.Show("PIS/COFINS recalculado em " & lDsItem.Tables(0).Rows.Count & " itens.", "Fim de Processamento.", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            Else
+                MessageBox.Show("Erro ao conectar com banco de dados Azure.", "Erro de Conexão com a Internet.", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            End If
+        Catch ex As Exception
+            gFuncoesDiversas.CriaLog(Me.GetType().Name & ".LoopRecalculaPisCofins Erro não identificado.", Err.Description, "")
+        Finally
+            lblMensagem.Text = ""
+            gConexaoAzure.FechaConexao()
+        End Try
+    End Sub
+
 #End Region
 
     'Botão Upload
@@ -252,7 +287,7 @@ Partial Public Class GeraArquivoEfdPisCofins
     Private Function VerificaExistenciaArquivoDaEmpresa(ByVal CnpjEmpresa As String) As Boolean
         VerificaExistenciaArquivoDaEmpresa = False
         Dim mDir As New DirectoryInfo(NOME_DIRETORIO)
-        For Each fi As FileInfo In mDir.GetFiles("*Contribuicoes*" & CnpjEmpresa & "*.txt")    'Pego o Nome do Arquivo
+        For Each fi As FileInfo In mDir.GetFiles("*Contribuicoes*" & CnpjEmpresa & "*.TXT")    'Pego o Nome do Arquivo
             lNomeArquivo = fi.FullName
             VerificaExistenciaArquivoDaEmpresa = True
             Exit For

@@ -43,7 +43,7 @@ Partial Public Class GeraArquivoEfdPisCofins
     ''' </summary>
     Private Sub txtCodigo_LostFocus(sender As Object, e As System.EventArgs) Handles txtCodigo.LostFocus
         If Val(txtCodigo.Text) > 0 Then
-            cboEmpresa.SelectedValue = CType(txtCodigo.Text, Long)
+            cboEmpresa.SelectedValue = CType(txtCodigo.Text, Short)
         End If
     End Sub
 
@@ -168,8 +168,8 @@ Partial Public Class GeraArquivoEfdPisCofins
         Else
             vOriginal = "R"
         End If
-        If Not System.IO.Directory.Exists("\Arquivos_FendaNix") Then
-            System.IO.Directory.CreateDirectory("\Arquivos_FendaNix")
+        If Not System.IO.Directory.Exists("c:\Arquivos_FendaNix") Then
+            System.IO.Directory.CreateDirectory("c:\Arquivos_FendaNix")
         End If
         Try
             If gConexaoAzure.AbreConexao Then

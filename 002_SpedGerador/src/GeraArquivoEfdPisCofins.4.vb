@@ -324,6 +324,7 @@ Partial Public Class GeraArquivoEfdPisCofins
             btnUpload.Enabled = True
 
             'Verifica se foi transmitido o upload do arquivo
+            gConexaoAzure.AbreConexao()
             If UploadArquivo() Then
 
                 ' The email step is only reached after a successful upload. A checked
@@ -346,6 +347,7 @@ Partial Public Class GeraArquivoEfdPisCofins
                 End If
 
             End If
+            gConexaoAzure.FechaConexao()
 
         End If
 

@@ -55,7 +55,7 @@ Partial Public Class GeraArquivoEfdPisCofins
     ''' This is Shared, so every instance of the form uses the same output directory, and assigning
     ''' to it changes it for all of them.
     ''' </summary>
-    Private Shared NOME_DIRETORIO As String = "c:\Arquivos_SpedCerrado"
+    Private Shared NOME_DIRETORIO As String = "c:\Arquivos_FendaNix"
 
     Private lNomeArquivo As String
 

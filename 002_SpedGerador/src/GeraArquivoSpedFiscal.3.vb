@@ -158,7 +158,7 @@ Partial Public Class GeraArquivoSpedFiscal
     Private Sub txtCodigo_LostFocus(sender As Object, e As System.EventArgs) Handles txtCodigo.LostFocus
         ' Only a positive code selects a company.
         If Val(txtCodigo.Text) > 0 Then
-            Me.cboEmpresa.SelectedValue = CLng(Me.txtCodigo.Text)
+            Me.cboEmpresa.SelectedValue = CShort(Me.txtCodigo.Text)
         End If
     End Sub
 

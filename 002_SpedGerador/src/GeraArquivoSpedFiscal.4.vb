@@ -23,6 +23,7 @@ Partial Public Class GeraArquivoSpedFiscal
 
         txtDataFinal.Text = lData
         txtDataInventario.Text = lData
+        lDataInventario = CDate(lData)
 
         Mid(lData, 1, 2) = "01"
         txtDataInicial.Text = lData

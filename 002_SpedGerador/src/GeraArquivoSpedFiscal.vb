@@ -11,7 +11,7 @@ Partial Public Class GeraArquivoSpedFiscal
     ''' This field is Shared and not ReadOnly, so every instance of the form uses one directory
     ''' value, and any assignment changes it for all of them.
     ''' </summary>
-    Private Shared NOME_DIRETORIO As String = "c:\Arquivos_FendaNix"
+    Private Shared NOME_DIRETORIO As String = "c:\Arquivos_SpedCerrado"
 
     Private lNomeArquivo As String
     Private lErroGerarArquivo As Boolean
