@@ -40,7 +40,7 @@ Partial Public Class VerificaConsistenciaDados
         ' date. It is cleared after use so a later load of this form does not reapply it.
         If gString.Trim.Length > 0 Then
             Me.txtCodigo.Text = gFuncoesDiversas.RetiraString(1, gString)
-            cboEmpresa.SelectedValue = CLng(gFuncoesDiversas.RetiraString(1, gString))
+            cboEmpresa.SelectedValue = CShort(gFuncoesDiversas.RetiraString(1, gString))
             Me.txtDataInicial.Text = gFuncoesDiversas.RetiraString(2, gString)
             Me.txtDataFinal.Text = gFuncoesDiversas.RetiraString(3, gString)
             gString = ""

@@ -72,6 +72,7 @@ Partial Public Class VerificaConsistenciaDados
             lSbSQL.Append(" GROUP BY [Codigo da Bomba], [Tipo de Combustivel]")
             lSbSQL.Append(" ORDER BY [Codigo da Bomba], [Tipo de Combustivel]")
             lDs = lConexao.MontaDS(lSbSQL.ToString()).Tables(0).DefaultView()
+            GeraLinhaCriticaDemonstracaoEncerranteLMC("CABECALHO", 0, 0, 0, 0, "")
 
             For lCodigoBomba = 0 To lDs.Count - 1
 

@@ -116,7 +116,7 @@ Partial Public Class VerificaConsistenciaDados
         If Val(txtCodigo.Text) > 0 Then
             ' Setting SelectedValue raises SelectedValueChanged, which writes the combo's value
             ' back into txtCodigo.
-            cboEmpresa.SelectedValue = CLng(txtCodigo.Text)
+            cboEmpresa.SelectedValue = CShort(txtCodigo.Text)
             lblConexao.Text = "Conexão: "
             If gConexaoAzure.AbreConexao() Then
                 If DefineEmpresa(cboEmpresa.SelectedValue) Then
@@ -184,6 +184,9 @@ Partial Public Class VerificaConsistenciaDados
         If ValidaCampos() Then
             lDataInicial = txtDataInicial.Text
             lDataFinal = txtDataFinal.Text
+            ' The focus leaves the code box first: its LostFocus opens and closes the shared Azure
+            ' connection, which the message between the two passes would otherwise set off mid-job.
+            dtgvTabela.Focus()
             If gConexaoAzure.AbreConexao() Then
 
                 DefineEmpresa(cboEmpresa.SelectedValue)
