@@ -4,7 +4,7 @@ set -u
 cd "$(dirname "$0")/.."
 dotnet build Sped.sln -v q -nologo 2>&1 | grep -E " error |rror\(s\)" | sort -u
 runner="$(find "${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3" -name xunit.console.exe -path '*net472*' | head -1)"
-# Mono reads "c:\X\f.txt" as the relative path c:/X/f.txt, and the runner works in the folder of the tests' dll.
+# Mono reads "c:\X\f.txt" as the relative path c:/X/f.txt (README), and the runner works in the folder of the tests' dll.
 T=Tests/bin/Debug/net48; mkdir -p /tmp/sped-testes "$T/c:/Bradeza.Net/SpedFiscal/Log" "$T/c:/Arquivos_SpedCerrado" "$T/c:/Arquivos_FendaNix"
 dll="$T/SpedTests.dll"
 LANG=pt_BR.UTF-8 LC_ALL=pt_BR.UTF-8 MONO_IOMAP=all xvfb-run -a -s "-screen 0 1280x1024x24" \

@@ -20,5 +20,5 @@ inicia() { nome=$1; shift; nohup "$@" > $L/$nome.log 2>&1 & echo $! > $L/$nome.p
 (echo > /dev/tcp/127.0.0.1/1433) 2>/dev/null || inicia sqlserver dotnet stubs/SqlServer/bin/Release/net10.0/SqlServer.dll
 (echo > /dev/tcp/127.0.0.1/2525) 2>/dev/null || inicia smtp dotnet stubs/Smtp/bin/Release/net10.0/Smtp.dll 2525 /tmp/smtp-recebidos
 command -v azurite-blob > /dev/null || npm install -g --silent azurite@3 > /dev/null 2>&1
-(echo > /dev/tcp/127.0.0.1/10000) 2>/dev/null || inicia azurite azurite-blob --blobHost 127.0.0.1 --blobPort 10000 --location $L/azurite --skipApiVersionCheck --loose
+(echo > /dev/tcp/127.0.0.1/10000) 2>/dev/null || inicia azurite azurite-blob --blobHost 127.0.0.1 --blobPort 10000 --location $L/azurite --skipApiVersionCheck --loose --disableTelemetry
 espera 1433 && espera 2525 && espera 10000
