@@ -103,7 +103,7 @@ Partial Public Class ImportaNuvemParaCliente
 
     Private Sub txtCodigo_LostFocus(sender As System.Object, e As System.EventArgs) Handles txtCodigo.LostFocus
         If Val(txtCodigo.Text) > 0 Then
-            cboEmpresa.SelectedValue = CLng(txtCodigo.Text)
+            cboEmpresa.SelectedValue = CShort(txtCodigo.Text)
             MostraConexao()
         End If
     End Sub
