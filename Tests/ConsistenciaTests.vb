@@ -29,12 +29,14 @@ Public Class ConsistenciaTests
     End Sub
 
     Private Sub Limpa()
-        For Each lTabela In {"empresa", "equipamentoecf", "produto", "produtogrupo", "movimentoreducaoz", "movimentocupomfiscalcabecalho", "movimentocupomfiscalitem"}
+        For Each lTabela In {"empresa", "equipamentoecf", "produto", "produtogrupo", "movimentoreducaoz", "movimentocupomfiscalcabecalho", "movimentocupomfiscalitem",
+                             "administradoracartao", "movimentocartao"}
             ExecutaEm("banco_principal", "DELETE FROM " & lTabela & " WHERE " & If(lTabela = "empresa", "codigo", "empresa") & " = 151")
         Next
-        For Each lTabela In {"movimento_cupom_fiscal", "movimento_cupom_fiscal_item", "movimento_bomba_lmc", "medicao_combustivel_lmc"}
+        For Each lTabela In {"movimento_cupom_fiscal", "movimento_cupom_fiscal_item", "movimento_bomba_lmc", "medicao_combustivel_lmc", "movimento_cartao_credito"}
             ExecutaEm("sgp_data", "DELETE FROM " & lTabela & " WHERE empresa = 151")
         Next
+        ExecutaEm("sgp_data", "DELETE FROM cartao_credito WHERE codigo = 151")
         ExecutaEm("sgp_nuvem", "DELETE FROM movimentocat52 WHERE empresa = 151")
         File.Delete(lRelatorio)
         File.Delete(lCat52)
@@ -70,10 +72,11 @@ Public Class ConsistenciaTests
         Return lLinha.ToString
     End Function
 
-    ''' <summary>The day's CAT52 file: cupom 20 of 60,00 with one item (product 1) of 60,00.</summary>
+    ''' <summary>The day's CAT52 file: Redução Z counter 6, cupom 20 of 60,00 with one item (product 1) of 60,00.</summary>
     Private Sub CriaCat52()
         Directory.CreateDirectory(Path.GetDirectoryName(lCat52))
         File.WriteAllLines(lCat52, {Registro(1, "E01", 99, CNPJ),
+                                    Registro(1, "E12", 47, "000006"),
                                     Registro(1, "E14", 53, "000020", 67, "00000000006000", 81, "0000000000000", 109, "00000000006000", 123, "N"),
                                     Registro(1, "E15", 47, "000020", 59, "001", 62, "00000000000001", 176, "0001000", 186, "00006000", 202, "00000000",
                                              210, "00000000006000", 231, "N", 267, "2"),
@@ -85,13 +88,13 @@ Public Class ConsistenciaTests
     <InlineData(True)>
     Public Sub VerificarConsistenciaEscreveAsDivergenciasDoMes(pConsistente As Boolean)
         Dim lValorItem As Decimal = If(pConsistente, 100D, 90D)
-        InsereEm("banco_principal", "produtogrupo", "empresa", 151, "codigo", 1, "nome", "GRUPO 151", "cst de saida", "060", "cfop de saida", "5405")
+        InsereEm("banco_principal", "produtogrupo", "empresa", 151, "codigo", 1, "nome", "GRUPO 151", "cst de saida", "000", "cfop de saida", "5405")
         InsereEm("banco_principal", "produto", "empresa", 151, "codigo", 1, "nome", "PRODUTO CONSISTENCIA", "codigo do grupo", 1)
         InsereEm("banco_principal", "movimentoreducaoz", "empresa", 151, "ecf numero", 1, "data", lDia, "icms 17", 100D)
         InsereEm("banco_principal", "movimentocupomfiscalcabecalho", "empresa", 151, "codigo da ecf", 1, "numero do cupom", 10, "data", lDia, "valor recebido", 100D)
         If Not pConsistente Then InsereEm("banco_principal", "movimentocupomfiscalcabecalho", "empresa", 151, "codigo da ecf", 1, "numero do cupom", 11, "data", lDia)
         InsereEm("banco_principal", "movimentocupomfiscalitem", "empresa", 151, "codigo da ecf", 1, "numero do cupom", 10, "data", lDia, "ordem", 1, "codigo do produto", 1,
-                 "quantidade", 1D, "valor total", lValorItem, "aliquota icms", 17D, "codigo do grupo", 1, "cst icms", 60, "cfop", If(pConsistente, "5405", "5102"))
+                 "quantidade", 1D, "valor total", lValorItem, "aliquota icms", 17D, "codigo do grupo", 1, "cst icms", 0, "cfop", If(pConsistente, "5405", "5102"))
         For Each lTabela In {"movimento_cupom_fiscal", "movimento_cupom_fiscal_item"}
             InsereEm("sgp_data", lTabela, "empresa", 151, "codigo da ecf", 1, "numero do cupom", 10, "data", lDia, "ordem", 1, "quantidade", 1D,
                      "valor total", If(lTabela.EndsWith("item"), lValorItem, 100D))
@@ -104,6 +107,11 @@ Public Class ConsistenciaTests
         For i As Integer = 0 To 2
             InsereEm("sgp_data", "medicao_combustivel_lmc", "empresa", 151, "data", lDia.AddDays(i - 1), "tipo de combustivel", "G", "quantidade", lMedicoes(i))
         Next
+        ' One credit card movement at the station; the central copy has it only when consistent.
+        InsereEm("sgp_data", "cartao_credito", "codigo", 151, "nome", "VISA CREDITO 151")
+        InsereEm("sgp_data", "movimento_cartao_credito", "empresa", 151, "codigo do cartao", 151, "data de emissao", lDia, "valor", 50D)
+        InsereEm("banco_principal", "administradoracartao", "empresa", 151, "codigo", 15, "nome", "VISA", "codigo cartao credito", 151)
+        If pConsistente Then InsereEm("banco_principal", "movimentocartao", "empresa", 151, "data de emissao", lDia, "codigo da adm", 15, "credito", True, "valor", 50D)
 
         Using lDialogos As New Dialogos("OK")
             PeloMenu("01/03/2019", "31/03/2019", Sub(f)
@@ -119,14 +127,34 @@ Public Class ConsistenciaTests
         Dim lDivergencias As New Dictionary(Of String, Func(Of String, Boolean)) From {
             {"Redução Z", Function(l) l.StartsWith("DIVERGÊNCIA ICMS 17% EM: 05/03/2019")},
             {"BD Cliente x Azure", Function(l) l.StartsWith("CUPOM FISCAL (CABECALHO)") AndAlso l.EndsWith("*** 1")},
+            {"Cartões", Function(l) l.StartsWith("CARTAO: VISA CREDITO 151") AndAlso l.EndsWith("*** -1")},
             {"Cabeçalho x Item", Function(l) l.StartsWith("VALOR TOTAL")},
-            {"Produtos CST/CFOP", Function(l) l.Contains("PRODUTO CONSISTENCIA") AndAlso l.Substring(86).Trim = "5405"},
+            {"Produtos CST/CFOP", Function(l) l.Contains("PRODUTO CONSISTENCIA") AndAlso l.Substring(86).Trim = "5405"}, ' only the CFOP: CST 0 is the group's "000"
             {"Crítica do LMC", Function(l) l.StartsWith("04/03/2019 G") AndAlso l.EndsWith("*")},
             {"Encerrante x Bomba", Function(l) l.StartsWith("05/03/2019 G") AndAlso l.EndsWith("*")},
             {"Demonstração dos Encerrantes", Function(l) l.StartsWith("G ") AndAlso l.EndsWith("*")}}
         For Each lVerificacao In lDivergencias
             Assert.True(pConsistente <> lLinhas.Any(lVerificacao.Value), lVerificacao.Key)
         Next
+        Assert.Contains(lLinhas, Function(l) l.StartsWith("CARTAO: VISA CREDITO 151"))
+    End Sub
+
+    <Fact>
+    Public Sub VerificarSoOCat52LeAsReducoesZDoPeriodo()
+        CriaCat52()
+        InsereEm("banco_principal", "movimentoreducaoz", "empresa", 151, "ecf numero", 1, "data", lDia, "contador de reducoes z", 5)
+        Using lDialogos As New Dialogos("OK")
+            PeloMenu("05/03/2019", "05/03/2019", Sub(f)
+                                                     f.btnDesmarcar.PerformClick()
+                                                     f.dtgvTabela.Rows(1).Cells(0).Value = True ' CAT 52
+                                                     f.btnVerificarConsistencia.Focus()
+                                                     f.btnVerificarConsistencia.PerformClick()
+                                                 End Sub)
+            Assert.Contains(lDialogos.Mensagens, Function(m) m.Contains("A consistência das informações selecionadas foram concluídas!"))
+        End Using
+        Dim lLinhas = File.ReadAllLines(lRelatorio)
+        Assert.Contains(lLinhas, Function(l) l.StartsWith("   CAT 52 COMPARAÇÃO DO ARQUIVO:"))
+        Assert.Contains(lLinhas, Function(l) l.EndsWith("O CONTADOR DE REDUÇÕES Z: 000005 ESTA DIVERGENTE DO CAT52, DEVERIA SER: 000006"))
     End Sub
 
     <Fact>

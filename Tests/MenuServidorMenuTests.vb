@@ -134,7 +134,7 @@ Public Class MenuServidorMenuTests
 
     <Fact>
     Public Sub CriticaDoLmcApontaODiaEOCombustivelQueNaoFecham()
-        ' GC: 1000 + 500 - 300 = 1200, but 1150 measured on the 11th (nozzle 1 had an intervention); OD closes.
+        ' GC: 1000 + 500 - 300 = 1200, but 1150 measured on the 11th (nozzle 1 had two interventions); OD closes.
         For Each lMedicao In {({1, "GC", 1000D, 1150D}), ({2, "OD", 500D, 500D})}
             InsereEm("banco_principal", "medicaocombustivel", "empresa", 161, "data", #1/10/2024#, "codigo do tanque", CShort(lMedicao(0)), "tipo de combustivel", lMedicao(1), "quantidade", lMedicao(2))
             InsereEm("banco_principal", "medicaocombustivel", "empresa", 161, "data", #1/11/2024#, "codigo do tanque", CShort(lMedicao(0)), "tipo de combustivel", lMedicao(1), "quantidade", lMedicao(3))
@@ -142,12 +142,14 @@ Public Class MenuServidorMenuTests
         InsereEm("banco_principal", "entradacombustivel", "empresa", 161, "data", #1/10/2024#, "codigo do tanque", 1S, "tipo de combustivel", "GC", "quantidade", 500D)
         InsereEm("banco_principal", "movimentobico", "empresa", 161, "data", #1/10/2024#, "codigo do bico", 1S, "tipo de combustivel", "GC", "codigo do tanque", 1S, "venda", 290D, "afericao", 10D)
         InsereEm("banco_principal", "intervencaobico", "empresa", 161, "data", #1/10/2024#, "codigo do bico", 1S, "numero", 1S, "tipo de combustivel", "GC", "motivo", "TROCA DO ENCERRANTE")
+        InsereEm("banco_principal", "intervencaobico", "empresa", 161, "data", #1/10/2024#, "codigo do bico", 1S, "numero", 2S, "tipo de combustivel", "GC", "motivo", "AFERICAO INMETRO")
         Dim lArquivo = Relatorio("Critica do LMC do Azure")
         ClicaMenu(Function(m) m.CriticaDoLMCDoAzureToolStripMenuItem, "10/01/2024", "10/01/2024")
         Dim lLinhas = IO.File.ReadAllLines(lArquivo).Skip(3).ToArray
-        Assert.Equal(2, lLinhas.Length)
+        Assert.Equal(3, lLinhas.Length)
         Assert.Equal("DATA: 10/01/2024 COMBUSTIVEL: GC ESTOQUE INICIAL: 1.000,00 ENTRADA: 500,00 SAIDA: 300,00 ESCRITURAL: 1.200,00 MEDICAO DIA SEGUINTE: 1.150,00 DIFERENCA: 50,00-", lLinhas(0))
         Assert.StartsWith("     INTERVENCAO NO BICO: 1 MOTIVO: TROCA DO ENCERRANTE", lLinhas(1))
+        Assert.StartsWith("     INTERVENCAO NO BICO: 1 MOTIVO: AFERICAO INMETRO", lLinhas(2))
     End Sub
 
     <Fact>

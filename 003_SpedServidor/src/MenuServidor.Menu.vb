@@ -305,7 +305,7 @@ Partial Public Class MenuServidor
             Try
                 lblMensagem.Text = "Aguarde... Criticando o LMC..."
                 Application.DoEvents()
-                Dim lDvIntervencao As DataView = MontaDSPeriodo("SELECT Data, [Codigo do Bico] FROM IntervencaoBico WHERE Empresa = @Empresa AND Data >= @DataInicial AND Data <= @DataFinal ORDER BY Data, [Codigo do Bico]", "IntervencaoBico")
+                Dim lDvIntervencao As DataView = MontaDSPeriodo("SELECT Data, [Codigo do Bico], Numero FROM IntervencaoBico WHERE Empresa = @Empresa AND Data >= @DataInicial AND Data <= @DataFinal ORDER BY Data, [Codigo do Bico], Numero", "IntervencaoBico")
                 For Each lDia As DataRowView In MontaDSPeriodo("SELECT Data, [Tipo de Combustivel] FROM MedicaoCombustivel WHERE Empresa = @Empresa AND Data >= @DataInicial AND Data <= @DataFinal GROUP BY Data, [Tipo de Combustivel] ORDER BY Data, [Tipo de Combustivel]", "MedicaoCombustivel")
                     lData = lDia("Data")
                     lTipo = lDia("Tipo de Combustivel")
@@ -320,7 +320,7 @@ Partial Public Class MenuServidor
                                         " MEDICAO DIA SEGUINTE: ", Format(lMedicao, "###,###,##0.00"),
                                         " DIFERENCA: ", Format(lMedicao - (lEstoque + lEntrada - lSaida), "###,###,##0.00;###,###,##0.00-"))
                         For Each lIntervencao As DataRowView In lDvIntervencao
-                            If lIntervencao("Data") = lData AndAlso lIntervencaoBico.LocalizarDataBico(gFuncoesDiversas.gEmpresaAzure, lData, lIntervencao("Codigo do Bico")) AndAlso lIntervencaoBico.TipoCombustivel.Trim = lTipo.Trim Then
+                            If lIntervencao("Data") = lData AndAlso lIntervencaoBico.LocalizarCodigo(gFuncoesDiversas.gEmpresaAzure, lData, lIntervencao("Codigo do Bico"), lIntervencao("Numero")) AndAlso lIntervencaoBico.TipoCombustivel.Trim = lTipo.Trim Then
                                 GravaLinhaRelatorio("     INTERVENCAO NO BICO: ", lIntervencaoBico.CodigoBico, " MOTIVO: ", lIntervencaoBico.Motivo,
                                                 " LEITURA ANTIGA: ", Format(lIntervencaoBico.ValorLeituraAntiga, "###,###,##0.00"),
                                                 " LEITURA NOVA: ", Format(lIntervencaoBico.ValorLeituraNova, "###,###,##0.00"))

@@ -9,12 +9,25 @@ Partial Public Class VerificaConsistenciaDados
 #Region "Redução Z"
 
     ''' <summary>
-    ''' Loads lDsReducaoZ (also read by the CAT 52 check) with the column names that ComparaTributacao
-    ''' and ComparaArquivoCat52Cabecalho read, then compares each ECF's Redução Z with its cupom items.
+    ''' Compares each ECF's Redução Z of the period with its cupom items.
     ''' </summary>
     Private Sub ConsisteReducaoZ()
         Dim lNumeroECF As Int16
 
+        LeReducaoZ()
+
+        lArquivoGravacao.WriteLine(vbNewLine & LINHA_SEPARADORA & vbNewLine & "REDUÇÃO Z X CUPOM FISCAL ITEM")
+        For lNumeroECF = 1 To 10
+            ComparaTributacao(lNumeroECF)
+        Next
+
+    End Sub
+
+    ''' <summary>
+    ''' Loads lDsReducaoZ with the period's reductions, under the column names that ComparaTributacao
+    ''' and ComparaArquivoCat52Cabecalho read; the Redução Z and CAT 52 checks each call it.
+    ''' </summary>
+    Private Sub LeReducaoZ()
         lblMensagem.Text = "Aguarde... Lendo MovimentoReducaoZ..."
         Application.DoEvents()
 
@@ -26,12 +39,6 @@ Partial Public Class VerificaConsistenciaDados
         lSbSQL.Append(" WHERE Empresa = @Empresa AND Data >= @DataInicial AND Data <= @DataFinal")
         lSbSQL.Append(" ORDER BY [ECF Numero], Data")
         lDsReducaoZ = MontaDsAzureParametros(lSbSQL.ToString, "MovimentoReducaoZ")
-
-        lArquivoGravacao.WriteLine(vbNewLine & LINHA_SEPARADORA & vbNewLine & "REDUÇÃO Z X CUPOM FISCAL ITEM")
-        For lNumeroECF = 1 To 10
-            ComparaTributacao(lNumeroECF)
-        Next
-
     End Sub
 
 #End Region

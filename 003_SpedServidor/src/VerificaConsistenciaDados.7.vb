@@ -406,10 +406,10 @@ Partial Public Class VerificaConsistenciaDados
                 Mid(lLinha1, 6 - lIdentacao, lIdentacao) = Format(pCodigo, "###0")
                 Mid(lLinha1, 7, 40) = pNome
                 Mid(lLinha1, 48, 4) = pCFOP
-                ' The CST is padded with a leading "0" to three characters, for example "60"
-                ' becomes "060". The same prefix is applied when comparing with the group's CST
-                ' below.
-                Mid(lLinha1, 54, 3) = "0" & pCST
+                ' The CST is padded with leading zeros to three characters, for example "60"
+                ' becomes "060" and "0" becomes "000". The same padding is applied when comparing
+                ' with the group's CST below.
+                Mid(lLinha1, 54, 3) = pCST.PadLeft(3, "0"c)
                 lIdentacao = CShort(Format(pQuantidade, "##,###,##0.00").Length)
                 ' The quantity ends at column 70 and the value at column 84. Example: 1234.5
                 ' formats to 8 characters and starts at column 63.
@@ -428,7 +428,7 @@ Partial Public Class VerificaConsistenciaDados
                     End If
                 End If
 
-                If "0" & pCST <> pCstGrupo Then
+                If pCST.PadLeft(3, "0"c) <> pCstGrupo Then
                     Mid(lLinha1, 92, 3) = pCstGrupo
                 End If
 

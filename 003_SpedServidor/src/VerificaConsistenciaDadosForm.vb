@@ -66,6 +66,7 @@ Partial Public Class VerificaConsistenciaDados
         lSbSQL.Append(" ORDER BY [Codigo da ECF], Data, [Numero do Cupom], Ordem")
 
         lDsCupomFiscalItem = gConexaoAzure.MontaDS(lSbSQL.ToString(), "MovimentoCupomFiscalItem")
+        LeReducaoZ()
 
         Dim i As Int16
 

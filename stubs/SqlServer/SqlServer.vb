@@ -5,7 +5,7 @@
 ' encryption), LOGIN7, SQL batches, sp_executesql RPC calls, transaction requests and attention, and it
 ' answers with the column types that PostgreSQL reports. It rewrites only the T-SQL that the programs
 ' send: [Names] to "names", TOP n to LIMIT n, @parameters to $n, INFORMATION_SCHEMA.TABLES to the
-' catalog's own tables. Once per database it creates the operators and the cast that let text + text,
+' catalog's own tables, table.column in the ORDER BY of a UNION to the bare column. Once per database it creates the operators and the cast that let text + text,
 ' bit (boolean) columns compared with and set to 1/0, and text compared with a number work. Every
 ' session uses DateStyle 'ISO, DMY', so 'yyyy/MM/dd' and 'dd/MM/yyyy' literals both read right.
 Module SqlServer
@@ -345,6 +345,21 @@ Class Sessao
             ElseIf Char.IsLetter(t(0)) Then
                 pMapa.TryAdd(t, t)
             End If
+        Next
+        ' After a UNION, SQL Server sorts by the first SELECT's columns, so a table-qualified column of its
+        ' ORDER BY (table.column) is read as the bare column, as PostgreSQL wants it.
+        Dim lNivelUniao = 0, lUniao As New HashSet(Of Integer), lOrdem = -1
+        For i = 0 To f.Count - 1
+            Select Case f(i)
+                Case "(" : lNivelUniao += 1
+                Case ")" : lUniao.Remove(lNivelUniao) : lNivelUniao -= 1 : If lNivelUniao < lOrdem Then lOrdem = -1
+                Case ";" : lUniao.Clear() : lOrdem = -1
+            End Select
+            If f(i).Equals("UNION", StringComparison.OrdinalIgnoreCase) Then lUniao.Add(lNivelUniao)
+            If f(i).Equals("ORDER", StringComparison.OrdinalIgnoreCase) AndAlso lUniao.Contains(lNivelUniao) Then lOrdem = lNivelUniao
+            If lOrdem <> lNivelUniao OrElse f(i) = "" OrElse Not (Char.IsLetter(f(i)(0)) OrElse f(i)(0) = """"c) Then Continue For
+            Dim j = Proxima(f, i)
+            If j < f.Count AndAlso f(j) = "." Then f(i) = "" : f(j) = ""
         Next
         ' SELECT TOP n ... -> SELECT ... LIMIT n, at the end of that SELECT (a closing parenthesis, a ; or the end).
         For i = 0 To f.Count - 1
