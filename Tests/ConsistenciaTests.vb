@@ -63,6 +63,23 @@ Public Class ConsistenciaTests
         Assert.Equal({"151", pDataInicial, pDataFinal}, lAberto)
     End Sub
 
+    ''' <summary>
+    ''' Verificar Consistência dos Dados over the period: only the CAT 52 row ticked (pSoCat52), or every row but CAT 52 (which
+    ''' would ask for the files of the other days). Returns the report's lines.
+    ''' </summary>
+    Private Function Verifica(pDataInicial As String, pDataFinal As String, pSoCat52 As Boolean) As String()
+        Using lDialogos As New Dialogos("OK")
+            PeloMenu(pDataInicial, pDataFinal, Sub(f)
+                                                   If pSoCat52 Then f.btnDesmarcar.PerformClick() Else f.btnMarcar.PerformClick()
+                                                   f.dtgvTabela.Rows(1).Cells(0).Value = pSoCat52 ' CAT 52
+                                                   f.btnVerificarConsistencia.Focus()
+                                                   f.btnVerificarConsistencia.PerformClick()
+                                               End Sub)
+            Assert.Contains(lDialogos.Mensagens, Function(m) m.Contains("A consistência das informações selecionadas foram concluídas!"))
+        End Using
+        Return File.ReadAllLines(lRelatorio)
+    End Function
+
     ''' <summary>A CAT52 record: the type, then position/text pairs (positions from 1), spaces elsewhere.</summary>
     Private Shared Function Registro(ParamArray pCampos() As Object) As String
         Dim lLinha As New Text.StringBuilder(New String(" "c, 270))
@@ -113,17 +130,7 @@ Public Class ConsistenciaTests
         InsereEm("banco_principal", "administradoracartao", "empresa", 151, "codigo", 15, "nome", "VISA", "codigo cartao credito", 151)
         If pConsistente Then InsereEm("banco_principal", "movimentocartao", "empresa", 151, "data de emissao", lDia, "codigo da adm", 15, "credito", True, "valor", 50D)
 
-        Using lDialogos As New Dialogos("OK")
-            PeloMenu("01/03/2019", "31/03/2019", Sub(f)
-                                                     f.btnMarcar.PerformClick()
-                                                     f.dtgvTabela.Rows(1).Cells(0).Value = False ' CAT 52
-                                                     f.btnVerificarConsistencia.Focus()
-                                                     f.btnVerificarConsistencia.PerformClick()
-                                                 End Sub)
-            Assert.Contains(lDialogos.Mensagens, Function(m) m.Contains("A consistência das informações selecionadas foram concluídas!"))
-        End Using
-
-        Dim lLinhas = File.ReadAllLines(lRelatorio)
+        Dim lLinhas = Verifica("01/03/2019", "31/03/2019", False)
         Dim lDivergencias As New Dictionary(Of String, Func(Of String, Boolean)) From {
             {"Redução Z", Function(l) l.StartsWith("DIVERGÊNCIA ICMS 17% EM: 05/03/2019")},
             {"BD Cliente x Azure", Function(l) l.StartsWith("CUPOM FISCAL (CABECALHO)") AndAlso l.EndsWith("*** 1")},
@@ -143,16 +150,7 @@ Public Class ConsistenciaTests
     Public Sub VerificarSoOCat52LeAsReducoesZDoPeriodo()
         CriaCat52()
         InsereEm("banco_principal", "movimentoreducaoz", "empresa", 151, "ecf numero", 1, "data", lDia, "contador de reducoes z", 5)
-        Using lDialogos As New Dialogos("OK")
-            PeloMenu("05/03/2019", "05/03/2019", Sub(f)
-                                                     f.btnDesmarcar.PerformClick()
-                                                     f.dtgvTabela.Rows(1).Cells(0).Value = True ' CAT 52
-                                                     f.btnVerificarConsistencia.Focus()
-                                                     f.btnVerificarConsistencia.PerformClick()
-                                                 End Sub)
-            Assert.Contains(lDialogos.Mensagens, Function(m) m.Contains("A consistência das informações selecionadas foram concluídas!"))
-        End Using
-        Dim lLinhas = File.ReadAllLines(lRelatorio)
+        Dim lLinhas = Verifica("05/03/2019", "05/03/2019", True)
         Assert.Contains(lLinhas, Function(l) l.StartsWith("   CAT 52 COMPARAÇÃO DO ARQUIVO:"))
         Assert.Contains(lLinhas, Function(l) l.EndsWith("O CONTADOR DE REDUÇÕES Z: 000005 ESTA DIVERGENTE DO CAT52, DEVERIA SER: 000006"))
     End Sub
