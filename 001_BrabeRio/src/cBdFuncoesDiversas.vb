@@ -235,8 +235,8 @@ Public Class cBdFuncoesDiversas
 
     Public Sub LimitaQuantidadeRegistroSQL(ByVal pQtdRegistro As Int16)
         '--- Formata o registro conforme o banco de dados ---'
-        sbSQL.Replace("SELECT", "SELECT TOP " & pQtdRegistro)
-        sbSQL.Replace("select", "SELECT TOP " & pQtdRegistro)
+        Dim vPos As Integer = sbSQL.ToString().IndexOf("SELECT", System.StringComparison.OrdinalIgnoreCase)
+        If vPos >= 0 Then sbSQL.Remove(vPos, 6).Insert(vPos, "SELECT TOP " & pQtdRegistro)
     End Sub
 
     Public Function LocalizarRegistroAzure(ByVal pQtdRegistro As Int16, ByVal pLeRegistro As Boolean, ByVal pAtribuiValor As Boolean, ByVal pFecha As Boolean, ByVal pClasseRotinaOrigem As String) As Boolean
@@ -258,6 +258,7 @@ Public Class cBdFuncoesDiversas
                 End If
             Catch
                 gFuncoesDiversas.CriaLog(pClasseRotinaOrigem & " - cBdFuncoesDiversas:LocalizarRegistroAzure - Erro", Err.Description, sbSQL.ToString)
+                FechaCmdDataReaderAzure(True, True)
             End Try
         Finally
             If pFecha And Not pAtribuiValor Then FechaCmdDataReaderAzure(True, True)
@@ -816,7 +817,7 @@ Public Class cBdFuncoesDiversas
                     vInicio = I + 1
                 ElseIf Mid(pString, I, 1) = "]" Then
                     Mid(pString, I, 1) = """"
-                    Mid(pString, vInicio, I - vInicio) = LCase(Mid(pString, vInicio, I - vInicio))
+                    If vInicio > 0 Then Mid(pString, vInicio, I - vInicio) = LCase(Mid(pString, vInicio, I - vInicio))
                 End If
             Next
             TrocaColchete = pString
