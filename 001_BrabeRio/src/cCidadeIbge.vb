@@ -108,6 +108,8 @@ Public Class cCidadeIbge
 
             MontaDS = xDs
         Catch
+            ' ** Grava o erro generalizado.
+            gFuncoesDiversas.CriaLog(Me.GetType.Name & ":MontaDS - Erro", Err.Description, pSQL)
             MontaDS = xDs
         End Try
     End Function
