@@ -9,6 +9,7 @@ Imports Microsoft.VisualBasic
 Public Class cConexaoAzure
 
     Private cmd As SqlCommand
+    Private Shared mTransacao As SqlTransaction
     Property ConnectionString As String
 
     Public Function AbreConexao() As Boolean
@@ -60,7 +61,8 @@ Public Class cConexaoAzure
 
     Public Sub ConfirmaTransacao()
         'Confirma a transação com o banco
-        gBdFuncoesDiversas.gConnAzure.BeginTransaction.Commit()
+        mTransacao.Commit()
+        mTransacao = Nothing
     End Sub
 
     Public Function ConexaoAberta() As Boolean
@@ -72,7 +74,8 @@ Public Class cConexaoAzure
 
     Public Sub DesfazTransacao()
         'Desfaz a transação com o banco
-        gBdFuncoesDiversas.gConnAzure.BeginTransaction.Rollback()
+        mTransacao.Rollback()
+        mTransacao = Nothing
     End Sub
 
     ''' <summary>
@@ -85,6 +88,7 @@ Public Class cConexaoAzure
 
             cmd = New SqlCommand(pSQL, gBdFuncoesDiversas.gConnAzure)
             cmd.CommandTimeout = pTempo
+            cmd.Transaction = mTransacao
             ExecutaComandoSQLSemRetorno = cmd.ExecuteNonQuery()
 
         Catch ex As Exception
@@ -119,7 +123,7 @@ Public Class cConexaoAzure
 
     Public Sub IniciaTransacao()
         'Inicia uma transação com a conexão com o banco
-        gBdFuncoesDiversas.gConnAzure.BeginTransaction()
+        mTransacao = gBdFuncoesDiversas.gConnAzure.BeginTransaction()
     End Sub
 
     ''' <summary>
@@ -132,6 +136,7 @@ Public Class cConexaoAzure
         Try
 
             Dim lDataAdapter As New SqlDataAdapter(pSQL, gBdFuncoesDiversas.gConnAzure)
+            lDataAdapter.SelectCommand.Transaction = mTransacao
             lDataAdapter.Fill(lObjRetorno, pNomeTabela)
 
             Return lObjRetorno
@@ -160,6 +165,7 @@ Public Class cConexaoAzure
 
             cmd = New SqlCommand(pSQL, gBdFuncoesDiversas.gConnAzure)
             cmd.CommandTimeout = pTempo
+            cmd.Transaction = mTransacao
             ' No rows gives Nothing; a DBNull value fails the String conversion, is logged, and
             ' leaves "".
             MontaDsComApenas1Retorno = cmd.ExecuteScalar()
