@@ -9,6 +9,7 @@ Imports Microsoft.VisualBasic
 Public Class cConexaoAzureMobile
 
     Private cmd As SqlCommand
+    Private Shared mTransacao As SqlTransaction
     Property ConnectionString As String
 
     Public Function AbreConexao() As Boolean
@@ -61,7 +62,8 @@ Public Class cConexaoAzureMobile
 
     Public Sub ConfirmaTransacao()
         'Confirma a transação com o banco
-        gBdFuncoesDiversas.gConnAzureMobile.BeginTransaction.Commit()
+        mTransacao.Commit()
+        mTransacao = Nothing
     End Sub
 
     Public Function ConexaoAberta() As Boolean
@@ -75,7 +77,8 @@ Public Class cConexaoAzureMobile
 
     Public Sub DesfazTransacao()
         'Desfaz a transação com o banco
-        gBdFuncoesDiversas.gConnAzureMobile.BeginTransaction.Rollback()
+        mTransacao.Rollback()
+        mTransacao = Nothing
     End Sub
 
     ''' <summary>
@@ -89,6 +92,7 @@ Public Class cConexaoAzureMobile
 
             cmd = New SqlCommand(pSQL, gBdFuncoesDiversas.gConnAzureMobile)
             cmd.CommandTimeout = pTempo
+            cmd.Transaction = mTransacao
             ExecutaComandoSQLSemRetorno = cmd.ExecuteNonQuery()
 
         Catch ex As Exception
@@ -126,7 +130,7 @@ Public Class cConexaoAzureMobile
 
     Public Sub IniciaTransacao()
         'Inicia uma transação com a conexão com o banco
-        gBdFuncoesDiversas.gConnAzureMobile.BeginTransaction()
+        mTransacao = gBdFuncoesDiversas.gConnAzureMobile.BeginTransaction()
     End Sub
 
     Public Function MontaDS(pSQL As String, pNomeTabela As String) As DataSet
@@ -136,6 +140,7 @@ Public Class cConexaoAzureMobile
         Try
 
             Dim lDataAdapter As New SqlDataAdapter(pSQL, gBdFuncoesDiversas.gConnAzureMobile)
+            lDataAdapter.SelectCommand.Transaction = mTransacao
             lDataAdapter.Fill(lObjRetorno, pNomeTabela)
 
             Return lObjRetorno
@@ -164,6 +169,7 @@ Public Class cConexaoAzureMobile
 
             cmd = New SqlCommand(pSQL, gBdFuncoesDiversas.gConnAzureMobile)
             cmd.CommandTimeout = pTempo
+            cmd.Transaction = mTransacao
             ' An empty result gives Nothing; a DBNull value cannot convert to String, so it is
             ' logged and "" is returned.
             MontaDsComApenas1Retorno = cmd.ExecuteScalar()
