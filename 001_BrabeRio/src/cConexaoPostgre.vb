@@ -10,6 +10,7 @@ Imports Microsoft.VisualBasic
 Public Class cConexaoPostgre
 
     Private cmd As NpgsqlCommand
+    Private transacao As NpgsqlTransaction
     Property StringDeConexao As String
 
     Public Function AbreConexao() As Boolean
@@ -33,7 +34,7 @@ Public Class cConexaoPostgre
     Public Sub ConfirmaTransacao()
         'Confirma a transação com o banco
 
-        gBdFuncoesDiversas.gConnPostgre.BeginTransaction.Commit()
+        transacao.Commit()
 
 
     End Sub
@@ -41,7 +42,7 @@ Public Class cConexaoPostgre
     Public Sub DesfazTransacao()
         'Desfaz a transação com o banco
 
-        gBdFuncoesDiversas.gConnPostgre.BeginTransaction.Rollback()
+        transacao.Rollback()
 
     End Sub
 
@@ -93,7 +94,7 @@ Public Class cConexaoPostgre
     Public Sub IniciaTransacao()
         'Inicia uma transação com a conexão com o banco
 
-        gBdFuncoesDiversas.gConnSgp.BeginTransaction()
+        transacao = gBdFuncoesDiversas.gConnPostgre.BeginTransaction()
 
     End Sub
 
