@@ -8,6 +8,7 @@ Imports System.Text.RegularExpressions
 Public Class cConexaoSfa
 
     Private cmd As OleDbCommand
+    Private trans As OleDbTransaction
     Property StringDeConexao As String
 
     
@@ -29,12 +30,14 @@ Public Class cConexaoSfa
 
     Public Sub ConfirmaTransacao()
         'Confirma a transação com o banco
-        gBdFuncoesDiversas.gConnSfa.BeginTransaction.Commit()
+        trans.Commit()
+        trans = Nothing
     End Sub
 
     Public Sub DesfazTransacao()
         'Desfaz a transação com o banco
-        gBdFuncoesDiversas.gConnSfa.BeginTransaction.Rollback()
+        trans.Rollback()
+        trans = Nothing
     End Sub
 
     Public Function ExecutaComandoSQLSemRetorno(pSQL As String, pTempo As Short) As Integer
@@ -45,6 +48,7 @@ Public Class cConexaoSfa
 
             cmd = New OleDbCommand(pSQL, gBdFuncoesDiversas.gConnSfa)
             cmd.CommandTimeout = pTempo
+            cmd.Transaction = trans
             ' Failures are logged and return 0, the same value as a command that changed no rows.
             ExecutaComandoSQLSemRetorno = cmd.ExecuteNonQuery()
 
@@ -81,7 +85,7 @@ Public Class cConexaoSfa
 
     Public Sub IniciaTransacao()
         'Inicia uma transação com a conexão com o banco
-        gBdFuncoesDiversas.gConnSfa.BeginTransaction()
+        trans = gBdFuncoesDiversas.gConnSfa.BeginTransaction()
     End Sub
 
     ''' <summary>
@@ -95,6 +99,7 @@ Public Class cConexaoSfa
         Try
 
             Dim lDataAdapter As New OleDbDataAdapter(pSQL, gBdFuncoesDiversas.gConnSfa)
+            lDataAdapter.SelectCommand.Transaction = trans
             lDataAdapter.Fill(lObjRetorno)
             Return lObjRetorno
         Catch ex As Exception
@@ -119,6 +124,7 @@ Public Class cConexaoSfa
 
             cmd = New OleDbCommand(pSQL, gBdFuncoesDiversas.gConnSfa)
             cmd.CommandTimeout = pTempo
+            cmd.Transaction = trans
             ' No rows gives Nothing; a DBNull value fails the String conversion, is logged, and ""
             ' is returned.
             MontaDsComApenas1Retorno = cmd.ExecuteScalar()

@@ -46,9 +46,25 @@ Namespace Global
                 End Get
             End Property
 
-            Public Function BeginTransaction() As SqlTransaction
-                Return Conexao.BeginTransaction()
+            Public Function BeginTransaction() As OleDbTransaction
+                Return New OleDbTransaction(Conexao.BeginTransaction())
             End Function
+        End Class
+
+        Public Class OleDbTransaction
+            Friend ReadOnly Transacao As SqlTransaction
+
+            Friend Sub New(ByVal pTransacao As SqlTransaction)
+                Transacao = pTransacao
+            End Sub
+
+            Public Sub Commit()
+                Transacao.Commit()
+            End Sub
+
+            Public Sub Rollback()
+                Transacao.Rollback()
+            End Sub
         End Class
 
         Public Class OleDbCommand
@@ -62,6 +78,16 @@ Namespace Global
             Public Sub New(ByVal pSQL As String, ByVal pConexao As OleDbConnection)
                 lCmd = New SqlCommand(pSQL, pConexao.Conexao)
             End Sub
+
+            Friend Sub New(ByVal pCmd As SqlCommand)
+                lCmd = pCmd
+            End Sub
+
+            Public WriteOnly Property Transaction As OleDbTransaction
+                Set(ByVal value As OleDbTransaction)
+                    lCmd.Transaction = If(value Is Nothing, Nothing, value.Transacao)
+                End Set
+            End Property
 
             Public Property CommandTimeout As Integer
                 Get
@@ -151,6 +177,12 @@ Namespace Global
             Public Sub New(ByVal pComando As OleDbCommand)
                 lDa = New SqlDataAdapter(pComando.Comando())
             End Sub
+
+            Public ReadOnly Property SelectCommand As OleDbCommand
+                Get
+                    Return New OleDbCommand(lDa.SelectCommand)
+                End Get
+            End Property
 
             Public Function Fill(ByVal pDs As DataSet) As Integer
                 Return lDa.Fill(pDs)
