@@ -7,6 +7,7 @@ Imports System.Data.OleDb
 Public Class cConexaoSgp
 
     Private cmd As OleDbCommand
+    Private trans As OleDbTransaction
     Public Property StringDeConexao As String
 
     ''' <summary>
@@ -25,7 +26,7 @@ Public Class cConexaoSgp
             gBdFuncoesDiversas.gConnSgp.Open()
             AbreConexao = True
         Catch
-            gFuncoesDiversas.CriaLog(Me.GetType().Name + ":AbreConexao - Erro inesperado", Err.Description, "StringDeConexao=" & Me.StringDeConexao)
+            gFuncoesDiversas.CriaLog(Me.GetType().Name + ":AbreConexao - Erro inesperado", Err.Description, "StringDeConexao=" + System.Text.RegularExpressions.Regex.Replace(If(Me.StringDeConexao, ""), "(password|pwd)\s*=[^;]*", "$1=***", System.Text.RegularExpressions.RegexOptions.IgnoreCase))
         End Try
 
     End Function
@@ -35,14 +36,16 @@ Public Class cConexaoSgp
     ''' </summary>
 
     Public Sub ConfirmaTransacao()
-        gBdFuncoesDiversas.gConnSgp.BeginTransaction.Commit()
+        trans.Commit()
+        trans = Nothing
     End Sub
 
     ''' <summary>
     ''' Desfaz a transacao iniciada com IniciaTransacao
     ''' </summary>
     Public Sub DesfazTransacao()
-        gBdFuncoesDiversas.gConnSgp.BeginTransaction.Rollback()
+        trans.Rollback()
+        trans = Nothing
     End Sub
 
     ''' <summary>
@@ -58,6 +61,7 @@ Public Class cConexaoSgp
 
         Try
             cmd = New OleDbCommand(pSQL, gBdFuncoesDiversas.gConnSgp)
+            cmd.Transaction = trans
             ' pTempo is in seconds and 0 means no limit. A negative value fails here and is logged
             ' like any other error.
             cmd.CommandTimeout = pTempo
@@ -100,7 +104,7 @@ Public Class cConexaoSgp
     ''' </summary>
 
     Public Sub IniciaTransacao()
-        gBdFuncoesDiversas.gConnSgp.BeginTransaction()
+        trans = gBdFuncoesDiversas.gConnSgp.BeginTransaction()
     End Sub
 
     ''' <summary>
@@ -117,6 +121,7 @@ Public Class cConexaoSgp
 
             ' Fill opens and closes the connection itself when it is closed.
             Dim da As OleDbDataAdapter = New OleDbDataAdapter(pSQL, gBdFuncoesDiversas.gConnSgp)
+            da.SelectCommand.Transaction = trans
             da.Fill(ds)
             MontaDS = ds
 
@@ -142,6 +147,7 @@ Public Class cConexaoSgp
 
         Try
             cmd = New OleDbCommand(pSQL, gBdFuncoesDiversas.gConnSgp)
+            cmd.Transaction = trans
             cmd.CommandTimeout = pTempo
             ' Only the first column of the first row is used. With no row the result is Nothing,
             ' not the empty string.
