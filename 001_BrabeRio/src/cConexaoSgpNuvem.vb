@@ -7,6 +7,7 @@ Imports System.Data.OleDb
 Public Class cConexaoSgpNuvem
 
     Private cmd As OleDbCommand
+    Private trans As OleDbTransaction
 
 
     Public Property StringDeConexao As String
@@ -27,7 +28,7 @@ Public Class cConexaoSgpNuvem
             gBdFuncoesDiversas.gConnSgpNuvem.Open()
             AbreConexao = True
         Catch
-            gFuncoesDiversas.CriaLog(Me.GetType().Name + ":AbreConexao - Erro inesperado", Err.Description, "StringDeConexao=" & Me.StringDeConexao)
+            gFuncoesDiversas.CriaLog(Me.GetType().Name + ":AbreConexao - Erro inesperado", Err.Description, "StringDeConexao=" + System.Text.RegularExpressions.Regex.Replace(If(Me.StringDeConexao, ""), "(password|pwd)\s*=[^;]*", "$1=***", System.Text.RegularExpressions.RegexOptions.IgnoreCase))
         End Try
 
     End Function
@@ -37,14 +38,16 @@ Public Class cConexaoSgpNuvem
     ''' </summary>
 
     Public Sub ConfirmaTransacao()
-        gBdFuncoesDiversas.gConnSgpNuvem.BeginTransaction.Commit()
+        trans.Commit()
+        trans = Nothing
     End Sub
 
     ''' <summary>
     ''' Desfaz a transacao iniciada com IniciaTransacao
     ''' </summary>
     Public Sub DesfazTransacao()
-        gBdFuncoesDiversas.gConnSgpNuvem.BeginTransaction.Rollback()
+        trans.Rollback()
+        trans = Nothing
     End Sub
 
     ''' <summary>
@@ -63,6 +66,7 @@ Public Class cConexaoSgpNuvem
             ' pTempo is in seconds and 0 means no limit. A negative value fails here and is
             ' logged.
             cmd.CommandTimeout = pTempo
+            cmd.Transaction = trans
             ExecutaComandoSQLSemRetorno = cmd.ExecuteNonQuery()
         Catch
             gFuncoesDiversas.CriaLog(Me.GetType().Name + ":ExecutaComandoSQLSemRetorno - Erro inesperado", Err.Description, pSQL)
@@ -102,7 +106,7 @@ Public Class cConexaoSgpNuvem
     ''' </summary>
 
     Public Sub IniciaTransacao()
-        gBdFuncoesDiversas.gConnSgpNuvem.BeginTransaction()
+        trans = gBdFuncoesDiversas.gConnSgpNuvem.BeginTransaction()
     End Sub
 
     ''' <summary>
@@ -118,6 +122,7 @@ Public Class cConexaoSgpNuvem
         Try
 
             Dim da As OleDbDataAdapter = New OleDbDataAdapter(pSQL, gBdFuncoesDiversas.gConnSgpNuvem)
+            da.SelectCommand.Transaction = trans
             da.Fill(ds)
             MontaDS = ds
 
@@ -144,6 +149,7 @@ Public Class cConexaoSgpNuvem
         Try
             cmd = New OleDbCommand(pSQL, gBdFuncoesDiversas.gConnSgpNuvem)
             cmd.CommandTimeout = pTempo
+            cmd.Transaction = trans
             ' Only the first column of the first row is used. With no row the result is Nothing
             ' rather than "".
             MontaDsComApenas1Retorno = cmd.ExecuteScalar()
