@@ -253,6 +253,7 @@ Public Class cContabilista
             daTabela.Fill(dsTabela, "Contabilista")
             MontaDS = dsTabela
         Catch ex As Exception
+            gFuncoesDiversas.CriaLog(Me.GetType.Name & ":MontaDS - Erro", Err.Description, pSQL)
             MontaDS = dsTabela
         End Try
     End Function
