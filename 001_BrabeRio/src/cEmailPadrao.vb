@@ -75,13 +75,17 @@ Public Class cEmailPadrao
         gBdFuncoesDiversas.gCmdAzure = New SqlCommand(pSQL, gBdFuncoesDiversas.gConnAzure)
         gBdFuncoesDiversas.gDrTabelaAzure = gBdFuncoesDiversas.gCmdAzure.ExecuteReader
 
-        While gBdFuncoesDiversas.gDrTabelaAzure.Read
+        Try
+            While gBdFuncoesDiversas.gDrTabelaAzure.Read
 
-            item = New cEmailPadrao
-            AtribuiValor(item)
+                item = New cEmailPadrao
+                AtribuiValor(item)
 
-            listaComonentes.Add(item)
-        End While
+                listaComonentes.Add(item)
+            End While
+        Finally
+            gBdFuncoesDiversas.FechaCmdDataReaderAzure(True, True)
+        End Try
 
         Return listaComonentes
     End Function
