@@ -55,6 +55,9 @@ Public Class cEmpresa
     Public Property EntradaCombustivelSpedContribuicao As Boolean
     Public Property SenhaBDNuvem As String
 
+    ' Set by AtribuiValor: True only when every column of the row was copied.
+    Private mValorAtribuido As Boolean
+
     ''' <summary>
     ''' Writes every property over the row whose key is pCodigo. It returns False and logs if
     ''' building or running the command throws.
@@ -315,6 +318,7 @@ Public Class cEmpresa
     ''' </summary>
     Private Sub AtribuiValor()
         Dim xLocal As Short
+        mValorAtribuido = False
 
         Try
             xLocal = 1
@@ -436,16 +440,17 @@ Public Class cEmpresa
 
             xLocal = 39
             SenhaBDNuvem = CType(gBdFuncoesDiversas.gDrTabelaAzure("Senha BD Nuvem"), String)
+            mValorAtribuido = True
         Catch Exc As Exception
-            ' The error is only logged. Localizar still reports success for a row that was only
-            ' partly copied.
+            ' The error is logged, and Localizar reports failure for a row that was only partly
+            ' copied.
             gFuncoesDiversas.CriaLog(Me.GetType.Name & ":AtribuiValor - Erro não identificado.", Err.Description, "xLocal=" & xLocal)
         End Try
     End Sub
 
     ''' <summary>
-    ''' Wraps LocalizarRegistroAzure. It returns True when a record is found, even if AtribuiValor
-    ''' then logs a failure.
+    ''' Wraps LocalizarRegistroAzure. It returns True when a record is found, and False if
+    ''' AtribuiValor then logs a failure.
     ''' </summary>
     Private Function Localizar(ByVal pQtdRegistro As Short, ByVal pLeRegistro As Boolean, ByVal pAtribuiValor As Boolean, ByVal pFecha As Boolean) As Boolean
         Dim xRetorno As Boolean = False
@@ -458,6 +463,7 @@ Public Class cEmpresa
                 If pFecha Then
                     gBdFuncoesDiversas.FechaCmdDataReaderAzure(True, True)
                 End If
+                xRetorno = mValorAtribuido
             End If
         End If
         Return xRetorno
