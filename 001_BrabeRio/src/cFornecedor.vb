@@ -186,8 +186,9 @@ Public Class cFornecedor
             MontaDS = wDs
 
         Catch ex As Exception
-            ' Failures are neither logged nor raised. The caller gets an empty or partly filled
-            ' data set and cannot tell an error from a query with no rows.
+            ' Failures are logged but not raised. The caller gets an empty or partly filled
+            ' data set.
+            gFuncoesDiversas.CriaLog(Me.GetType.Name & ":MontaDS - Erro", Err.Description, pSQL)
             MontaDS = wDs
             Exit Function
         End Try
