@@ -22,7 +22,7 @@ Public Class cIntegracaoAzure
             blobContainerReference.CreateIfNotExists(CType(Nothing, Blob.BlobRequestOptions), Nothing)
 
             Dim permissões = blobContainerReference.GetPermissions()
-            permissões.PublicAccess = Blob.BlobContainerPublicAccessType.Container
+            permissões.PublicAccess = Blob.BlobContainerPublicAccessType.Blob
             blobContainerReference.SetPermissions(permissões)
 
             Dim ReferenciaDoArquivo As Blob.CloudBlockBlob = blobContainerReference.GetBlockBlobReference(mFileInfo.Name)
@@ -78,6 +78,7 @@ Public Class cIntegracaoAzure
             For Each Email As cEmailPadrao In Emails
 
                 TipoEmail = New cTipoEmailPadrao
+                EmailDestinatario = String.Empty
                 ConexaoAzure.AbreConexao()
                 If TipoEmail.LocalizarCodigo(Email.CodigoTipoEmail) Then
                     EmailDestinatario = IIf(TipoEmail.TipoDestinatario.Equals("G"), Empresa.Email, Contabilista.Email)
@@ -103,6 +104,7 @@ Public Class cIntegracaoAzure
             Return Contador
 
         Catch ex As Exception
+            ConexaoAzure.FechaConexao()
             Throw ex
         End Try
 
