@@ -101,13 +101,14 @@ Public Class cModeloDocumentoFiscal
     ''' Monta DataSet com sql passado no parâmetro 
     ''' </summary>
     Public Function MontaDS(pSQL As String) As DataSet
-        ' On error nothing is logged and an empty DataSet is returned.
+        ' On error the failure is logged and the empty DataSet is returned.
         Dim xDs As New DataSet  ' objeto DataSet
         Try
             Dim xDa As SqlDataAdapter = New SqlDataAdapter(pSQL, gBdFuncoesDiversas.gConnAzure)
             xDa.Fill(xDs, "ModeloDocumentoFiscal")
             Return xDs
         Catch ex As Exception
+            gFuncoesDiversas.CriaLog(Me.GetType.Name & ":MontaDS - Erro", Err.Description, pSQL)
             Return xDs
         End Try
     End Function
