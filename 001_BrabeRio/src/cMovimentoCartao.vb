@@ -187,54 +187,60 @@ Public Class cMovimentoCartao
             NumeroLancamento = CType(gBdFuncoesDiversas.gDrTabelaAzure("Numero do Lancamento"), Short)
 
             xLocal = 6
-            DataVencimento = CType(gBdFuncoesDiversas.gDrTabelaAzure("Data do Vencimento"), Date)
+            DataVencimento = CType(CampoLido("Data do Vencimento"), Date)
 
             xLocal = 7
-            Valor = CType(gBdFuncoesDiversas.gDrTabelaAzure("Valor"), Decimal)
+            Valor = CType(CampoLido("Valor"), Decimal)
 
             xLocal = 8
-            TipoMovimento = CType(gBdFuncoesDiversas.gDrTabelaAzure("Tipo do Movimento"), String)
+            TipoMovimento = CType(CampoLido("Tipo do Movimento"), String)
 
             xLocal = 9
-            CodigoADM = CType(gBdFuncoesDiversas.gDrTabelaAzure("Codigo da ADM"), Integer)
+            CodigoADM = CType(CampoLido("Codigo da ADM"), Integer)
 
             xLocal = 10
-            TaxaAdministrativa = CType(gBdFuncoesDiversas.gDrTabelaAzure("Taxa Administrativa"), Decimal)
+            TaxaAdministrativa = CType(CampoLido("Taxa Administrativa"), Decimal)
 
             xLocal = 11
-            NumeroParcialCartao = CType(gBdFuncoesDiversas.gDrTabelaAzure("Numero Parcial do Cartao"), Short)
+            NumeroParcialCartao = CType(CampoLido("Numero Parcial do Cartao"), Short)
 
             xLocal = 12
-            Observacao = CType(gBdFuncoesDiversas.gDrTabelaAzure("Observacao"), String)
+            Observacao = CType(CampoLido("Observacao"), String)
 
             xLocal = 13
-            NumeroMovimentoCaixa = CType(gBdFuncoesDiversas.gDrTabelaAzure("Numero do Movimento do Caixa"), Integer)
+            NumeroMovimentoCaixa = CType(CampoLido("Numero do Movimento do Caixa"), Integer)
 
             xLocal = 14
-            Autorizacao = CType(gBdFuncoesDiversas.gDrTabelaAzure("Autorizacao"), String)
+            Autorizacao = CType(CampoLido("Autorizacao"), String)
 
             xLocal = 15
-            NSU = CType(gBdFuncoesDiversas.gDrTabelaAzure("NSU"), String)
+            NSU = CType(CampoLido("NSU"), String)
 
             xLocal = 16
-            DataBaixa = CType(gBdFuncoesDiversas.gDrTabelaAzure("Data da Baixa"), Date)
+            DataBaixa = CType(CampoLido("Data da Baixa"), Date)
 
             xLocal = 17
-            ValorAdministrativo = CType(gBdFuncoesDiversas.gDrTabelaAzure("Valor Administrativo"), Decimal)
+            ValorAdministrativo = CType(CampoLido("Valor Administrativo"), Decimal)
 
             xLocal = 18
-            NumeroMovimentoCaixaBaixa = CType(gBdFuncoesDiversas.gDrTabelaAzure("Numero do Movimento do Caixa Baixa"), Integer)
+            NumeroMovimentoCaixaBaixa = CType(CampoLido("Numero do Movimento do Caixa Baixa"), Integer)
 
             xLocal = 19
-            Credito = CType(gBdFuncoesDiversas.gDrTabelaAzure("Credito"), Boolean)
+            Credito = CType(CampoLido("Credito"), Boolean)
 
         Catch ex As Exception
             ' The error is logged and not rethrown, so Localizar still returns True. Properties
             ' before step xLocal hold the new row, and the rest keep their previous values. A NULL
-            ' column fails its cast here, because CType cannot convert DBNull.
+            ' column is read through CampoLido as Nothing, so its property takes the type's default.
             gFuncoesDiversas.CriaLog(Me.GetType.Name + ":AtribuiValor - Erro não identificado.", Err.Description, "xLocal=" & xLocal)
         End Try
     End Sub
+
+    Private Function CampoLido(pCampo As String) As Object
+        Dim vValor As Object = gBdFuncoesDiversas.gDrTabelaAzure(pCampo)
+        If IsDBNull(vValor) Then Return Nothing
+        Return vValor
+    End Function
 
     Private Function Localizar(pQtdRegistro As Short, pLeRegistro As Boolean, pAtribuiValor As Boolean, pFecha As Boolean) As Boolean
         Dim bOk As Boolean = False
