@@ -182,6 +182,7 @@ Public Class cMovimentoCupomFiscalCabecalho
             MontaDS = mDsLocal
 
         Catch ex As Exception
+            gFuncoesDiversas.CriaLog(Me.GetType().Name & ":MontaDS - Erro", Err.Description, pSQL)
             MontaDS = mDsLocal
         End Try
     End Function
