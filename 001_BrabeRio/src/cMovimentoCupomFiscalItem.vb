@@ -33,6 +33,7 @@ Public Class cMovimentoCupomFiscalItem
     Public Property CstCOFINS As String
     Public Property AliquotaPIS As Decimal
     Public Property AliquotaCOFINS As Decimal
+    Private mAtribuiValorOk As Boolean
 
 #Region "Métodos de Persistência"
     Public Function Alterar(pEmpresa As Short,
@@ -298,6 +299,7 @@ Public Class cMovimentoCupomFiscalItem
             da.Fill(ds, "MovimentoCupomFiscalItem")
             Return ds
         Catch ex As Exception
+            gFuncoesDiversas.CriaLog(Me.GetType.Name & ":MontaDS - Erro", Err.Description, pSQL)
             Return ds
         End Try
     End Function
@@ -328,7 +330,7 @@ Public Class cMovimentoCupomFiscalItem
             ElseIf pTipoCombustivel = "" Then
                 sbSQL.Append(" AND [Tipo de Combustivel] = " & gFuncoesDiversas.PreparaTexto("", gBdFuncoesDiversas.bdEnumAzure))
             ElseIf pTipoCombustivel <> "" Then
-                sbSQL.Append(" AND [Tipo de Combustivel] <> " & gFuncoesDiversas.PreparaTexto(pTipoCombustivel, gBdFuncoesDiversas.bdEnumAzure))
+                sbSQL.Append(" AND [Tipo de Combustivel] = " & gFuncoesDiversas.PreparaTexto(pTipoCombustivel, gBdFuncoesDiversas.bdEnumAzure))
             End If
 
             ' The row is read but not copied to properties and the reader is left open so "Total"
@@ -351,6 +353,7 @@ Public Class cMovimentoCupomFiscalItem
 #Region "Métodos Privados"
     Private Sub AtribuiValor()
         Dim xLocal As Short
+        mAtribuiValorOk = True
         Try
             ' xLocal records which field was being read, so the log shows the failing column (1 =
             ' Empresa through 27 = AliquotaCOFINS). On failure, earlier properties hold the new
@@ -411,6 +414,7 @@ Public Class cMovimentoCupomFiscalItem
             AliquotaCOFINS = gBdFuncoesDiversas.gDrTabelaAzure("Aliquota COFINS")
         Catch ex As Exception
             gFuncoesDiversas.CriaLog(Me.GetType.Name & ":AtribuiValor - Erro não identificado.", Err.Description, "xLocal=" & xLocal)
+            mAtribuiValorOk = False
         End Try
     End Sub
 
@@ -419,13 +423,14 @@ Public Class cMovimentoCupomFiscalItem
                                pAtribuiValor As Boolean,
                                pFecha As Boolean) As Boolean
         Localizar = False
-        ' Returns True when a row is found even if AtribuiValor fails, since AtribuiValor handles
+        ' Returns False when AtribuiValor fails to copy the row, although AtribuiValor logs
         ' its own errors. The reader is closed here only when both pAtribuiValor and pFecha are
         ' set; otherwise the caller must close it.
         If gBdFuncoesDiversas.LocalizarRegistroAzure(pQtdRegistro, pLeRegistro, pAtribuiValor, pFecha, Me.GetType.Name & ":Localizar:") Then
             Localizar = True
             If pAtribuiValor Then
                 AtribuiValor()
+                Localizar = mAtribuiValorOk
                 If pFecha Then
                     gBdFuncoesDiversas.FechaCmdDataReaderAzure(True, True)
                 End If
