@@ -139,8 +139,8 @@ Public Class cMovimentoNfeCupom
         mCondicao += " AND [Codigo do Modelo] = " + gFuncoesDiversas.PreparaTexto(pCodigoModelo, gBdFuncoesDiversas.bdEnumAzure)
         mCondicao += " AND Serie = " + gFuncoesDiversas.PreparaTexto(pSerie, gBdFuncoesDiversas.bdEnumAzure)
         mCondicao += " AND Numero = " + gFuncoesDiversas.PreparaTexto(pNumero, gBdFuncoesDiversas.bdEnumAzure)
-        mCondicao += " AND [Codigo do Participante] = " + pCodigoParticipante.ToString()
-        mCondicao += " AND Ordem = " + pOrdem.ToString()
+        mCondicao += " AND [Numero do Cupom] = " + pCodigoParticipante.ToString()
+        mCondicao += " AND [Codigo da Ecf] = " + pOrdem.ToString()
         ' No ordering is passed, so the statement ends with no ORDER BY.
         PreparaSbSQL(mCondicao, "")
         ' Reads one row, copies it into the properties and closes the reader.
