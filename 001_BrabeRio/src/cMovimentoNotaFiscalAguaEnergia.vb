@@ -18,6 +18,8 @@ Public Class cMovimentoNotaFiscalAguaEnergia
     Public Property TipoLigacaoEnergia As String
     Public Property CodigoGrupoTensaoEnergia As String
 
+    Private mValorAtribuido As Boolean
+
     ''' <summary>
     ''' The p* parameters find the existing row, but the SET values come from the properties. To
     ''' change a key field, set its property to the new value and pass the old value here. Returns
@@ -143,6 +145,7 @@ Public Class cMovimentoNotaFiscalAguaEnergia
         ' xLocal=6 means Codigo do Participante failed. The properties before it already hold the
         ' new row, and those after it keep their old values.
         Dim xLocal As Int16
+        mValorAtribuido = False
         Try
             xLocal = 1
             Me.Empresa = gBdFuncoesDiversas.gDrTabelaAzure("Empresa")
@@ -164,14 +167,15 @@ Public Class cMovimentoNotaFiscalAguaEnergia
             Me.TipoLigacaoEnergia = gBdFuncoesDiversas.gDrTabelaAzure("Tipo de Ligacao da Energia")
             xLocal = 10
             Me.CodigoGrupoTensaoEnergia = gBdFuncoesDiversas.gDrTabelaAzure("Codigo Grupo Tensao da Energia")
+            mValorAtribuido = True
         Catch objException As Exception
             gFuncoesDiversas.CriaLog(Me.GetType().Name & ":AtribuiValor - Erro não identificado.", Err.Description, "xLocal=" & xLocal)
         End Try
     End Sub
 
     ''' <summary>
-    ''' Returns True whenever a record is found, even if AtribuiValor logged an error, because that
-    ''' Sub swallows its own exceptions.
+    ''' Returns True when a record is found, but False if AtribuiValor logged an error while
+    ''' copying it, because that Sub swallows its own exceptions.
     ''' </summary>
     Private Function Localizar(pQtdRegistro As Int16, pLeRegistro As Boolean, pAtribuiValor As Boolean, pFecha As Boolean) As Boolean
         Localizar = False
@@ -184,6 +188,7 @@ Public Class cMovimentoNotaFiscalAguaEnergia
                 If pFecha = True Then
                     gBdFuncoesDiversas.FechaCmdDataReaderAzure(True, True)
                 End If
+                Localizar = mValorAtribuido
             End If
         Else
             Exit Function
