@@ -38,6 +38,7 @@ Public Class cMovimentoNotaFiscalCabecalho
     Property AguaEnergiaGasTelefone As String
     Property Inutilizada As Boolean
     Property IncidePisCofins As Boolean
+    Private mValoresAtribuidos As Boolean
     ''' <summary>
     ''' Updates every column of one header from the properties. The six key parameters identify the
     ''' existing row, as in Excluir and LocalizarCodigo.
@@ -219,7 +220,7 @@ Public Class cMovimentoNotaFiscalCabecalho
     End Function
 
     ''' <summary>
-    ''' Loads the matching header into the properties. True can come back even when AtribuiValor
+    ''' Loads the matching header into the properties. False comes back when AtribuiValor
     ''' stopped partway.
     ''' </summary>
     Function LocalizarCodigo(pEmpresa As Short, pDataEmissao As Date, pCodigoModelo As String,
@@ -282,6 +283,7 @@ Public Class cMovimentoNotaFiscalCabecalho
     Private Sub AtribuiValor()
         Dim xLocal As Int16
 
+        mValoresAtribuidos = False
         Try
             ' xLocal numbers the fields 1 to 35 in SELECT-list order, so the value in the log
             ' names the field whose conversion failed. Fields before it already hold the new row's
@@ -390,8 +392,9 @@ Public Class cMovimentoNotaFiscalCabecalho
 
             xLocal = 35
             IncidePisCofins = gBdFuncoesDiversas.gDrTabelaAzure("Incide Pis Cofins")
+            mValoresAtribuidos = True
         Catch Ex As Exception
-            ' The error is only logged. Localizar still returns True for a row that was not fully
+            ' The error is logged, and Localizar returns False for a row that was not fully
             ' loaded.
             gFuncoesDiversas.CriaLog(Me.GetType.Name & ":AtribuiValor - Erro não identificado.", Err.Description, "xLocal=" & xLocal)
         End Try
@@ -411,6 +414,7 @@ Public Class cMovimentoNotaFiscalCabecalho
             ' pAtribuiValor is False, this method never closes it.
             If pAtribuiValor = True Then
                 AtribuiValor()
+                Localizar = mValoresAtribuidos
 
                 If pFecha = True Then
                     gBdFuncoesDiversas.FechaCmdDataReaderAzure(True, True)
