@@ -50,6 +50,7 @@ Public Class cMovimentoNotaFiscalItem
     Public Property Cancelada() As Boolean
     Public Property ValorNaoTributadoReducaoBCICMS() As Decimal
     Public Property DataEntrada() As DateTime
+    Private mErroAtribuiValor As Boolean
 
     ''' <summary>
     ''' Updates the item identified by the p parameters with the values in this object's properties.
@@ -431,6 +432,7 @@ Public Class cMovimentoNotaFiscalItem
     ''' </summary>
     Private Sub AtribuiValor()
         Dim xLocal As Short
+        mErroAtribuiValor = False
         Try
             ' xLocal records the step reached, so the log shows which column failed. Properties
             ' before that column already hold the new row's values, and the ones after keep their
@@ -530,8 +532,9 @@ Public Class cMovimentoNotaFiscalItem
             xLocal = 46
             Me.ValorNaoTributadoReducaoBCICMS = gBdFuncoesDiversas.gDrTabelaAzure("Valor Nao Tributado Reducao BC ICMS")
             xLocal = 47
-            Me.DataEntrada = gBdFuncoesDiversas.gDrTabelaAzure("Data da Entrada")
+            Me.DataEntrada = If(IsDBNull(gBdFuncoesDiversas.gDrTabelaAzure("Data da Entrada")), Nothing, gBdFuncoesDiversas.gDrTabelaAzure("Data da Entrada"))
         Catch ex As Exception
+            mErroAtribuiValor = True
             gFuncoesDiversas.CriaLog(Me.GetType.Name & ":AtribuiValor - Erro não identificado.", Err.Description, "xLocal=" & xLocal)
         End Try
     End Sub
@@ -546,6 +549,7 @@ Public Class cMovimentoNotaFiscalItem
             Localizar = True
             If pAtribuiValor Then
                 AtribuiValor()
+                If mErroAtribuiValor Then Localizar = False
                 If pFecha Then
                     gBdFuncoesDiversas.FechaCmdDataReaderAzure(True, True)
                 End If
