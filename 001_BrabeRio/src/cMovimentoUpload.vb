@@ -287,6 +287,9 @@ Public Class cMovimentoUpload
 
             iLocal = 12
             Me.Observacao = gBdFuncoesDiversas.gDrTabelaAzure("Observacao")
+
+            iLocal = 13
+            Me.SequencialUpload = gBdFuncoesDiversas.gDrTabelaAzure("Sequencial do Upload")
         Catch ex As Exception
             gFuncoesDiversas.CriaLog(Me.GetType.Name & ":AtribuiValor - Erro não identificado.", Err.Description, "xLocal=" & iLocal)
         End Try
