@@ -136,8 +136,7 @@ Public Class cProduto
     End Function
 
     ''' <summary>
-    ''' Errors are swallowed. On failure the caller gets an empty or partly filled DataSet, so it
-    ''' cannot tell a failure from a query with no rows.
+    ''' Errors are logged. On failure the caller gets an empty or partly filled DataSet.
     ''' </summary>
     Public Function MontaDS(ByVal pSQL As String) As DataSet
         Dim xDsTabela As New DataSet
@@ -149,6 +148,7 @@ Public Class cProduto
             MontaDS = xDsTabela
         Catch
             MontaDS = xDsTabela
+            gFuncoesDiversas.CriaLog(Me.GetType.Name & ":MontaDS - Erro", Err.Description, pSQL)
         End Try
     End Function
 
@@ -207,8 +207,8 @@ Public Class cProduto
 
     ''' <summary>
     ''' xLocal records the column being read, so the log shows which one failed. A value that cannot
-    ''' convert, such as a database NULL, stops the copy at that column. The properties after it
-    ''' keep their earlier values.
+    ''' convert stops the copy at that column and is thrown again, so Localizar reports False. A
+    ''' database NULL in Data da Alteracao reads as no date.
     ''' </summary>
     Private Sub AtribuiValor()
         Dim xLocal As Short
@@ -239,13 +239,14 @@ Public Class cProduto
             xLocal = 12
             TipoCombustivel = gBdFuncoesDiversas.gDrTabelaAzure("Tipo de Combustivel")
             xLocal = 13
-            DataAlteracao = gBdFuncoesDiversas.gDrTabelaAzure("Data da Alteracao")
+            DataAlteracao = If(IsDBNull(gBdFuncoesDiversas.gDrTabelaAzure("Data da Alteracao")), Nothing, gBdFuncoesDiversas.gDrTabelaAzure("Data da Alteracao"))
             xLocal = 14
             CodigoGrupo = gBdFuncoesDiversas.gDrTabelaAzure("Codigo do Grupo")
             xLocal = 15
             CodigoANP = gBdFuncoesDiversas.gDrTabelaAzure("Codigo ANP")
         Catch ex As Exception
             gFuncoesDiversas.CriaLog(Me.GetType.Name & ":AtribuiValor - Erro não identificado.", Err.Description, "xLocal=" & xLocal)
+            Throw
         End Try
     End Sub
 
@@ -259,7 +260,11 @@ Public Class cProduto
         If gBdFuncoesDiversas.LocalizarRegistroAzure(pQtdRegistro, pLeRegistro, pAtribuiValor, pFecha, Me.GetType.Name & ":Localizar:") Then
             Localizar = True
             If pAtribuiValor Then
-                AtribuiValor()
+                Try
+                    AtribuiValor()
+                Catch
+                    Localizar = False
+                End Try
                 ' The reader is closed here only when values were copied and pFecha is True.
                 If pFecha Then
                     gBdFuncoesDiversas.FechaCmdDataReaderAzure(True, True)
