@@ -224,9 +224,9 @@ Public Class cProdutoGrupo
             CstCofinsSaida = gBdFuncoesDiversas.gDrTabelaAzure("CST COFINS Saida")
             xCampo = 11
             CstPisSaida = gBdFuncoesDiversas.gDrTabelaAzure("CST PIS Saida")
-            xCampo = 10
+            xCampo = 12
             AliquotaCofins = gBdFuncoesDiversas.gDrTabelaAzure("Aliquota COFINS")
-            xCampo = 11
+            xCampo = 13
             AliquotaPis = gBdFuncoesDiversas.gDrTabelaAzure("Aliquota PIS")
         Catch ex As Exception
             gFuncoesDiversas.CriaLog(Me.GetType.Name & ":AtribuiValor - Erro não identificado.", Err.Description, "xLocal=" & CInt(xCampo))
