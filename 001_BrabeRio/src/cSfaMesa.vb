@@ -33,6 +33,7 @@ Public Class cSfaMesa
     Public Property valor_partida As Decimal
     Public Property data_alteracao As Date
     Public Property id_sincronismo As Int32
+    Private mErroAtribuiValor As Boolean
 #End Region
 
 #Region "Métodos e Funções da Classe"
@@ -270,6 +271,7 @@ Public Class cSfaMesa
         ' RETORNO   : Nenhum
 
         Dim xLocal As Int16
+        mErroAtribuiValor = False
 
         Try
             ' xLocal records which column was being read, so the log points to it. For example,
@@ -311,10 +313,10 @@ Public Class cSfaMesa
             id_tipo_mesa = gBdFuncoesDiversas.gDrTabelaSfa("Tipo de Mesa")
 
             xLocal = 13
-            data_ultima_locacao = gBdFuncoesDiversas.gDrTabelaSfa("Data Ultima Locacao")
+            data_ultima_locacao = If(IsDBNull(gBdFuncoesDiversas.gDrTabelaSfa("Data Ultima Locacao")), Nothing, gBdFuncoesDiversas.gDrTabelaSfa("Data Ultima Locacao"))
 
             xLocal = 14
-            data_ultimo_acerto = gBdFuncoesDiversas.gDrTabelaSfa("Data Ultimo Acerto")
+            data_ultimo_acerto = If(IsDBNull(gBdFuncoesDiversas.gDrTabelaSfa("Data Ultimo Acerto")), Nothing, gBdFuncoesDiversas.gDrTabelaSfa("Data Ultimo Acerto"))
 
             xLocal = 15
             desconto = gBdFuncoesDiversas.gDrTabelaSfa("Desconto")
@@ -338,26 +340,27 @@ Public Class cSfaMesa
             cpf = gBdFuncoesDiversas.gDrTabelaSfa("CPF")
 
             xLocal = 22
-            data_nascimento = gBdFuncoesDiversas.gDrTabelaSfa("Data de Nascimento")
+            data_nascimento = If(IsDBNull(gBdFuncoesDiversas.gDrTabelaSfa("Data de Nascimento")), Nothing, gBdFuncoesDiversas.gDrTabelaSfa("Data de Nascimento"))
 
             xLocal = 23
             valor_partida = gBdFuncoesDiversas.gDrTabelaSfa("Valor da Partida")
 
             xLocal = 24
-            data_alteracao = gBdFuncoesDiversas.gDrTabelaSfa("Data da Alteracao")
+            data_alteracao = If(IsDBNull(gBdFuncoesDiversas.gDrTabelaSfa("Data da Alteracao")), Nothing, gBdFuncoesDiversas.gDrTabelaSfa("Data da Alteracao"))
 
             xLocal = 25
             id_sincronismo = gBdFuncoesDiversas.gDrTabelaSfa("Id Sincronismo")
 
         Catch ex As Exception
+            mErroAtribuiValor = True
             gFuncoesDiversas.CriaLog(Me.GetType.Name & ":AtribuiValor - Erro não identificado.", Err.Description, "xLocal=" & CStr(xLocal))
         End Try
     End Sub
 
 
     ''' <summary>
-    ''' The result is True whenever a row is found, even if AtribuiValor failed, because
-    ''' AtribuiValor logs its own errors and does not return a flag. The reader is closed here only
+    ''' The result is True when a row is found and, if pAtribuiValor is True, AtribuiValor copied
+    ''' it without error; AtribuiValor logs its own errors. The reader is closed here only
     ''' when pAtribuiValor and pFecha are both True. With pAtribuiValor False, the reader stays open
     ''' whatever pFecha says.
     ''' </summary>
@@ -381,6 +384,7 @@ Public Class cSfaMesa
                 If pFecha Then
                     gBdFuncoesDiversas.FechaCmdDataReaderSfa(True, True)
                 End If
+                If mErroAtribuiValor Then Localizar = False
             End If
         End If
     End Function
