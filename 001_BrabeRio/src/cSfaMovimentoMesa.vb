@@ -28,6 +28,8 @@ Public Class cSfaMovimentoMesa
     Public Property id_agendamento As Integer
     Public Property id_sincronismo As Integer
 
+    Private mErroAtribuiValor As Boolean
+
 
     Public Function Alterar(ByVal pCodigo As Int16, ByVal pData As Date) As Boolean
 
@@ -186,6 +188,8 @@ Public Class cSfaMovimentoMesa
 
         Dim xLocal As Int16
 
+        mErroAtribuiValor = False
+
         Try
 
             xLocal = 1
@@ -216,7 +220,7 @@ Public Class cSfaMovimentoMesa
             valor_debito_anterior = gBdFuncoesDiversas.gDrTabelaSfa.Item("Valor Debito Anterior")
 
             xLocal = 10
-            data_pagamento = gBdFuncoesDiversas.gDrTabelaSfa.Item("Data do Pagamento")
+            data_pagamento = If(IsDBNull(gBdFuncoesDiversas.gDrTabelaSfa.Item("Data do Pagamento")), Nothing, gBdFuncoesDiversas.gDrTabelaSfa.Item("Data do Pagamento"))
 
             xLocal = 11
             valor_juros = gBdFuncoesDiversas.gDrTabelaSfa.Item("Valor do Juros")
@@ -262,6 +266,7 @@ Public Class cSfaMovimentoMesa
 
         Catch xErro As Exception
             gFuncoesDiversas.CriaLog(Me.GetType.Name & ":AtribuiValor - Erro não identificado.", Err.Description, "xLocal=" & xLocal)
+            mErroAtribuiValor = True
         End Try
     End Sub
 
@@ -279,6 +284,7 @@ Public Class cSfaMovimentoMesa
             Localizar = True
             If pAtribuiValor = True Then
                 AtribuiValor()
+                If mErroAtribuiValor Then Localizar = False
                 If pFecha = True Then gBdFuncoesDiversas.FechaCmdDataReaderSfa(True, True)
             End If
         End If
