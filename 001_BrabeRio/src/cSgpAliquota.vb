@@ -54,8 +54,10 @@ Public Class cSgpAliquota
 #End Region
 
 #Region "Metodos Privados"
+    Private mValorAtribuido As Boolean
     Private Sub AtribuiValor()
         Dim vLocal As Int16
+        mValorAtribuido = False
         Try
             ' vLocal marks the field being copied, so the logged number is the step that failed;
             ' earlier fields are already set, later ones keep old values.
@@ -69,6 +71,7 @@ Public Class cSgpAliquota
             AliquotaImposto = gBdFuncoesDiversas.gDrTabelaSgp("Aliquota do Imposto")
             vLocal = 5
             SerieECF = gBdFuncoesDiversas.gDrTabelaSgp("Serie ECF")
+            mValorAtribuido = True
         Catch xEx As Exception
             gFuncoesDiversas.CriaLog(Me.GetType.Name & ":AtribuiValor - Erro não identificado.", Err.Description, "xLocal=" & vLocal)
         End Try
@@ -79,6 +82,7 @@ Public Class cSgpAliquota
             Localizar = True
             If pAtribuiValor = True Then
                 AtribuiValor()
+                Localizar = mValorAtribuido
                 ' Closing comes after AtribuiValor because the values are read from the open
                 ' record.
                 If pFecha = True Then
