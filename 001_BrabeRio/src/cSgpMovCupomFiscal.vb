@@ -249,7 +249,7 @@ Public Class cSgpMovCupomFiscal
         sCondicao = sCondicao & " AND Data = " & gFuncoesDiversas.PreparaData(pData, gBdFuncoesDiversas.bdEnumSgp)
         sCondicao = sCondicao & " AND [Numero do Cupom] = " & pNumeroCupom.ToString()
         sCondicao = sCondicao & " AND Ordem > " & pOrdem.ToString()
-        Call PreparaSbSQL(sCondicao)
+        Call PreparaSbSQL(sCondicao, "ORDER BY Ordem")
         LocalizarNumeroProximaOrdem = Localizar(1, True, True, True)
     End Function
 
