@@ -328,49 +328,54 @@ Public Class cSgpMovCupomFiscalItem
         Return xRetorno
 
     End function
+    Private Function ValorCampo(pCampo As String) As Object
+        If IsDBNull(gBdFuncoesDiversas.gDrTabelaSgp(pCampo)) Then Return Nothing
+        Return gBdFuncoesDiversas.gDrTabelaSgp(pCampo)
+    End Function
+
     Private Sub AtribuiValor()
 
         ' xLocal records which column was being read, so the log names the failing one. For
         ' example, xLocal=9 means "Item Cancelado" failed.
         Dim xLocal As Int16
 
-        ' A DBNull or unconvertible value stops the copy at that column. Properties before it
+        ' A DBNull value becomes the property's default. An unconvertible value stops the copy at that column. Properties before it
         ' already hold the new row's values, and those after it keep their previous ones.
         Try
             xLocal = 1
-            Me.Empresa = gBdFuncoesDiversas.gDrTabelaSgp("Empresa")
+            Me.Empresa = ValorCampo("Empresa")
             xLocal = 2
-            Me.NumeroCupom = gBdFuncoesDiversas.gDrTabelaSgp("Numero do Cupom")
+            Me.NumeroCupom = ValorCampo("Numero do Cupom")
             xLocal = 3
-            Me.Data = gBdFuncoesDiversas.gDrTabelaSgp("Data")
+            Me.Data = ValorCampo("Data")
             xLocal = 4
-            Me.Ordem = gBdFuncoesDiversas.gDrTabelaSgp("Ordem")
+            Me.Ordem = ValorCampo("Ordem")
             xLocal = 5
-            Me.CodigoProduto = gBdFuncoesDiversas.gDrTabelaSgp("Codigo do Produto")
+            Me.CodigoProduto = ValorCampo("Codigo do Produto")
             xLocal = 6
-            Me.ValorUnitario = gBdFuncoesDiversas.gDrTabelaSgp("Valor Unitario")
+            Me.ValorUnitario = ValorCampo("Valor Unitario")
             xLocal = 7
-            Me.Quantidade = gBdFuncoesDiversas.gDrTabelaSgp("Quantidade")
+            Me.Quantidade = ValorCampo("Quantidade")
             xLocal = 8
-            Me.ValorTotal = gBdFuncoesDiversas.gDrTabelaSgp("Valor Total")
+            Me.ValorTotal = ValorCampo("Valor Total")
             xLocal = 9
-            Me.ItemCancelado = gBdFuncoesDiversas.gDrTabelaSgp("Item Cancelado")
+            Me.ItemCancelado = ValorCampo("Item Cancelado")
             xLocal = 10
-            Me.ValorDesconto = gBdFuncoesDiversas.gDrTabelaSgp("Valor do Desconto")
+            Me.ValorDesconto = ValorCampo("Valor do Desconto")
             xLocal = 11
-            Me.ValorAcrescimo = gBdFuncoesDiversas.gDrTabelaSgp("Valor do Acrescimo")
+            Me.ValorAcrescimo = ValorCampo("Valor do Acrescimo")
             xLocal = 12
-            Me.DescontoEmbutido = gBdFuncoesDiversas.gDrTabelaSgp("Desconto Embutido")
+            Me.DescontoEmbutido = ValorCampo("Desconto Embutido")
             xLocal = 13
-            Me.Periodo = gBdFuncoesDiversas.gDrTabelaSgp("Periodo")
+            Me.Periodo = ValorCampo("Periodo")
             xLocal = 14
-            Me.TipoCombustivel = gBdFuncoesDiversas.gDrTabelaSgp("Tipo de Combustivel")
+            Me.TipoCombustivel = If(ValorCampo("Tipo de Combustivel"), "")
             xLocal = 15
-            Me.CodigoEcf = gBdFuncoesDiversas.gDrTabelaSgp("Codigo da Ecf")
+            Me.CodigoEcf = ValorCampo("Codigo da Ecf")
             xLocal = 16
-            Me.CodigoAliquota = gBdFuncoesDiversas.gDrTabelaSgp("Codigo da Aliquota")
+            Me.CodigoAliquota = ValorCampo("Codigo da Aliquota")
             xLocal = 17
-            Me.CodigoGrupo = gBdFuncoesDiversas.gDrTabelaSgp("Codigo do Grupo")
+            Me.CodigoGrupo = ValorCampo("Codigo do Grupo")
 
         Catch ex As Exception
             gFuncoesDiversas.CriaLog(Me.GetType.Name & ":AtribuiValor - Erro não identificado.", Err.Description, "xLocal=" & xLocal)
