@@ -258,7 +258,7 @@ Public Class cSgpMovimentoCat52
             Return PmDS
         Catch excecao As Exception
             '     Tratamento de erro não identificado, envia mensagem
-            gFuncoesDiversas.CriaLog(Me.GetType.Name & ":MontaDS - Erro não identificado.", Err.Description, sbSQL.ToString)
+            gFuncoesDiversas.CriaLog(Me.GetType.Name & ":MontaDS - Erro não identificado.", Err.Description, pSQL)
             '     Fim do bloco de tratamento de erro
             '***********************************************************
             PmDS = New DataSet
