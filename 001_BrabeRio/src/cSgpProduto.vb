@@ -99,8 +99,11 @@ Public Class cSgpProduto
     End Function
 
 #Region "Metodos Privados"
+    Private mValoresAtribuidos As Boolean
+
     Private Sub AtribuiValor()
         Dim xLocal As Int16
+        mValoresAtribuidos = False
         Try
             ' xLocal records the last field reached, so the log shows which column failed. Fields
             ' after a failure are not assigned and keep the values of the previous lookup.
@@ -188,9 +191,10 @@ Public Class cSgpProduto
             Else
                 DataAlteracao = gBdFuncoesDiversas.gDrTabelaSgp.Item("Data da Alteracao")
             End If
+            mValoresAtribuidos = True
 
         Catch Ex As Exception
-            ' The exception is swallowed, so Localizar still returns True for a row that loaded
+            ' The exception is logged, not raised; Localizar returns False for a row that loaded
             ' only in part.
             gFuncoesDiversas.CriaLog(Me.GetType.Name & ":AtribuiValor - Erro não identificado.", Err.Description, "xLocal=" & xLocal)
         End Try
@@ -205,6 +209,7 @@ Public Class cSgpProduto
             xRetorno = True
             If pAtribuiValor Then
                 AtribuiValor()
+                xRetorno = mValoresAtribuidos
                 If pFecha Then
                     gBdFuncoesDiversas.FechaCmdDataReaderSgp(True, True)
                 End If
