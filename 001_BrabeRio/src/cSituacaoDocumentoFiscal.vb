@@ -83,6 +83,7 @@ Public Class cSituacaoDocumentoFiscal
             lDa.Fill(lDs, "SituacaoDocumentoFiscal")
             Return lDs
         Catch ex As Exception
+            gFuncoesDiversas.CriaLog(Me.GetType.Name & ":MontaDS - Erro", Err.Description, pSQL)
             Return lDs
         End Try
     End Function
