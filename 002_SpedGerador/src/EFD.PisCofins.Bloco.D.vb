@@ -268,8 +268,8 @@ Partial Public Class GeraArquivoEfdPisCofins
                     lLinha.Append("000")
                     lLinha.Append("|")
 
-                    ' A type other than A, E or T keeps the previous row's code, or an empty code
-                    ' on the first row.
+                    ' A type other than A, E or T gets an empty code and adds to no tally.
+                    lcodigoItem = ""
                     If lDvValores.Item(lIndice)("Agua Energia Gas Telefone") = "A" Then
                         lcodigoItem = "1949"
                     ElseIf lDvValores.Item(lIndice)("Agua Energia Gas Telefone") = "E" Then
