@@ -17,6 +17,7 @@ Partial Public Class GeraArquivoEfdPisCofins
         Dim lNum As Int16
         Dim lDV As DataView
         Dim lValorTotalPis As Decimal
+        Dim lBasePis As Decimal
         Dim lDVCancelados As DataView
 
 
@@ -101,10 +102,11 @@ Partial Public Class GeraArquivoEfdPisCofins
                     lLinha.Append("|")
                     'Campo 05 VL_BC_PIS
                     If lDV(lNum)("TotalPis") > lDV(lNum)("TotalDesconto") Then
-                        lLinha.Append(Format(lDV(lNum)("TotalPis") - lDV(lNum)("TotalDesconto"), "#########0.00"))
+                        lBasePis = CDec(lDV(lNum)("TotalPis") - lDV(lNum)("TotalDesconto"))
                     Else
-                        lLinha.Append(Format(lDV(lNum)("TotalPis"), "#########0.00"))
+                        lBasePis = CDec(lDV(lNum)("TotalPis"))
                     End If
+                    lLinha.Append(Format(lBasePis, "#########0.00"))
                     lLinha.Append("|")
                     'Campo 06 ALIQ_PIS
                     lLinha.Append(Format(lDV(lNum)("Aliquota PIS"), "##0.00"))
@@ -116,17 +118,16 @@ Partial Public Class GeraArquivoEfdPisCofins
 
                     'Campo 09 VL_PIS e campo 10 ou 11 - (COD_CTA
                     If lDV(lNum)("Aliquota PIS") > 0 And lDV(lNum)("TotalPis") > 0 Then
-                        ' VL_PIS is (TotalPis - TotalDesconto) * rate / 100, rounded to 2 places.
+                        ' VL_PIS is the field 05 base * rate / 100, rounded to 2 places.
                         ' For example, 200.00 - 20.00 = 180.00, and 180.00 * 1.65 / 100 = 2.97.
-                        lValorTotalPis = CDec(Math.Round(((lDV(lNum)("TotalPis") - lDV(lNum)("TotalDesconto")) * lDV(lNum)("Aliquota PIS")) / 100, 2))
+                        lValorTotalPis = CDec(Math.Round((lBasePis * lDV(lNum)("Aliquota PIS")) / 100, 2))
                         lLinha.Append(Format(lValorTotalPis, "#########0.00"))
 
                         ' Only CSTs 01, 02, 31, 32, 51 and 52 add to the debit totals. Other CSTs
                         ' still print VL_PIS but are left out of the sums.
                         If lDV(lNum)("CST PIS") = "01" Or lDV(lNum)("CST PIS") = "02" Or lDV(lNum)("CST PIS") = "31" Or lDV(lNum)("CST PIS") = "32" Or lDV(lNum)("CST PIS") = "51" Or lDV(lNum)("CST PIS") = "52" Then
-                            ' The base added here is always TotalPis minus TotalDesconto, even
-                            ' when field 05 printed TotalPis alone.
-                            lBcDebitoPis += lDV(lNum)("TotalPis") - lDV(lNum)("TotalDesconto")
+                            ' The base added here is the same base printed in field 05.
+                            lBcDebitoPis += lBasePis
                             lVlTotDebitoPis += lValorTotalPis
                         End If
                     Else
@@ -166,6 +167,7 @@ Partial Public Class GeraArquivoEfdPisCofins
         Dim lNum As Int16
         Dim lDV As DataView
         Dim lValTotalCofins, lTotalCofins As Decimal
+        Dim lBaseCofins As Decimal
 
         lDV = lDsCupomFiscalResumoC481.Tables(0).DefaultView
 
@@ -202,14 +204,16 @@ Partial Public Class GeraArquivoEfdPisCofins
                     'VL_ITEM
 
                     lTotalCofins = CDec(Math.Round(lDV(lNum)("Total") - lDV(lNum)("TotalDesconto"), 2))
+                    If lTotalCofins < 0 Then lTotalCofins = 0
                     lLinha.Append(Format(lTotalCofins, "#########0.00"))
                     lLinha.Append("|")
                     'VL_BC_COFINS
                     If lDV(lNum)("TotalCofins") > lDV(lNum)("TotalDesconto") Then
-                        lLinha.Append(Format(lDV(lNum)("TotalCofins") - lDV(lNum)("TotalDesconto"), "#########0.00"))
+                        lBaseCofins = CDec(lDV(lNum)("TotalCofins") - lDV(lNum)("TotalDesconto"))
                     Else
-                        lLinha.Append(Format(lDV(lNum)("TotalCofins"), "#########0.00"))
+                        lBaseCofins = CDec(lDV(lNum)("TotalCofins"))
                     End If
+                    lLinha.Append(Format(lBaseCofins, "#########0.00"))
 
                     lLinha.Append("|")
                     'ALIQ_COFINS
@@ -222,11 +226,11 @@ Partial Public Class GeraArquivoEfdPisCofins
 
                     'Campo 11 VL_COFINS e campo 12 ou 13 - (COD_CTA
                     If lDV(lNum)("Aliquota COFINS") > 0 And lDV(lNum)("TotalCofins") > 0 Then
-                        lValTotalCofins = CDec(Math.Round(((lDV(lNum)("TotalCofins") - lDV(lNum)("TotalDesconto")) * lDV(lNum)("Aliquota COFINS")) / 100, 2))
+                        lValTotalCofins = CDec(Math.Round((lBaseCofins * lDV(lNum)("Aliquota COFINS")) / 100, 2))
                         lLinha.Append(Format(lValTotalCofins, "#########0.00"))
                         ' Only CSTs 01, 02, 31, 32, 51 and 52 add to the COFINS debit totals.
                         If lDV(lNum)("CST COFINS") = "01" Or lDV(lNum)("CST COFINS") = "02" Or lDV(lNum)("CST COFINS") = "31" Or lDV(lNum)("CST COFINS") = "32" Or lDV(lNum)("CST COFINS") = "51" Or lDV(lNum)("CST COFINS") = "52" Then
-                            lBcDebitoCofins += lDV(lNum)("TotalCofins") - lDV(lNum)("TotalDesconto")
+                            lBcDebitoCofins += lBaseCofins
                             lVlTotDebitoCofins += lValTotalCofins
                         End If
                     Else
