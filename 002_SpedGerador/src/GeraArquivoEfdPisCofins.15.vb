@@ -283,11 +283,11 @@ Partial Public Class GeraArquivoEfdPisCofins
                     ' G map to fixed natures and any other letter goes to 302.
                     If pCST = "04" Then
 
-                        If lDvNotaFiscalItem.Item(lIndex).Item("Tipo de Combustivel") = "A" Then
+                        If lDvNotaFiscalItem.Item(lIndex).Item("Tipo de Combustivel").ToString = "A" Then
                             lNatRelacao = "113"
-                        ElseIf lDvNotaFiscalItem.Item(lIndex).Item("Tipo de Combustivel") = "D" Then
+                        ElseIf lDvNotaFiscalItem.Item(lIndex).Item("Tipo de Combustivel").ToString = "D" Then
                             lNatRelacao = "102"
-                        ElseIf lDvNotaFiscalItem.Item(lIndex).Item("Tipo de Combustivel") = "G" Then
+                        ElseIf lDvNotaFiscalItem.Item(lIndex).Item("Tipo de Combustivel").ToString = "G" Then
                             lNatRelacao = "101"
                         Else
                             lNatRelacao = "302"
