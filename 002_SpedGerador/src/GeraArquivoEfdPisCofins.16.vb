@@ -51,7 +51,7 @@ Partial Public Class GeraArquivoEfdPisCofins
                 lLinha.Append(Format(lVlTotCreditoCofins, "#########0.00"))
                 lLinha.Append("|")
 
-                If lVlTotCreditoPis > lVlTotDebitoPis Then
+                If lVlTotCreditoCofins > lVlTotDebitoCofins Then
                     lLinha.Append("1")
                     lLinha.Append("|")
                     lLinha.Append(Format(lVlTotDebitoCofins, "#########0.00"))
