@@ -87,11 +87,11 @@ Partial Public Class GeraArquivoEfdPisCofins
                     ' the query). A maps to 113, D to 102, G to 101, and any other value to
                     ' 302. Every CST other than 04 uses 999.
                     If pCST = "04" Then  ' Monofasico
-                        If lDsMovimentoNotaFiscalItem(I)("Tipo de Combustivel") = "A" Then
+                        If lDsMovimentoNotaFiscalItem(I)("Tipo de Combustivel").ToString = "A" Then
                             lNAT_REC = "113"
-                        ElseIf lDsMovimentoNotaFiscalItem(I)("Tipo de Combustivel") = "D" Then
+                        ElseIf lDsMovimentoNotaFiscalItem(I)("Tipo de Combustivel").ToString = "D" Then
                             lNAT_REC = "102"
-                        ElseIf lDsMovimentoNotaFiscalItem(I)("Tipo de Combustivel") = "G" Then
+                        ElseIf lDsMovimentoNotaFiscalItem(I)("Tipo de Combustivel").ToString = "G" Then
                             lNAT_REC = "101"
                         Else
                             lNAT_REC = "302"
