@@ -24,6 +24,8 @@ Partial Public Class GeraArquivoEfdPisCofins
 
         Dim lSQL As String = ""
 
+        Dim lDsBlocoD As DataSet = Nothing
+
         'Inicia o processo de gerar arquivo.
         lErroGerarArquivo = False
 
@@ -178,6 +180,12 @@ Partial Public Class GeraArquivoEfdPisCofins
                     ' notes when the record loop runs.
                     lDsAguaEnergiaTelefone = gConexaoAzure.MontaDS(lSQL, "MovimentoNotaFiscalAguaEnergia")
 
+                    If lDsBlocoD Is Nothing Then
+                        lDsBlocoD = lDsAguaEnergiaTelefone.Copy()
+                    Else
+                        lDsBlocoD.Merge(lDsAguaEnergiaTelefone)
+                    End If
+
                     ' With chkbGeraZerado checked, a C010 is still written for every company, but
                     ' no document records are written.
                     If Not chkbGeraZerado.Checked Then
@@ -189,7 +197,7 @@ Partial Public Class GeraArquivoEfdPisCofins
                 GeraRegistroC990()
 
                 'Verifica se existem notas de energia e telefone para o bloco D.
-                lDsAguaEnergiaTelefone = gConexaoAzure.MontaDS(lSQL, "MovimentoNotaFiscalAguaEnergia")
+                lDsAguaEnergiaTelefone = lDsBlocoD
 
                 lDvNotaFiscalEnergia = New DataView
                 lDvNotaFiscalEnergia = lDsAguaEnergiaTelefone.Tables(0).DefaultView
