@@ -493,7 +493,7 @@ Partial Public Class GeraArquivoEfdPisCofins
 
     Private Sub GeraRegistro0150Cliente(pEmpresa As Short)
         Dim lDataView As New DataView
-        Dim lA As Int16
+        Dim lA As Integer
 
         Try
 
@@ -735,6 +735,7 @@ Partial Public Class GeraArquivoEfdPisCofins
                         lLinha.Append("|")
                     Else
                         lLinha.Append("**ERRO**")
+                        lLinha.Append("|")
                     End If
 
                     lArquivoGravacao.WriteLine(lLinha.ToString())
