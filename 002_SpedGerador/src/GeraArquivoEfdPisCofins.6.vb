@@ -162,7 +162,7 @@ Partial Public Class GeraArquivoEfdPisCofins
             GeraRegistroC400(pEmpresa)
 
             If gFuncoesDiversas.gEmpresaAzure = 83 Then
-                GeraRegistroC500(vDataGerar)
+                GeraRegistroC500(CDate(txtDataFinal.Text))
             End If
 
         End If
