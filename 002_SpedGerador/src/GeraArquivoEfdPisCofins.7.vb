@@ -305,10 +305,11 @@ Partial Public Class GeraArquivoEfdPisCofins
                                 If lNFeCupom = True Then
                                     lLinha.Append("0,00")
                                 Else
-                                    ' A positive amount was already added to goods above, so
-                                    ' writing it here would count it twice. Zero or negative
-                                    ' amounts are written as they are.
-                                    If lDataView1.Item(lCont).Item("Valor Outras Despesas") > 0 Then
+                                    ' Except for companies 33 and 38, a positive amount was already
+                                    ' added to goods above, so writing it here would count it twice.
+                                    ' Otherwise the amount is written as it is.
+                                    If lDataView1.Item(lCont).Item("Valor Outras Despesas") > 0 And _
+                                       Not ((gFuncoesDiversas.gEmpresaAzure = 33) Or (gFuncoesDiversas.gEmpresaAzure = 38)) Then
                                         lLinha.Append("0,00")
                                     Else
                                         lLinha.Append(Format(lDataView1.Item(lCont).Item("Valor Outras Despesas"), "#########0.00"))
