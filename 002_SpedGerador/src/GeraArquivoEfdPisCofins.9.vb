@@ -147,6 +147,8 @@ Partial Public Class GeraArquivoEfdPisCofins
             lSbSQL.Append(", " & gFuncoesDiversas.PreparaTexto("1B", gFuncoesDiversas.bdEnumAzure))
             lSbSQL.Append(", " & gFuncoesDiversas.PreparaTexto("04", gFuncoesDiversas.bdEnumAzure))
             lSbSQL.Append(", " & gFuncoesDiversas.PreparaTexto("55", gFuncoesDiversas.bdEnumAzure) & " )")
+            lSbSQL.Append("   AND CFOP NOT IN ( " & gFuncoesDiversas.PreparaTexto("5929", gFuncoesDiversas.bdEnumAzure))
+            lSbSQL.Append(", " & gFuncoesDiversas.PreparaTexto("6929", gFuncoesDiversas.bdEnumAzure) & " )")
             lSbSQL.Append(" GROUP BY [CST PIS], CFOP")
             lSbSQL.Append(" ORDER BY [CST PIS], CFOP")
             lDSItensNFe = gConexaoAzure.MontaDS(lSbSQL.ToString, "MovimentoNotaFiscalItem").Tables(0).DefaultView
@@ -234,6 +236,8 @@ Partial Public Class GeraArquivoEfdPisCofins
             lSbSQL.Append(", " & gFuncoesDiversas.PreparaTexto("1B", gFuncoesDiversas.bdEnumAzure))
             lSbSQL.Append(", " & gFuncoesDiversas.PreparaTexto("04", gFuncoesDiversas.bdEnumAzure))
             lSbSQL.Append(", " & gFuncoesDiversas.PreparaTexto("55", gFuncoesDiversas.bdEnumAzure) & " )")
+            lSbSQL.Append("   AND CFOP NOT IN ( " & gFuncoesDiversas.PreparaTexto("5929", gFuncoesDiversas.bdEnumAzure))
+            lSbSQL.Append(", " & gFuncoesDiversas.PreparaTexto("6929", gFuncoesDiversas.bdEnumAzure) & " )")
             lSbSQL.Append(" GROUP BY [CST COFINS], CFOP")
             lSbSQL.Append(" ORDER BY [CST COFINS], CFOP")
             lDSItensNFe = gConexaoAzure.MontaDS(lSbSQL.ToString, "MovimentoNotaFiscalItem").Tables(0).DefaultView
