@@ -47,12 +47,16 @@ Partial Public Class GeraArquivoSpedFiscal
 
             lLinha.Clear()
 
-            If Microsoft.VisualBasic.Mid(lDataView(lItem)("CFOP"), 1, 1) = "5" Or Microsoft.VisualBasic.Mid(lDataView(lItem)("CFOP"), 1, 1) = "2" Then
-                If lDataView(lItem)("Aliquota ICMS") = "2" Then
-                    lLinha.Append("|C176|")
+            If lDataView.Count > 0 Then
+                If Microsoft.VisualBasic.Mid(lDataView(lItem)("CFOP"), 1, 1) = "5" Or Microsoft.VisualBasic.Mid(lDataView(lItem)("CFOP"), 1, 1) = "2" Then
+                    If lDataView(lItem)("Aliquota ICMS") = "2" Then
+                        lLinha.Append("|C176|")
+                    End If
                 End If
             End If
         Catch ex As Exception
+            lErroGerarArquivo = True
+            gFuncoesDiversas.CriaLog(Me.GetType().Name & ".GeraRegistroC176 Erro ao gerar registro C176.", Err.Description, "lSbSQL=" & lSbSQL.ToString)
         End Try
 
     End Sub
@@ -229,8 +233,8 @@ Partial Public Class GeraArquivoSpedFiscal
     End Sub
 
     ''' <summary>
-    ''' Builds the C197 adjustment line from entry items. Only company 38 with invoice number 2018
-    ''' fills the line.
+    ''' Builds the C197 adjustment lines from entry items. Only company 38 with invoice number 2018
+    ''' writes lines.
     ''' </summary>
     Private Sub GeraRegistroC197()
         Dim lIndice As Int16
@@ -256,8 +260,8 @@ Partial Public Class GeraArquivoSpedFiscal
                     'Registro C197 – OUTRAS INFORMAÇÕES DO ICMS
 
                     If lDataView(lIndice)("Entrada") Then
-                        ' Rows that fail this test leave lLinha untouched, so only qualifying rows
-                        ' contribute to the line written after the loop.
+                        ' Rows that fail this test write nothing, so only qualifying rows
+                        ' produce a C197 line.
                         If gFuncoesDiversas.gEmpresaAzure = 38 And lDataView(lIndice)("numero") = 2018 Then
                             lLinha.Clear()
                             lLinha.Append("|C197|")
@@ -266,7 +270,7 @@ Partial Public Class GeraArquivoSpedFiscal
                             lLinha.Append(lDataView(lIndice)("codigo do produto"))
                             lLinha.Append("|")
                             If lDataView(lIndice)("Valor BC ICMS") > 0 Then
-                                lLinha.Append(Format(lDataView(lIndice)("Valor BC ICMS ST"), "#########0.00"))
+                                lLinha.Append(Format(lDataView(lIndice)("Valor BC ICMS"), "#########0.00"))
                                 lLinha.Append("|")
                             Else
                                 ' Base de Cálculo do ICMS da Substituição Tributária
@@ -286,15 +290,15 @@ Partial Public Class GeraArquivoSpedFiscal
                             'Foi retirado esse crédito.
                             lVlIcmsNotaFiscalItem = lDataView(lIndice)("Valor ICMS")
                             lLinha.Append("|")
+                            lArquivoGravacao.WriteLine(lLinha.ToString)
+                            'Bloco C
+                            lTotalBlocoC += 1
+                            lTotalC197 += 1
                         End If
                     End If
 
                 Next
             End If
-            lArquivoGravacao.WriteLine(lLinha.ToString)
-            'Bloco C
-            lTotalBlocoC += 1
-            lTotalC197 += 1
         Catch ex As Exception
             lErroGerarArquivo = True
             gFuncoesDiversas.CriaLog(Me.GetType().Name & ".GeraRegistroC197 Erro ao gerar registro C197.", Err.Description, "")
