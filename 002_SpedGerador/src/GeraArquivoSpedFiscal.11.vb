@@ -198,7 +198,7 @@ Partial Public Class GeraArquivoSpedFiscal
 
          lSbSQL.Clear()
          lSbSQL.Append("SELECT Serie, Numero, [Data da Entrada ou Saida], [Valor Produtos], [Valor Total], [Valor Desconto], ")
-         lSbSQL.Append("[Valor PIS], [Valor COFINS], [Codigo do Modelo], [Codigo do Participante]")
+         lSbSQL.Append("[Valor PIS], [Valor COFINS], [Codigo do Modelo], [Codigo do Participante], [Data da Emissao]")
          lSbSQL.Append(" FROM MovimentoNotaFiscalCabecalho")
          lSbSQL.Append(" WHERE Empresa = " & gFuncoesDiversas.gEmpresaAzure)
          lSbSQL.Append("   AND [Data da Entrada ou Saida] = " & gFuncoesDiversas.PreparaData(pData, gFuncoesDiversas.bdEnumAzure))
@@ -242,7 +242,7 @@ Partial Public Class GeraArquivoSpedFiscal
 					lTotalBlocoC += 1
 					lTotalC350 += 1
 
-					GeraRegistroC370(pData, lDVMovimento.Item(lRegistro)("Codigo do Modelo"), lDVMovimento.Item(lRegistro)("Serie"), lDVMovimento.Item(lRegistro)("Numero"), lDVMovimento.Item(lRegistro)("Codigo do Participante"))
+					GeraRegistroC370(lDVMovimento.Item(lRegistro)("Data da Emissao"), lDVMovimento.Item(lRegistro)("Codigo do Modelo"), lDVMovimento.Item(lRegistro)("Serie"), lDVMovimento.Item(lRegistro)("Numero"), lDVMovimento.Item(lRegistro)("Codigo do Participante"))
 					GeraRegistroC390(pData)
 
 				Next
