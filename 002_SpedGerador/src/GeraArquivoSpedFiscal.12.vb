@@ -141,9 +141,9 @@ Partial Public Class GeraArquivoSpedFiscal
         Application.DoEvents()
         lSbSQL.Clear()
         lSbSQL.Append("SELECT [Codigo da Ecf], Data, [CST ICMS], CFOP, [Aliquota ICMS], ")
-        ' VL_OPR subtracts the discount but does not add the surcharge, unlike the item and C460
-        ' totals. For 100 total, 5 discount and 2 surcharge it gives 95, where they give 97.
-        lSbSQL.Append("SUM([Valor Total] - [Valor do Desconto]) AS VL_OPR ")
+        ' VL_OPR subtracts the discount and adds the surcharge, like the item and C460
+        ' totals. For 100 total, 5 discount and 2 surcharge it gives 97, as they do.
+        lSbSQL.Append("SUM([Valor Total] - [Valor do Desconto] + [Valor do Acrescimo]) AS VL_OPR ")
         lSbSQL.Append(" FROM MovimentoCupomFiscalItem")
         If gFuncoesDiversas.gEmpresaAzure = 77 Then
             lSbSQL.Append(" WHERE ( Empresa = " & gFuncoesDiversas.gEmpresaAzure.ToString)
