@@ -138,7 +138,7 @@ Partial Public Class GeraArquivoSpedFiscal
                     If lDvUnicaReducaoZ.Item(i).Item("Desconto") > 0 Then
                         GeraRegistroC420("DT", lDvUnicaReducaoZ.Item(i).Item("Desconto"))
                     End If
-                    If (gFuncoesDiversas.gEmpresaAzure <> 69) Or (gFuncoesDiversas.gEmpresaAzure <> 83) Then
+                    If (gFuncoesDiversas.gEmpresaAzure <> 69) And (gFuncoesDiversas.gEmpresaAzure <> 83) Then
                         ' An AT line is written only when the surcharge is above zero and at most
                         ' 0.50. Larger surcharges produce no AT line.
                         If lDvUnicaReducaoZ.Item(i).Item("Acrescimo") > 0 And lDvUnicaReducaoZ.Item(i).Item("Acrescimo") <= 0.5 Then
