@@ -72,6 +72,7 @@ Partial Public Class GeraArquivoSpedFiscal
                         lLinha.Append("|")
                     End If
                     '
+                    lTipoPrestadorComunicacao = ""
                     If lDataView(lContador)("Agua Energia Gas Telefone") = "A" Then
                         lTipoPrestadorComunicacao = "1949" '--> Água canalizada
                     ElseIf lDataView(lContador)("Agua Energia Gas Telefone") = "E" Then
