@@ -320,8 +320,8 @@ Partial Public Class GeraArquivoSpedFiscal
         gFuncoesDiversas.gEmpresaRazaoSocial = "Nao Identificada"
 
         If gConexaoAzure.AbreConexao() Then
-            ' With + concatenation, a null trade name or company name makes the whole Nome null.
-            lSQL = "SELECT Codigo, [Razao Social] + ' (' + [Nome Fantasia] + ')' AS Nome"
+            ' A null trade name or company name is treated as empty, so Nome is never null.
+            lSQL = "SELECT Codigo, ISNULL([Razao Social], '') + ' (' + ISNULL([Nome Fantasia], '') + ')' AS Nome"
             lSQL &= " FROM Empresa"
             ' The boolean literal is formatted for the Azure database type.
             lSQL &= " WHERE [Tipo de Empresa Posto] = " & gFuncoesDiversas.PreparaBooleano(True, gFuncoesDiversas.bdEnumAzure)

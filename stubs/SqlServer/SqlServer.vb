@@ -5,7 +5,7 @@
 ' encryption), LOGIN7, SQL batches, sp_executesql RPC calls, transaction requests and attention, and it
 ' answers with the column types that PostgreSQL reports. It rewrites only the T-SQL that the programs
 ' send: [Names] to "names", TOP n to LIMIT n, @parameters to $n, INFORMATION_SCHEMA.TABLES to the
-' catalog's own tables, table.column in the ORDER BY of a UNION to the bare column. Once per database it creates the operators and the cast that let text + text,
+' catalog's own tables, table.column in the ORDER BY of a UNION to the bare column. Once per database it creates the function ISNULL, the operators and the cast that let text + text,
 ' bit (boolean) columns compared with and set to 1/0, and text compared with a number work. Every
 ' session uses DateStyle 'ISO, DMY', so 'yyyy/MM/dd' and 'dd/MM/yyyy' literals both read right.
 Module SqlServer
@@ -13,6 +13,7 @@ Module SqlServer
 
     ' Run once per database. Operators that exist already are left as they are.
     Private Const PreparaSQL As String =
+        "CREATE OR REPLACE FUNCTION public.isnull(anyelement, anyelement) RETURNS anyelement LANGUAGE sql IMMUTABLE AS 'SELECT COALESCE($1, $2)';" &
         "CREATE OR REPLACE FUNCTION public.tds_bool_igual(boolean, integer) RETURNS boolean LANGUAGE sql IMMUTABLE STRICT AS 'SELECT $1 = ($2 <> 0)';" &
         "CREATE OR REPLACE FUNCTION public.tds_bool_diferente(boolean, integer) RETURNS boolean LANGUAGE sql IMMUTABLE STRICT AS 'SELECT $1 <> ($2 <> 0)';" &
         "CREATE OR REPLACE FUNCTION public.tds_texto_numero(text) RETURNS numeric LANGUAGE sql IMMUTABLE STRICT AS 'SELECT COALESCE(NULLIF(btrim($1), ''''), ''0'')::numeric';" &
