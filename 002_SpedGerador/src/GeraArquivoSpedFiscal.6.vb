@@ -655,13 +655,14 @@ Partial Public Class GeraArquivoSpedFiscal
                     ' UNID
                     lLinha.Append(lDataView.Item(lPosicao).Item("Unidade"))
                     lLinha.Append("|")
-                    ' An unknown unit writes **ERRO** without the trailing pipe that the found
-                    ' case adds. The line is still counted and the error flag is not set.
+                    ' An unknown unit writes **ERRO** followed by the trailing pipe. The line is
+                    ' still counted and the error flag is not set.
                     If lUnidadeMedida.LocalizarCodigo(lDataView.Item(lPosicao).Item("Unidade")) Then
                         lLinha.Append(lUnidadeMedida.Descricao)
                         lLinha.Append("|")
                     Else
                         lLinha.Append("**ERRO**")
+                        lLinha.Append("|")
                     End If
 
                     lArquivoGravacao.WriteLine(lLinha.ToString)
