@@ -6,9 +6,8 @@ Partial Public Class GeraArquivoSpedFiscal
     ''produto arquivo 0200 (Bloco 0)
     Private Sub GeraRegistro0200()
 
-        ' Int16 caps the index at 32767, so a larger product list overflows and ends in the Catch
-        ' with the error flag set.
-        Dim liProduto As Int16
+        ' Int32 holds the index, so product lists above 32767 rows are read whole.
+        Dim liProduto As Int32
         Dim lDsProduto As New DataView
 
         'Definir Mensagem
@@ -58,7 +57,7 @@ Partial Public Class GeraArquivoSpedFiscal
                         lLinha.Append("|")
                         ' The leading zero turns a one-digit type into two digits, e.g. type 4 is
                         ' written as 04.
-                        lLinha.Append("0")
+                        If lDsProduto.Item(liProduto).Item("Tipo de Produto").ToString.Trim.Length < 2 Then lLinha.Append("0")
                         lLinha.Append(lDsProduto.Item(liProduto).Item("Tipo de Produto"))
                         lLinha.Append("|")
                         lLinha.Append(lDsProduto.Item(liProduto).Item("Codigo NCM"))
