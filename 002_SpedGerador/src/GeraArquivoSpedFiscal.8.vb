@@ -52,9 +52,6 @@ Partial Public Class GeraArquivoSpedFiscal
                 For lCont = 0 To lDV.Count - 1
                     lLinha.Clear()
                     lCupom = False
-                    If lDV.Item(lCont)("Numero") = "8102" Then
-                        MsgBox("teste nf com problema")
-                    End If
                     'Tipo do registro.
                     lLinha.Append("|C100|")
 
