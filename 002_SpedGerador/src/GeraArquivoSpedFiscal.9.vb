@@ -274,7 +274,7 @@ Partial Public Class GeraArquivoSpedFiscal
                         vDt(vIndice)("CFOP") = "1411" Or
                         vDt(vIndice)("CFOP") = "1414" Or
                         vDt(vIndice)("CFOP") = "1415" Or
-                        vDt(vIndice)("CFOP") = "1600" Or
+                        vDt(vIndice)("CFOP") = "1660" Or
                         vDt(vIndice)("CFOP") = "1661" Or
                         vDt(vIndice)("CFOP") = "1662" Then
 
@@ -307,7 +307,7 @@ Partial Public Class GeraArquivoSpedFiscal
                             vDt(vIndice)("CFOP") <> "1411" And
                             vDt(vIndice)("CFOP") <> "1414" And
                             vDt(vIndice)("CFOP") <> "1415" And
-                            vDt(vIndice)("CFOP") <> "1600" And
+                            vDt(vIndice)("CFOP") <> "1660" And
                             vDt(vIndice)("CFOP") <> "1661" And
                             vDt(vIndice)("CFOP") <> "1662" Then
 
