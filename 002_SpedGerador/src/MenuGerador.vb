@@ -20,16 +20,18 @@ Public Class MenuGerador
 
     Private Sub GeraArquivoEfdIcmsToolStripMenuItem_Click(sender As System.Object, e As System.EventArgs) Handles GeraArquivoEfdIcmsToolStripMenuItem.Click
 
-        Dim gera As New GeraArquivoSpedFiscal
-        gera.ShowDialog()
+        Using gera As New GeraArquivoSpedFiscal
+            gera.ShowDialog()
+        End Using
 
 
     End Sub
 
     Private Sub GeraArquivoEfdPisCofinsToolStripMenuItem_Click(sender As System.Object, e As System.EventArgs) Handles GeraArquivoEfdPisCofinsToolStripMenuItem.Click
 
-        Dim geraContrib As New GeraArquivoEfdPisCofins
-        geraContrib.ShowDialog()
+        Using geraContrib As New GeraArquivoEfdPisCofins
+            geraContrib.ShowDialog()
+        End Using
 
     End Sub
 
@@ -62,15 +64,17 @@ Public Class MenuGerador
 
     Private Sub btnSpedFiscal_Click(sender As System.Object, e As System.EventArgs) Handles btnSpedFiscal.Click
 
-        Dim gera As New GeraArquivoSpedFiscal
-        gera.ShowDialog()
+        Using gera As New GeraArquivoSpedFiscal
+            gera.ShowDialog()
+        End Using
 
     End Sub
 
     Private Sub btnSpedContribuicoes_Click(sender As System.Object, e As System.EventArgs) Handles btnSpedContribuicoes.Click
 
-        Dim geraContrib As New GeraArquivoEfdPisCofins
-        geraContrib.ShowDialog()
+        Using geraContrib As New GeraArquivoEfdPisCofins
+            geraContrib.ShowDialog()
+        End Using
 
     End Sub
 
