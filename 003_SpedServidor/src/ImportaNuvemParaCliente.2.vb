@@ -91,6 +91,7 @@ Partial Public Class ImportaNuvemParaCliente
                 lSbConexaoBD.Append(";")
             Else
                 MessageBox.Show("O SGBD=" + lEmpresa.TipoBD + vbNewLine + "Da empresa=" + CStr(CInt(lEmpresa.Codigo)) + " - " + lEmpresa.NomeFantasia + vbNewLine + "Não é reconhecido pelo sistema.", "Tipo de Banco Não Identificado!", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                lConectou = False
             End If
 
             If lEmpresa.TipoBD = "SQLSERVER" Then
@@ -234,7 +235,7 @@ Partial Public Class ImportaNuvemParaCliente
     End Function
 
     Private Function SgpImportaClienteAtualizacao() As Boolean
-        Dim lRegistro As Int16
+        Dim lRegistro As Integer
         Dim lContaAlteracao As Integer = 0
 
         SgpImportaClienteAtualizacao = False
@@ -303,7 +304,7 @@ Partial Public Class ImportaNuvemParaCliente
     End Function
 
     Private Function SgpImportaClienteCompleto() As Boolean
-        Dim lRegistro As Int16
+        Dim lRegistro As Integer
         Dim lContaExclusao As Integer = 0
 
         SgpImportaClienteCompleto = False

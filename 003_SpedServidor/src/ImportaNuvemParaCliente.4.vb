@@ -147,7 +147,7 @@ Partial Public Class ImportaNuvemParaCliente
 #Region "Importação"
 
     Private Function SgpImportaFornecedorCompleto() As Boolean
-        Dim lRegistro As Int16
+        Dim lRegistro As Integer
         Dim lDsFornecedor As New DataSet
 
         SgpImportaFornecedorCompleto = False
@@ -192,7 +192,7 @@ Partial Public Class ImportaNuvemParaCliente
     End Function
 
     Private Function NuvemImportaProdutoCompleto() As Boolean
-        Dim lRegistro As Int16
+        Dim lRegistro As Integer
 
         NuvemImportaProdutoCompleto = False
 
@@ -255,7 +255,7 @@ Partial Public Class ImportaNuvemParaCliente
         ComandoAzure.Parameters.AddWithValue("@Empresa", gFuncoesDiversas.gEmpresaAzure)
     End Function
 
-    Private Function IncluiCliente(ByVal pI As Int16, ByVal pSeExisteAltera As Boolean) As Boolean
+    Private Function IncluiCliente(ByVal pI As Integer, ByVal pSeExisteAltera As Boolean) As Boolean
         IncluiCliente = False
 
         Try
@@ -295,7 +295,7 @@ Partial Public Class ImportaNuvemParaCliente
         End Try
     End Function
 
-    Private Function IncluiFornecedor(ByVal pI As Int16, ByVal pSeExisteAltera As Boolean) As Boolean
+    Private Function IncluiFornecedor(ByVal pI As Integer, ByVal pSeExisteAltera As Boolean) As Boolean
         IncluiFornecedor = False
 
         Try
@@ -335,7 +335,7 @@ Partial Public Class ImportaNuvemParaCliente
         End Try
     End Function
 
-    Private Function IncluiProduto(ByVal pI As Int16, ByVal pSeExisteAltera As Boolean) As Boolean
+    Private Function IncluiProduto(ByVal pI As Integer, ByVal pSeExisteAltera As Boolean) As Boolean
         IncluiProduto = False
 
         Try
