@@ -15,9 +15,9 @@ Partial Public Class MenuServidor
         PreparaData()
 
         If gConexaoAzure.AbreConexao() Then
-            ' In SQL Server, a NULL [Nome Fantasia] or [Razao Social] turns the whole concatenated
-            ' Nome into NULL under the default concatenation setting.
-            lSQL = "SELECT Codigo, [Razao Social] + ' (' + [Nome Fantasia] + ')' AS Nome"
+            ' In SQL Server, a NULL [Nome Fantasia] or [Razao Social] would turn the whole concatenated
+            ' Nome into NULL under the default concatenation setting, so ISNULL replaces it with ''.
+            lSQL = "SELECT Codigo, ISNULL([Razao Social], '') + ' (' + ISNULL([Nome Fantasia], '') + ')' AS Nome"
             lSQL += " FROM Empresa"
             ' PreparaBooleano renders True in the Azure dialect. A company appears if either flag
             ' is set.
@@ -187,11 +187,11 @@ Partial Public Class MenuServidor
             lSQL += " ORDER BY Codigo"
             Dim lComando As DataView = gConexaoAzure.MontaDS(lSQL, "Empresa").Tables(0).DefaultView
             For iCx As Int16 = 0 To lComando.Count - 1
-                ' The returned Boolean is ignored. If the lookup fails, the global company values
-                ' keep the previous iteration's company for this import.
-                DefineEmpresa(lComando.Item(iCx)("Codigo"))
-
-                LoopImportaDoSgp(pTipoImportacao)
+                ' If the lookup fails, the global company values keep the previous iteration's
+                ' company, so the import is skipped for this code.
+                If DefineEmpresa(lComando.Item(iCx)("Codigo")) Then
+                    LoopImportaDoSgp(pTipoImportacao)
+                End If
             Next
             lComando.Dispose()
 
