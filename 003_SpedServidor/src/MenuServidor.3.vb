@@ -14,7 +14,7 @@ Partial Public Class MenuServidor
     ''' <summary>
     ''' Builds a local connection string from lEmpresa for SQL Server (OLE DB form) or PostgreSQL
     ''' (Npgsql-style keys), then runs either the cloud integration or the copy of each ticked grid
-    ''' row. Any exception is only logged, with no message to the user.
+    ''' row. Any exception is logged and shown to the user.
     ''' </summary>
     Private Sub LoopImportaDoSgp(ByVal pTipoImportacao As String)
 
@@ -113,6 +113,7 @@ Partial Public Class MenuServidor
 
                     ' Nothing is copied unless the station's tax ID check passes.
                     If Not ValidaCnpjAzureSgp() Then
+                        If lEmpresa.TipoBD = "SQLSERVER" Then lConexaoSgp.FechaConexao()
                         Exit Sub
                     End If
 
@@ -215,6 +216,17 @@ Partial Public Class MenuServidor
 
             ' Cria log.
             gFuncoesDiversas.CriaLog(Me.GetType().Name & ".LoopImportaDoSgp Erro desconhecido.", Err.Description, "")
+            MessageBox.Show(Me.GetType().Name & ".LoopImportaDoSgp Erro desconhecido." & vbNewLine & Err.Description, "Erro Desconhecido.", _
+                            MessageBoxButtons.OK, MessageBoxIcon.Error)
+
+            If pTipoImportacao = "IntegracaoNuvem" Then
+                If lConexaoSgpNuvem IsNot Nothing Then lConexaoSgpNuvem.FechaConexao()
+                If lConexaoSgp IsNot Nothing Then lConexaoSgp.FechaConexao()
+            ElseIf lEmpresa.TipoBD = "SQLSERVER" AndAlso lConexaoSgp IsNot Nothing Then
+                lConexaoSgp.FechaConexao()
+            ElseIf lEmpresa.TipoBD = "POSTGRESQL" AndAlso lConexaoPostgre IsNot Nothing Then
+                lConexaoPostgre.FechaConexao()
+            End If
 
         End Try
 
@@ -425,7 +437,7 @@ Partial Public Class MenuServidor
 
         Dim lDvAzure As DataView
         Dim lDateCliente As DateTime
-        Dim lCont As Short
+        Dim lCont As Integer
         Dim lQuntidadeDeletada As Integer
 
 
@@ -517,7 +529,7 @@ Partial Public Class MenuServidor
     Private Function SgpImportaClienteCompleto() As Boolean
 
         Dim lDvAzure As DataView
-        Dim lCont As Short
+        Dim lCont As Integer
         Dim lQuntidadeDeletada As Integer
 
         SgpImportaClienteCompleto = False

@@ -235,7 +235,7 @@ Partial Public Class MenuServidor
     ''' Maps row pI of lDvCliente into lCliente and saves it. The result is True only when Incluir
     ''' or Alterar succeeds. Errors are shown and logged with pI.
     ''' </summary>
-    Private Function IncluiCliente(ByVal pI As Int16, ByVal pSeExisteAltera As Boolean) As Boolean
+    Private Function IncluiCliente(ByVal pI As Integer, ByVal pSeExisteAltera As Boolean) As Boolean
         Dim lExisteCodigo As Boolean
         lExisteCodigo = False
 
