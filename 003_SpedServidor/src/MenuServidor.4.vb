@@ -6,7 +6,7 @@ Partial Public Class MenuServidor
     Private Function SgpImportaNFeSaidaItem() As Boolean
         Dim vRetorno As Boolean
         Dim vDvMov As DataView
-        Dim vIndice As Short
+        Dim vIndice As Integer
         Dim vQtdExcluido As Integer = 0
         Dim vNumeroDocumento As Integer = 0
         Dim vOrdem As Integer = 0
@@ -112,7 +112,7 @@ Partial Public Class MenuServidor
                 lDvEntradaCab = lConexaoPostgre.MontaDS(lSbSQL.ToString).Tables(0).DefaultView
             End If
 
-            For vIndice = 0 To CShort(lDvEntradaCab.Count - 1)
+            For vIndice = 0 To lDvEntradaCab.Count - 1
 
                 lblMensagem.Text = "Aguarde... Importando NFeSaidaItem Doc(55) (" + (vIndice + 1).ToString + " de " + lDvEntradaCab.Count.ToString + " )"
 
@@ -132,6 +132,7 @@ Partial Public Class MenuServidor
                 End If
             Next
             lDvEntradaCab.Dispose()
+            vRetorno = True
         Catch ex As Exception
             MessageBox.Show(Me.GetType.Name & ".SgpImportaNFeSaidaItem Erro desconhecido." & vbNewLine & Err.Description, "Erro Desconhecido.", MessageBoxButtons.OK, MessageBoxIcon.Error)
             gFuncoesDiversas.CriaLog(Me.GetType.Name & ".SgpImportaNFeSaidaItem Erro desconhecido.", Err.Description, "lSbSQL=" & lSbSQL.ToString)

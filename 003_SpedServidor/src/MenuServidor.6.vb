@@ -985,7 +985,7 @@ Partial Public Class MenuServidor
     ''' Lê de lDvEntradaCab os nomes (aliases) que SgpImportaNFeSaidaItem seleciona. O PostgreSQL não
     ''' traz a ordem do ítem: vale pOrdem, a numeração que o laço faz por documento.
     ''' </summary>
-    Private Function IncluiMovimentoNotaFiscalItem(ByVal pI As Int16, ByVal pSeExisteAltera As Boolean, ByVal pOrdem As Integer) As Boolean
+    Private Function IncluiMovimentoNotaFiscalItem(ByVal pI As Integer, ByVal pSeExisteAltera As Boolean, ByVal pOrdem As Integer) As Boolean
         Dim lExiste As Boolean = False
 
         IncluiMovimentoNotaFiscalItem = False
