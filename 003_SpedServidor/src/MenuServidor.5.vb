@@ -10,9 +10,9 @@ Partial Public Class MenuServidor
     ''' </summary>
     Private Function SgpImportaProdutoAtualizacao() As Boolean
         Dim lDvProdutoAzure As DataView
-        ' lI is Int16, so a view with more than 32767 rows raises OverflowException in the loop.
-        ' The catch reports it after the earlier rows were already imported.
-        Dim lI As Int16
+        ' lI is Integer, so the loop can count past 32767 rows.
+        ' An error in the loop is reported by the catch after the earlier rows were already imported.
+        Dim lI As Integer
         Dim lDataAlteracao As Date
 
         SgpImportaProdutoAtualizacao = False
@@ -83,7 +83,7 @@ Partial Public Class MenuServidor
     ''' </summary>
     Private Function SgpImportaProdutoCompleto() As Boolean
         Dim lDvProdutoAzure As DataView
-        Dim lI As Int16
+        Dim lI As Integer
         Dim lTotalExclusao As Integer
 
         SgpImportaProdutoCompleto = False
@@ -160,7 +160,7 @@ Partial Public Class MenuServidor
     ''' </summary>
     Private Function SgpImportaReducaoZ() As Boolean
         Dim lDvReducaoZAzure As DataView
-        Dim lI As Int16
+        Dim lI As Integer
         Dim lTotalExclusao As Integer
 
         SgpImportaReducaoZ = False

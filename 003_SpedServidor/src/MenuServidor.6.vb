@@ -799,7 +799,7 @@ Partial Public Class MenuServidor
         Return If(lTelefone.Length = 11, Mid(lTelefone, 2, 10), lTelefone)
     End Function
 
-    Private Function IncluiProduto(ByVal pI As Int16, ByVal pSeExisteAltera As Boolean) As Boolean
+    Private Function IncluiProduto(ByVal pI As Integer, ByVal pSeExisteAltera As Boolean) As Boolean
         IncluiProduto = False
         Try
             With lDvProduto.Item(pI)
@@ -858,7 +858,7 @@ Partial Public Class MenuServidor
         End Try
     End Function
 
-    Private Function IncluiMovimentoReducaoZ(ByVal pI As Int16) As Boolean
+    Private Function IncluiMovimentoReducaoZ(ByVal pI As Integer) As Boolean
         IncluiMovimentoReducaoZ = False
         Try
             With lDvReducaoZ.Item(pI)
