@@ -92,7 +92,7 @@ Partial Public Class VerificaConsistenciaDados
                 OpenFileDialog1.Filter = "Arquivo Cat52 (*.*) |*.*"
                 OpenFileDialog1.FileName = lArq
                 OpenFileDialog1.Title = "Selecione o Arquivo CAT52 da ECF: " & pNumeroECF.ToString() & " NS da ECF: " & lEquipamentoECF.NumeroSerie & " do Dia: " & I.ToString()
-                OpenFileDialog1.ShowDialog()
+                If OpenFileDialog1.ShowDialog() <> System.Windows.Forms.DialogResult.OK Then OpenFileDialog1.FileName = ""
                 ' An empty name ends the whole method, not just this day. The remaining days and
                 ' both final passes are skipped.
                 If OpenFileDialog1.FileName = "" Then
@@ -142,6 +142,7 @@ Partial Public Class VerificaConsistenciaDados
 
             ' Encoding.Default reads the file in the system ANSI code page.
             Dim lArquivoCat52 As StreamReader = New StreamReader(lDir & lArq, Encoding.Default)
+            Try
             While lArquivoCat52.Peek() <> -1
                 lLinhaArq = lArquivoCat52.ReadLine()
                 ' Mid is 1-based, so every field position below counts from 1.
@@ -469,7 +470,9 @@ Partial Public Class VerificaConsistenciaDados
                         Exit While
                 End Select
             End While
-            lArquivoCat52.Close()
+            Finally
+                lArquivoCat52.Close()
+            End Try
 
 
         Next
