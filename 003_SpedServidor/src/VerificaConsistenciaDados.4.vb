@@ -36,6 +36,7 @@ Partial Public Class VerificaConsistenciaDados
                 lBuilderCliente.Append(";")
             Else
                 MessageBox.Show("O SGBD=" & lEmpresa.TipoBD & vbCrLf & "Da empresa=" & lEmpresa.Codigo & " - " & lEmpresa.NomeFantasia & vbCrLf & "Não é reconhecido pelo sistema.", "Tipo de Banco Não Identificado!", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                Exit Sub
             End If
 
             ' CONEXAO CLIENTE
@@ -44,7 +45,8 @@ Partial Public Class VerificaConsistenciaDados
             Application.DoEvents()
 
             lConexao = New cConexaoSgp(lBuilderCliente.ToString())
-            If (lConexao.AbreConexao) Then
+            If Not (lConexao.AbreConexao) Then
+                Exit Sub
             End If
 
         Catch ex As Exception
@@ -100,6 +102,7 @@ Partial Public Class VerificaConsistenciaDados
                             "Erro:" & Err.Description, "Erro Desconhecido!", MessageBoxButtons.OK, MessageBoxIcon.Error)
             gFuncoesDiversas.CriaLog(Me.GetType().Name + ".CriticaDemonstracaoEncerranteLmc Erro desconhecido.", Err.Description, "")
 
+            lConexao.FechaConexao()
             Exit Sub
         End Try
 
@@ -162,7 +165,7 @@ Partial Public Class VerificaConsistenciaDados
                 lEcf = 0
 
                 ' se existir quantidade calcula e joga na const. lVlCabecQtd
-                If Not lDsCabec(i).Item("Quantidade") = Nothing Then
+                If Not IsDBNull(lDsCabec(i).Item("Quantidade")) Then
                     lVlCabecQtde = Decimal.Parse(lDsCabec(i).Item("Quantidade").ToString)
                     lCupom = lDsCabec(i).Item("Numero do Cupom")
                     lData = lDsCabec(i).Item("Data")
@@ -172,7 +175,7 @@ Partial Public Class VerificaConsistenciaDados
                 End If
 
                 ' se existir quantidade calcula e joga na const. lVlItemQtd
-                If Not lDsItem(i).Item("Quantidade") = Nothing Then
+                If Not IsDBNull(lDsItem(i).Item("Quantidade")) Then
                     lVlItemQtde = Decimal.Parse(lDsItem(i).Item("Quantidade").ToString)
 
                     'continua recuperando CUPOM, DATA E ECF (serve como chave composta)
@@ -207,7 +210,7 @@ Partial Public Class VerificaConsistenciaDados
                 'define e calcula variavel lStrDiferenca e lVlCabec/lVlItem
 
                 ' se existir valor total calcula e joga na const. lVlCabecQtd
-                If Not lDsCabec(i).Item("Valor Total") = Nothing Then
+                If Not IsDBNull(lDsCabec(i).Item("Valor Total")) Then
                     lVlCabecQtde = Decimal.Parse(lDsCabec(i).Item("Valor Total").ToString)
 
                     'continua recuperando CUPOM, DATA E ECF (serve como chave composta)
@@ -219,7 +222,7 @@ Partial Public Class VerificaConsistenciaDados
                 End If
 
                 ' se existir valor total calcula e joga na const. lVlItemQtd
-                If Not lDsItem(i).Item("Valor Total") = Nothing Then
+                If Not IsDBNull(lDsItem(i).Item("Valor Total")) Then
                     lVlItemQtde = Decimal.Parse(lDsItem(i).Item("Valor Total").ToString)
 
                     'continua recuperando CUPOM, DATA E ECF (serve como chave composta)
