@@ -824,10 +824,11 @@ Partial Public Class VerificaConsistenciaDados
                             "Erro:" & Err.Description, _
                             "Erro Desconhecido!", MessageBoxButtons.OK, MessageBoxIcon.Error)
             gFuncoesDiversas.CriaLog(Me.GetType.Name & ".LoopImportaDoSgp Erro desconhecido.", Err.Description, "")
+            lConexaoBdCliente.FechaConexao()
             Exit Sub
         End Try
-        ' The local connection is closed only when both Try blocks finish, because each Catch
-        ' leaves through Exit Sub first.
+        ' The local connection is closed here when both Try blocks finish; the second Catch
+        ' closes it itself before leaving through Exit Sub.
         lConexaoBdCliente.FechaConexao()
     End Sub
 
