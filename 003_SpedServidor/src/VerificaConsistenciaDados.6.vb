@@ -198,30 +198,33 @@ Partial Public Class VerificaConsistenciaDados
                     lLinha.Append("%")
                     lLinha.Append(" - Cupom Fiscal = ")
                     lLinha.Append(Format(lValorCupomFiscal, "##,###,##0.00"))
-                    lLinha.Append(lDvCupomFiscalItem.Item(lCount)("Aliquota ICMS").ToString)
+                    lLinha.Append(" - " & lDvCupomFiscalItem.Item(lCount)("Aliquota ICMS").ToString)
                     lLinha.Append("%")
                     lArquivoGravacao.WriteLine(lLinha.ToString)
                 End If
 
 
                 ' Filters by date only, because these data sets were already limited to this ECF.
-                ' The zero-rate check sits inside the per-rate loop, so for a date with several
-                ' ICMS rates, each of its divergences is written once per rate row.
+                ' The zero-rate check sits inside the per-rate loop, so it runs only on the first
+                ' rate row of each date.
                 lSbSQL.Clear()
                 lSbSQL.Append("Data = ")
                 lSbSQL.Append(gFuncoesDiversas.PreparaData(lDvCupomFiscalItem.Item(lCount)("Data"), gFuncoesDiversas.bdEnumAzure))
                 lDvCupomFiscalItemSemAliquota.RowFilter = lSbSQL.ToString
                 lDvCupomFiscalItemAliquotaSemCupom.RowFilter = lSbSQL.ToString
 
-                If lDvCupomFiscalItemSemAliquota.Count > 0 Then
+                If lDvCupomFiscalItemSemAliquota.Count > 0 AndAlso (lCount = 0 OrElse lDvCupomFiscalItem.Item(lCount)("Data") <> lDvCupomFiscalItem.Item(lCount - 1)("Data")) Then
 
                     For lCount2 = 0 To lDvCupomFiscalItemSemAliquota.Count - 1
 
-                        ' Rows are paired by position across the two views. This relies on both
-                        ' filtered views holding the same aliquota codes in the same order. Unlike
-                        ' the rated path, the surcharge is not added here. Example: Total 100.00
-                        ' minus TotalDesconto 3.00 gives 97.00.
-                        lValorCupomFiscal = lDvCupomFiscalItemSemAliquota.Item(lCount2)("Total") - lDvCupomFiscalItemAliquotaSemCupom.Item(lCount2)("TotalDesconto")
+                        ' The discount row is looked up by date and aliquota code; a code with no
+                        ' discount row has no discount. As in the rated path, the surcharge is
+                        ' added. Example: Total 100.00 minus TotalDesconto 3.00 gives 97.00.
+                        lDvCupomFiscalItemAliquotaSemCupom.RowFilter = lSbSQL.ToString & " AND [Codigo da Aliquota] = " & lDvCupomFiscalItemSemAliquota.Item(lCount2)("Codigo da Aliquota").ToString
+                        lValorCupomFiscal = lDvCupomFiscalItemSemAliquota.Item(lCount2)("Total") + lDvCupomFiscalItemSemAliquota.Item(lCount2)("TotalAcrescimo")
+                        If lDvCupomFiscalItemAliquotaSemCupom.Count > 0 Then
+                            lValorCupomFiscal = lValorCupomFiscal - lDvCupomFiscalItemAliquotaSemCupom.Item(0)("TotalDesconto")
+                        End If
 
                         ' Codes 1, 2 and 3 map to Isentas, Substituicao and NaoIncidencia. Any
                         ' other code is passed over without a report line.
