@@ -11,8 +11,8 @@ Partial Public Class VerificaConsistenciaDados
     ''' the sum of its item totals.
     ''' </summary>
     Private Sub LoopCorrigeCupom4Casas_55()
-        ' Int16 limits each pass to 32767 rows; a larger result overflows the counter.
-        Dim lIndice As Int16
+        ' Int32 holds the row count of each pass.
+        Dim lIndice As Int32
         Dim lErro As Boolean
         Dim lDv As DataView
         Dim lValor As String
@@ -92,13 +92,14 @@ Partial Public Class VerificaConsistenciaDados
         End If
 
         ' This must run after the first pass, because it sums the Valor Total values just
-        ' rewritten. Every item in range counts, whatever its [Item Cancelado] flag.
+        ' rewritten. Items flagged [Item Cancelado] are left out of the sum.
         lSbSQL.Clear()
         lSbSQL.Append("SELECT [Codigo da Ecf], Data, [Numero do Cupom], SUM([Valor Total]) AS TOTAL")
         lSbSQL.Append("  FROM MovimentoCupomFiscalItem")
         lSbSQL.Append(" WHERE empresa = " & gFuncoesDiversas.gEmpresaAzure.ToString())
         lSbSQL.Append("   AND Data >= " & gFuncoesDiversas.PreparaData(CDate(txtDataInicial.Text), gFuncoesDiversas.bdEnumAzure))
         lSbSQL.Append("   AND Data <= " & gFuncoesDiversas.PreparaData(CDate(txtDataFinal.Text), gFuncoesDiversas.bdEnumAzure))
+        lSbSQL.Append("   AND [Item Cancelado] = " & gFuncoesDiversas.PreparaBooleano(False, gFuncoesDiversas.bdEnumAzure))
         lSbSQL.Append(" GROUP BY [Codigo da Ecf], Data, [Numero do Cupom]")
         lSbSQL.Append(" ORDER BY [Codigo da Ecf], Data, [Numero do Cupom]")
 
