@@ -98,14 +98,13 @@ Partial Public Class VerificaConsistenciaDados
                 Mid(lNomeArquivo, 4, 5) = Mid(lEquipamentoECF.NumeroSerie, 11, 5)
             End If
 
-            ' Still missing, so the user is asked for the file. An empty file name stops the loop
-            ' for all remaining days of this ECF, not just this day.
+            ' Still missing, so the user is asked for the file. A cancel or an empty file name
+            ' stops the loop for all remaining days of this ECF, not just this day.
             If Not System.IO.File.Exists(lDiretorio & lNomeArquivo) Then
                 Me.OpenFileDialog1.Filter = "Arquivo Cat52 (*.*) |*.*"
                 Me.OpenFileDialog1.FileName = lNomeArquivo
                 Me.OpenFileDialog1.Title = "Selecione o Arquivo CAT52 da ECF: " & pNumeroECF.ToString & " NS da ECF: " & lEquipamentoECF.NumeroSerie & " do Dia: " & lDiasBematech.ToString
-                Me.OpenFileDialog1.ShowDialog()
-                If Me.OpenFileDialog1.FileName = "" Then
+                If Me.OpenFileDialog1.ShowDialog() <> Windows.Forms.DialogResult.OK OrElse Me.OpenFileDialog1.FileName = "" Then
                     lLinha.Clear()
                     lLinha.Append("   ** Arquivo não selecionado pelo usuário. Por este movito não será possível fazer o processamento.")
                     lArquivoGravacao.WriteLine(lLinha.ToString)
@@ -449,9 +448,15 @@ Partial Public Class VerificaConsistenciaDados
                     Exit Sub
                 End If
 
-                ' Existing records are checked for the start date only, yet files for the whole
-                ' range are written below.
-                If lSgpMovimentoCat52.LocalizarCodigo(gFuncoesDiversas.gEmpresaBD, 0, lDataInicial, "NOT", "MFD") Then
+                ' Existing records are checked day by day until one is found in the range, and
+                ' files for the whole range are written below.
+                Dim lDataBusca As Date = lDataInicial
+                Dim lExisteCat52 As Boolean = False
+                While Not lExisteCat52 AndAlso lDataBusca <= lDataFinal
+                    lExisteCat52 = lSgpMovimentoCat52.LocalizarCodigo(gFuncoesDiversas.gEmpresaBD, 0, lDataBusca, "NOT", "MFD")
+                    lDataBusca = lDataBusca.AddDays(1)
+                End While
+                If lExisteCat52 Then
                     Me.lblMensagem.Text = "Aguarde... Gravando no computador local os Arquivos Cat52..."
                     Application.DoEvents()
                     If lSgpMovimentoCat52.GravaArquivosNoHD(gFuncoesDiversas.gEmpresaBD, lDataInicial, lDataFinal, "C:\Arquivos_SpedCerrado", "NOT", "MFD") Then
@@ -468,6 +473,7 @@ Partial Public Class VerificaConsistenciaDados
                 ' Errors are only logged, with no message to the user; Finally still clears the
                 ' label.
                 gFuncoesDiversas.CriaLog(Me.GetType.Name & ".btnDownloadCat52_Click Erro desconhecido.", Err.Description, "")
+                lConexaoSgpNuvem.FechaConexao()
             Finally
                 Me.lblMensagem.Text = ""
                 Application.DoEvents()
