@@ -36,6 +36,8 @@ Partial Public Class VerificaConsistenciaDados
 
             Catch ex As Exception
                 gFuncoesDiversas.CriaLog(Me.GetType().Name & ".btnDownloadMfd_Click Erro desconhecido.", Err.Description)
+                lConexaoSgpNuvem.FechaConexao()
+                MessageBox.Show("Erro ao baixar os arquivos MFD.", "Erro no Download MFD!", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Finally
                 ' Finally also runs on the Exit Sub above, so the status label is cleared on every
                 ' path.
@@ -169,8 +171,9 @@ Partial Public Class VerificaConsistenciaDados
             ' closed after both.
             If gConexaoAzure.AbreConexao() Then
 
-                DefineEmpresa(cboEmpresa.SelectedValue)
-                LoopCorrigeCupomItemCancelado()
+                If DefineEmpresa(cboEmpresa.SelectedValue) Then
+                    LoopCorrigeCupomItemCancelado()
+                End If
                 gConexaoAzure.FechaConexao()
             Else
                 MessageBox.Show("Erro ao conectar com banco de dados Azure.", "Erro de Conexão com a Internet.", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -189,8 +192,9 @@ Partial Public Class VerificaConsistenciaDados
             dtgvTabela.Focus()
             If gConexaoAzure.AbreConexao() Then
 
-                DefineEmpresa(cboEmpresa.SelectedValue)
-                LoopCorrigeCupom4Casas_55()
+                If DefineEmpresa(cboEmpresa.SelectedValue) Then
+                    LoopCorrigeCupom4Casas_55()
+                End If
                 gConexaoAzure.FechaConexao()
             Else
                 MessageBox.Show("Erro ao conectar com banco de dados Azure.", "Erro de Conexão com a Internet.", MessageBoxButtons.OK, MessageBoxIcon.Error)
