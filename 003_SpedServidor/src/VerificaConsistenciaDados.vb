@@ -40,12 +40,11 @@ Partial Public Class VerificaConsistenciaDados
     Private lNomeArquivo As String
     Private lArquivoGravacao As StreamWriter
     ''' <summary>
-    ''' These defaults are converted from strings using the current culture, so they assume
-    ''' day-first date order. Under a month-first culture the day 31 cannot be read as a month, and
-    ''' building the form throws.
+    ''' These defaults are date literals (month-first), so they do not depend on the current
+    ''' culture's date order.
     ''' </summary>
-    Private lDataInicial As Date = "01/07/2011"
-    Private lDataFinal As Date = "31/07/2011"
+    Private lDataInicial As Date = #7/1/2011#
+    Private lDataFinal As Date = #7/31/2011#
     Private lColunaGridTabelaCriada As Boolean = False
     Private lErroGerarArquivo As Boolean = False
     Private lNovoArquivoCat52 As String = ""
