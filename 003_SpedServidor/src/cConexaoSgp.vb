@@ -6,6 +6,7 @@ Public Class cConexaoSgp
 
 #Region "Atributos da Classe"
     Private lConnSgp As OleDb.OleDbConnection
+    Private lTransacao As OleDb.OleDbTransaction
 #End Region
 
 #Region "Propriedades"
@@ -47,11 +48,13 @@ Public Class cConexaoSgp
     End Function
 
     Public Sub ConfirmaTransacao()
-        lConnSgp.BeginTransaction.Commit()
+        lTransacao.Commit()
+        lTransacao = Nothing
     End Sub
 
     Public Sub DesfazTransacao()
-        lConnSgp.BeginTransaction.Rollback()
+        lTransacao.Rollback()
+        lTransacao = Nothing
     End Sub
 
     ''' <summary>
@@ -65,6 +68,7 @@ Public Class cConexaoSgp
         lResposta = False
         Try
             lSqlCmd = New OleDb.OleDbCommand(pSQL, lConnSgp)
+            lSqlCmd.Transaction = lTransacao
             lSqlCmd.CommandTimeout = pTempo
             lSqlCmd.ExecuteNonQuery()
             lResposta = True
@@ -96,7 +100,7 @@ Public Class cConexaoSgp
     End Function
 
     Public Sub IniciaTransacao()
-        lConnSgp.BeginTransaction()
+        lTransacao = lConnSgp.BeginTransaction()
     End Sub
 
     ''' <summary>
@@ -107,6 +111,7 @@ Public Class cConexaoSgp
         Dim new_ds As New DataSet
         Try
             Dim data_adapter As New OleDb.OleDbDataAdapter(pSQL, lConnSgp)
+            data_adapter.SelectCommand.Transaction = lTransacao
             data_adapter.Fill(new_ds)
             Return new_ds
         Catch
@@ -128,6 +133,7 @@ Public Class cConexaoSgp
 
         Try
             lSqlCmd = New OleDb.OleDbCommand(pSQL, lConnSgp)
+            lSqlCmd.Transaction = lTransacao
             lSqlCmd.CommandTimeout = pTempo
             lResposta = lSqlCmd.ExecuteScalar
         Catch
