@@ -6,6 +6,7 @@ Public Class cConexaoSgpNuvem
 
 #Region "Propriedades"
     Public Property StringDeConexao As String
+    Private Shared mTransacao As OleDb.OleDbTransaction
 #End Region
 
 #Region "Core da Classe"
@@ -26,11 +27,13 @@ Public Class cConexaoSgpNuvem
     End Function
 
     Public Sub ConfirmaTransacao()
-        gBdFuncoesDiversas.gConnSgpNuvem.BeginTransaction.Commit()
+        mTransacao.Commit()
+        mTransacao = Nothing
     End Sub
 
     Public Sub DesfazTransacao()
-        gBdFuncoesDiversas.gConnSgpNuvem.BeginTransaction.Rollback()
+        mTransacao.Rollback()
+        mTransacao = Nothing
     End Sub
 
     ''' <summary>
@@ -44,6 +47,7 @@ Public Class cConexaoSgpNuvem
         lResposta = False
         Try
             lSqlCmd = New OleDb.OleDbCommand(pSQL, gBdFuncoesDiversas.gConnSgpNuvem)
+            lSqlCmd.Transaction = mTransacao
             lSqlCmd.CommandTimeout = pTempo
             lSqlCmd.ExecuteNonQuery()
             lResposta = True
@@ -74,7 +78,7 @@ Public Class cConexaoSgpNuvem
     End Function
 
     Public Sub IniciaTransacao()
-        gBdFuncoesDiversas.gConnSgpNuvem.BeginTransaction()
+        mTransacao = gBdFuncoesDiversas.gConnSgpNuvem.BeginTransaction()
     End Sub
 
     ''' <summary>
@@ -84,6 +88,7 @@ Public Class cConexaoSgpNuvem
         Dim new_ds As New DataSet
         Try
             Dim data_adapter As New OleDb.OleDbDataAdapter(pSQL, gBdFuncoesDiversas.gConnSgpNuvem)
+            data_adapter.SelectCommand.Transaction = mTransacao
             data_adapter.Fill(new_ds)
             Return new_ds
         Catch
@@ -104,6 +109,7 @@ Public Class cConexaoSgpNuvem
 
         Try
             lSqlCmd = New OleDb.OleDbCommand(pSQL, gBdFuncoesDiversas.gConnSgpNuvem)
+            lSqlCmd.Transaction = mTransacao
             lSqlCmd.CommandTimeout = pTempo
             lResposta = lSqlCmd.ExecuteScalar
         Catch
