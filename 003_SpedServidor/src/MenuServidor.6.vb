@@ -752,7 +752,7 @@ Partial Public Class MenuServidor
 
 #Region "Inclusão no Azure"
 
-    Private Function IncluiFornecedor(ByVal pI As Int16, ByVal pSeExisteAltera As Boolean) As Boolean
+    Private Function IncluiFornecedor(ByVal pI As Integer, ByVal pSeExisteAltera As Boolean) As Boolean
         IncluiFornecedor = False
         Try
             With lDvFornecedor.Item(pI)
@@ -831,7 +831,7 @@ Partial Public Class MenuServidor
         End Try
     End Function
 
-    Private Function IncluiProdutoGrupo(ByVal pI As Int16) As Boolean
+    Private Function IncluiProdutoGrupo(ByVal pI As Integer) As Boolean
         IncluiProdutoGrupo = False
         Try
             If lProdutoGrupo.LocalizarCodigo(gFuncoesDiversas.gEmpresaAzure, lDvAuxiliar(pI)("Codigo")) Then
@@ -895,7 +895,7 @@ Partial Public Class MenuServidor
         End Try
     End Function
 
-    Private Function IncluiMovimentoCupomFiscalCabecalho(ByVal pI As Int16) As Boolean
+    Private Function IncluiMovimentoCupomFiscalCabecalho(ByVal pI As Integer) As Boolean
         IncluiMovimentoCupomFiscalCabecalho = True
         Try
             With lDvCupomFiscal.Item(pI)
@@ -932,7 +932,7 @@ Partial Public Class MenuServidor
     ''' <summary>
     ''' A unidade vem do Produto do Azure; CST, CFOP e PIS/COFINS (de saída) do ProdutoGrupo do produto.
     ''' </summary>
-    Private Function IncluiMovimentoCupomFiscalItem(ByVal pI As Int16) As Boolean
+    Private Function IncluiMovimentoCupomFiscalItem(ByVal pI As Integer) As Boolean
         IncluiMovimentoCupomFiscalItem = False
         Try
             With lDvCupomFiscal.Item(pI)
@@ -1073,7 +1073,7 @@ Partial Public Class MenuServidor
     ''' Lê de lDvEntradaCab os mesmos nomes que IncluiMovimentoNotaFiscalItem; as colunas que só algumas
     ''' origens têm (valores, chave, combustível, inutilizada) ficam zeradas quando faltam.
     ''' </summary>
-    Private Function IncluiMovimentoNotaFiscalCabecalho(ByVal pI As Int16) As Boolean
+    Private Function IncluiMovimentoNotaFiscalCabecalho(ByVal pI As Integer) As Boolean
         IncluiMovimentoNotaFiscalCabecalho = False
         Try
             With lMovimentoNotaFiscalCabecalho
@@ -1124,7 +1124,7 @@ Partial Public Class MenuServidor
     ''' O complemento de água/energia/comunicação do cabeçalho que IncluiMovimentoNotaFiscalCabecalho
     ''' acabou de gravar (altera o que já existe).
     ''' </summary>
-    Private Function IncluiMovimentoNotaFiscalAguaEnergia(ByVal pI As Int16) As Boolean
+    Private Function IncluiMovimentoNotaFiscalAguaEnergia(ByVal pI As Integer) As Boolean
         IncluiMovimentoNotaFiscalAguaEnergia = False
         Try
             With lMovimentoNotaFiscalAguaEnergia
@@ -1151,7 +1151,7 @@ Partial Public Class MenuServidor
         End Try
     End Function
 
-    Private Function IncluiProdutoInventario(ByVal pI As Int16) As Boolean
+    Private Function IncluiProdutoInventario(ByVal pI As Integer) As Boolean
         IncluiProdutoInventario = False
         Try
             lProdutoInventario.Empresa = gFuncoesDiversas.gEmpresaAzure
@@ -1170,7 +1170,7 @@ Partial Public Class MenuServidor
     ''' <summary>
     ''' EntradaCombustivel e MedicaoCombustivel têm as mesmas colunas (por dia e tanque).
     ''' </summary>
-    Private Function IncluiCombustivelTanque(ByVal pCombustivel As Object, ByVal pI As Int16) As Boolean
+    Private Function IncluiCombustivelTanque(ByVal pCombustivel As Object, ByVal pI As Integer) As Boolean
         IncluiCombustivelTanque = False
         Try
             pCombustivel.Empresa = gFuncoesDiversas.gEmpresaAzure
@@ -1188,7 +1188,7 @@ Partial Public Class MenuServidor
     ''' A saída do bico no LMC inclui a aferição: a venda é o resto (VerificaConsistenciaDados compara
     ''' Venda + Afericao com [Quantidade da Saida]).
     ''' </summary>
-    Private Function IncluiMovimentoBico(ByVal pI As Int16) As Boolean
+    Private Function IncluiMovimentoBico(ByVal pI As Integer) As Boolean
         IncluiMovimentoBico = False
         Try
             lMovimentoBico.Empresa = gFuncoesDiversas.gEmpresaAzure
@@ -1208,7 +1208,7 @@ Partial Public Class MenuServidor
         End Try
     End Function
 
-    Private Function IncluiMovimentoNfeCupom(ByVal pI As Int16) As Boolean
+    Private Function IncluiMovimentoNfeCupom(ByVal pI As Integer) As Boolean
         IncluiMovimentoNfeCupom = False
         Try
             With lDvMovimentoNFeCupom.Item(pI)
@@ -1239,8 +1239,8 @@ Partial Public Class MenuServidor
     ''' O laço dos SgpImporta*: mostra o andamento em lblMensagem e avisa das linhas que pInclui não
     ''' gravou, seguindo com as outras.
     ''' </summary>
-    Private Sub LoopInclui(ByVal pDv As DataView, ByVal pNome As String, ByVal pCampo As String, ByVal pInclui As Func(Of Int16, Boolean))
-        Dim lI As Int16
+    Private Sub LoopInclui(ByVal pDv As DataView, ByVal pNome As String, ByVal pCampo As String, ByVal pInclui As Func(Of Integer, Boolean))
+        Dim lI As Integer
 
         For lI = 0 To pDv.Count - 1
             lblMensagem.Text = "Aguarde... Importando " & pNome & " ( " & (lI + 1).ToString & " de " & pDv.Count.ToString & " )"
@@ -1328,7 +1328,7 @@ Partial Public Class MenuServidor
     ''' <summary>
     ''' O valor de pColuna na linha pI, ou pPadrao quando a leitura não tem a coluna ou ela é nula.
     ''' </summary>
-    Private Function Coluna(ByVal pDv As DataView, ByVal pI As Int16, ByVal pColuna As String, ByVal pPadrao As Object) As Object
+    Private Function Coluna(ByVal pDv As DataView, ByVal pI As Integer, ByVal pColuna As String, ByVal pPadrao As Object) As Object
         If Not pDv.Table.Columns.Contains(pColuna) OrElse IsDBNull(pDv(pI)(pColuna)) Then Return pPadrao
         Return pDv(pI)(pColuna)
     End Function
