@@ -152,6 +152,7 @@ Public Class cCliente
             da.Fill(Ds, "Cliente")
             MontaDS = Ds
         Catch
+            gFuncoesDiversas.CriaLog(Me.GetType.Name & ":MontaDS - Erro", Err.Description, pSQL)
             MontaDS = Ds
         End Try
     End Function

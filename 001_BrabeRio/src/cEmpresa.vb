@@ -280,6 +280,7 @@ Public Class cEmpresa
 
             MontaDS = xDS
         Catch
+            gFuncoesDiversas.CriaLog(Me.GetType.Name & ":MontaDS - Erro", Err.Description, pSQL)
             MontaDS = xDS
         End Try
     End Function

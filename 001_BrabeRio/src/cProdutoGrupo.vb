@@ -163,6 +163,7 @@ Public Class cProdutoGrupo
             xDr.Fill(xDs, "ProdutoGrupo")
             Return xDs
         Catch
+            gFuncoesDiversas.CriaLog(Me.GetType.Name & ":MontaDS - Erro", Err.Description, pSQL)
             Return xDs
         End Try
     End Function

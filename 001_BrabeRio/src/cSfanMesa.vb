@@ -165,6 +165,7 @@ Public Class cSfanMesa
             daDados.Fill(dataSetR, "BI_Mesa")
             Return dataSetR
         Catch
+            gFuncoesDiversas.CriaLog(Me.GetType.Name & ":MontaDS - Erro", Err.Description, pSQL)
             Return dataSetR
         End Try
     End Function

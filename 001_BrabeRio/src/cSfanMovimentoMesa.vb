@@ -152,6 +152,7 @@ Public Class cSfanMovimentoMesa
             Dim xDaTabela As New SqlClient.SqlDataAdapter(pSQL, gBdFuncoesDiversas.gConnAzureMobile)
             xDaTabela.Fill(MontaDS, "BI_Movimento_Mesa")
         Catch
+            gFuncoesDiversas.CriaLog(Me.GetType.Name & ":MontaDS - Erro", Err.Description, pSQL)
         End Try
     End Function
 

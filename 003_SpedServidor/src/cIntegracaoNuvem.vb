@@ -135,8 +135,9 @@ Public Class cIntegracaoNuvem
             Return gDsDados
 
         Catch ex As Exception
-            ' On any error, the caller gets back the data set as filled so far, with nothing
-            ' logged. This cannot be told apart from an empty result.
+            ' On any error, the caller gets back the data set as filled so far, and the error is
+            ' logged.
+            gFuncoesDiversas.CriaLog(Me.GetType.Name & ":MontaDS - Erro", Err.Description, pSQL)
             Return gDsDados
         End Try
     End Function
