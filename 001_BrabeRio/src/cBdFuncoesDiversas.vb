@@ -284,6 +284,7 @@ Public Class cBdFuncoesDiversas
                 End If
             Catch
                 gFuncoesDiversas.CriaLog(pClasseRotinaOrigem & " - cBdFuncoesDiversas:LocalizarRegistroAzureMobile - Erro", Err.Description, sbSQL.ToString)
+                FechaCmdDataReaderAzureMobile(True, True)
             End Try
         Finally
             If pFecha And Not pAtribuiValor Then FechaCmdDataReaderAzureMobile(True, True)
@@ -309,6 +310,7 @@ Public Class cBdFuncoesDiversas
                 End If
             Catch
                 gFuncoesDiversas.CriaLog(pClasseRotinaOrigem & " - cBdFuncoesDiversas:LocalizarRegistroSgp - Erro", Err.Description, sbSQL.ToString)
+                FechaCmdDataReaderSgp(True, True)
             End Try
         Finally
             If pFecha And Not pAtribuiValor Then FechaCmdDataReaderSgp(True, True)
@@ -334,6 +336,7 @@ Public Class cBdFuncoesDiversas
                 End If
             Catch
                 gFuncoesDiversas.CriaLog(pClasseRotinaOrigem & " - cBdFuncoesDiversas:LocalizarRegistroSfa - Erro", Err.Description, sbSQL.ToString)
+                FechaCmdDataReaderSfa(True, True)
             End Try
         Finally
             If pFecha And Not pAtribuiValor Then FechaCmdDataReaderSfa(True, True)
@@ -359,6 +362,7 @@ Public Class cBdFuncoesDiversas
                 End If
             Catch
                 gFuncoesDiversas.CriaLog(pClasseRotinaOrigem & " - cBdFuncoesDiversas:LocalizarRegistroSgpNuvem - Erro", Err.Description, sbSQL.ToString)
+                FechaCmdDataReaderSgpNuvem(True, True)
             End Try
         Finally
             If pFecha And Not pAtribuiValor Then FechaCmdDataReaderSgpNuvem(True, True)
