@@ -133,8 +133,9 @@ Partial Public Class GeraArquivoSpedFiscal
             Else
 
                 lSbSQL.Clear()
-                ' VL_OPR is the item total minus the discount, counting only non-cancelled items.
-                lSbSQL.Append("SELECT [Codigo da Ecf], Data, [CST ICMS], CFOP, [Aliquota ICMS], SUM([Valor Total] - [Valor do Desconto]) AS VL_OPR")
+                ' VL_OPR is the item total minus the discount plus the surcharge, counting only
+                ' non-cancelled items.
+                lSbSQL.Append("SELECT [Codigo da Ecf], Data, [CST ICMS], CFOP, [Aliquota ICMS], SUM([Valor Total] - [Valor do Desconto] + [Valor do Acrescimo]) AS VL_OPR")
                 lSbSQL.Append(" FROM MovimentoCupomFiscalItem")
                 lSbSQL.Append(" WHERE Empresa = " & gFuncoesDiversas.gEmpresaAzure.ToString)
                 lSbSQL.Append("   AND [Codigo da Ecf] = " & pEcfNumero.ToString)
