@@ -579,7 +579,7 @@ Partial Public Class GeraArquivoEfdPisCofins
 
     Private Sub GeraRegistro0150Fornecedor(pEmpresa As Short)
         Dim lDataView As New DataView
-        Dim lA As Int16
+        Dim lA As Integer
 
 
         lblMensagem.Text = "Aguarde... Gerando Registro 0150 - Fornecedor"

@@ -26,7 +26,7 @@ Partial Public Class GeraArquivoEfdPisCofins
 
             If vDV.Count > 0 Then
 
-                For vCont As Int16 = 0 To vDV.Count - 1
+                For vCont As Integer = 0 To vDV.Count - 1
                     ' Find returns the matching code, which converts to True unless that code is
                     ' zero, so only products already collected in lListaProduto are written.
                     If lListaProduto.Find(Function(p) p = vDV(vCont).Item("Codigo")) Then

@@ -421,7 +421,7 @@ Partial Public Class GeraArquivoSpedFiscal
     ''' </summary>
     Private Sub GeraRegistro0150Cliente()
         Dim lDataView As New DataView
-        Dim lPosicao As Short
+        Dim lPosicao As Integer
 
         Try
             lblMensagem.Text = "Aguarde... Gerando Registro 0150 - Cliente"
@@ -442,7 +442,7 @@ Partial Public Class GeraArquivoSpedFiscal
 
             lDataView = gConexaoAzure.MontaDS(lSbSQL.ToString, "Cliente").Tables(0).DefaultView
             If lDataView.Count > 0 Then
-                For lPosicao = 0 To CShort(lDataView.Count - 1)
+                For lPosicao = 0 To lDataView.Count - 1
                     ' Same filter as for card operators: codes absent from lListaParticipante, and
                     ' code 0, produce no line.
                     If lListaParticipante.Find(Function(codigo) codigo = lDataView.Item(lPosicao).Item("Codigo")) Then
