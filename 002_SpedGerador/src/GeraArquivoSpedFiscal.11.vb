@@ -243,7 +243,7 @@ Partial Public Class GeraArquivoSpedFiscal
 					lTotalC350 += 1
 
 					GeraRegistroC370(lDVMovimento.Item(lRegistro)("Data da Emissao"), lDVMovimento.Item(lRegistro)("Codigo do Modelo"), lDVMovimento.Item(lRegistro)("Serie"), lDVMovimento.Item(lRegistro)("Numero"), lDVMovimento.Item(lRegistro)("Codigo do Participante"))
-					GeraRegistroC390(pData)
+					GeraRegistroC390(lDVMovimento.Item(lRegistro)("Data da Emissao"))
 
 				Next
 			End If
