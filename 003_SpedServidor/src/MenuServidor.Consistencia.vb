@@ -6,9 +6,10 @@ Partial Public Class MenuServidor
     ''' from gString as codigo|@|dataInicial|@|dataFinal|@|.
     ''' </summary>
     Private Sub VerificaConsistenciaDosDadosToolStripMenuItem_Click(sender As System.Object, e As System.EventArgs) Handles VerificaConsistenciaDosDadosToolStripMenuItem.Click
-        Dim lVerifica As New VerificaConsistenciaDados
-        gString = cboEmpresa.SelectedValue & "|@|" & txtDataInicial.Text & "|@|" & txtDataFinal.Text & "|@|"
-        lVerifica.ShowDialog()
+        Using lVerifica As New VerificaConsistenciaDados
+            gString = cboEmpresa.SelectedValue & "|@|" & txtDataInicial.Text & "|@|" & txtDataFinal.Text & "|@|"
+            lVerifica.ShowDialog()
+        End Using
     End Sub
 
 End Class

@@ -18,8 +18,9 @@ Partial Public Class MenuServidor
     End Sub
 
     Private Sub ImportaDadosDaNúvemParaBDDoClienteToolStripMenuItem_Click(sender As System.Object, e As System.EventArgs) Handles ImportaDadosDaNúvemParaBDDoClienteToolStripMenuItem.Click
-        Dim lImporta As New ImportaNuvemParaCliente
-        lImporta.ShowDialog()
+        Using lImporta As New ImportaNuvemParaCliente
+            lImporta.ShowDialog()
+        End Using
     End Sub
 
     Private Function IntegracaoNuvemCupomFiscalCabecalho(ByVal pChaveAcesso As String, ByVal pTipoOperacao As String) As Boolean

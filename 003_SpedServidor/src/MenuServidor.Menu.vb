@@ -14,8 +14,9 @@ Partial Public Class MenuServidor
     Private Sub ManuteçãoDoBDToolStripMenuItem_Click(sender As System.Object, e As System.EventArgs) Handles ManuteçãoDoBDToolStripMenuItem.Click
         ' ExportaImportaDados lê a empresa e o período do gString.
         gString = cboEmpresa.SelectedValue & "|@|" & txtDataInicial.Text & "|@|" & txtDataFinal.Text & "|@|"
-        Dim lExportaImporta As New ExportaImportaDados
-        lExportaImporta.ShowDialog()
+        Using lExportaImporta As New ExportaImportaDados
+            lExportaImporta.ShowDialog()
+        End Using
     End Sub
 
     Private Sub AlteraGrupoDeItemDoCupomFiscalToolStripMenuItem_Click(sender As System.Object, e As System.EventArgs) Handles AlteraGrupoDeItemDoCupomFiscalToolStripMenuItem.Click
