@@ -56,6 +56,7 @@ Partial Public Class VerificaConsistenciaDados
                 lStrConexaoBdCliente.Append(";")
             Else
                 MessageBox.Show("O SGBD=" & lEmpresa.TipoBD & Chr(13) & Chr(10) & "Da empresa=" & lEmpresa.Codigo & " - " & lEmpresa.NomeFantasia & Chr(13) & Chr(10) & "Não é reconhecido pelo sistema.", "Tipo de Banco Não Identificado!", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                Exit Sub
             End If
             lblMensagem.Text = "Aguarde... Abrindo Conexão com o BD Cliente..."
             ' DoEvents lets the label repaint before the blocking connection and queries.
