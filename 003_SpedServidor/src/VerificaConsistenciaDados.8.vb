@@ -330,8 +330,9 @@ Partial Public Class VerificaConsistenciaDados
             lDataFinal = CDate(Me.txtDataFinal.Text)
             If gConexaoAzure.AbreConexao Then
                 If AbreBdSgp() Then
-                    DefineEmpresa(Me.cboEmpresa.SelectedValue)
-                    LoopCorrigeValorCupom()
+                    If DefineEmpresa(Me.cboEmpresa.SelectedValue) Then
+                        LoopCorrigeValorCupom()
+                    End If
                     Me.lConexaoSgp.FechaConexao()
                 Else
                     MessageBox.Show("Erro ao conectar com banco do cliente.", "Erro de Conexão com bd Cliente.", MessageBoxButtons.OK, MessageBoxIcon.Stop)
@@ -403,8 +404,9 @@ Partial Public Class VerificaConsistenciaDados
             lDataInicial = CDate(Me.txtDataInicial.Text)
             lDataFinal = CDate(Me.txtDataFinal.Text)
             If gConexaoAzure.AbreConexao Then
-                DefineEmpresa(Me.cboEmpresa.SelectedValue)
-                LoopConsistencia()
+                If DefineEmpresa(Me.cboEmpresa.SelectedValue) Then
+                    LoopConsistencia()
+                End If
                 gConexaoAzure.FechaConexao()
             Else
                 MessageBox.Show("Erro ao conectar com banco de dados Azure.", "Erro de Conexão com a Internet.", MessageBoxButtons.OK, MessageBoxIcon.Stop)
@@ -470,10 +472,10 @@ Partial Public Class VerificaConsistenciaDados
 
                 lConexaoSgpNuvem.FechaConexao()
             Catch ex As Exception
-                ' Errors are only logged, with no message to the user; Finally still clears the
-                ' label.
+                ' Errors are logged and shown to the user; Finally still clears the label.
                 gFuncoesDiversas.CriaLog(Me.GetType.Name & ".btnDownloadCat52_Click Erro desconhecido.", Err.Description, "")
                 lConexaoSgpNuvem.FechaConexao()
+                MessageBox.Show("Erro ao baixar os arquivos Cat52.", "Erro no Download Cat52!", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Finally
                 Me.lblMensagem.Text = ""
                 Application.DoEvents()
