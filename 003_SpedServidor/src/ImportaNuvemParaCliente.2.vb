@@ -130,8 +130,15 @@ Partial Public Class ImportaNuvemParaCliente
                 MessageBox.Show("Importação das Tabelas selecionadas concluída!", "Importação de Dados Concluída!", MessageBoxButtons.OK, MessageBoxIcon.Information)
             End If
         Catch ex As Exception
-            ' Errors here are logged only; the user gets no message from this level.
+            ' Errors here are logged and shown, and the open connection is closed.
             mServidorFuncoesDiversas.gFuncoesDiversas.CriaLog(Me.GetType().Name + ".LoopImportaDoSgp Erro desconhecido.", Err.Description, "")
+            MessageBox.Show(Me.GetType().Name & ".LoopImportaDoSgp Erro desconhecido." & vbNewLine & Err.Description, "Erro Desconhecido.", _
+                            MessageBoxButtons.OK, MessageBoxIcon.Error)
+            If lEmpresa.TipoBD = "SQLSERVER" AndAlso lConexaoSgp IsNot Nothing Then
+                lConexaoSgp.FechaConexao()
+            ElseIf lEmpresa.TipoBD = "POSTGRESQL" AndAlso lConexaoPostgre IsNot Nothing Then
+                lConexaoPostgre.FechaConexao()
+            End If
         End Try
     End Sub
 
