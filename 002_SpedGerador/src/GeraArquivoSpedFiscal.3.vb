@@ -401,9 +401,9 @@ Partial Public Class GeraArquivoSpedFiscal
 
         ' The name is Sped_<versao>_S<sequencial>_<CNPJ>_<O|R>_<yyyy-MM of the initial
         ' date>_<razão social>.TXT. The sequence is looked up by the final date and by whether the
-        ' file is original. A razão social with characters that are invalid in a path makes
-        ' CreateText throw. That error is logged and the function returns False.
-        lNomeArquivo = "c:\Arquivos_SpedCerrado\Sped_" & gFuncoesDiversas.gVersaoSped & "_S" & lMovimentoUpload.ProximoSequencialUpload(lEmpresa.Codigo, CStr(1), CDate(Me.txtDataFinal.Text), Me.rbtArquivoOriginal.Checked) & "_" & lEmpresa.CNPJ & "_" & lTipoDados & "_" & Format(CDate(Me.txtDataInicial.Text), "yyyy-MM") & "_" & lEmpresa.RazaoSocial.Trim & ".TXT"
+        ' file is original. Characters of the razão social that are invalid in a file name become
+        ' "_".
+        lNomeArquivo = "c:\Arquivos_SpedCerrado\Sped_" & gFuncoesDiversas.gVersaoSped & "_S" & lMovimentoUpload.ProximoSequencialUpload(lEmpresa.Codigo, CStr(1), CDate(Me.txtDataFinal.Text), Me.rbtArquivoOriginal.Checked) & "_" & lEmpresa.CNPJ & "_" & lTipoDados & "_" & Format(CDate(Me.txtDataInicial.Text), "yyyy-MM") & "_" & String.Join("_", lEmpresa.RazaoSocial.Trim.Split(System.IO.Path.GetInvalidFileNameChars())) & ".TXT"
 
         ' Answering No leaves the existing file untouched and returns False without creating
         ' anything.
