@@ -155,15 +155,17 @@ Public Class ConsistenciaTests
         Assert.Contains(lLinhas, Function(l) l.EndsWith("O CONTADOR DE REDUÇÕES Z: 000005 ESTA DIVERGENTE DO CAT52, DEVERIA SER: 000006"))
     End Sub
 
-    <Fact>
-    Public Sub DownloadCat52GravaOArquivoGuardadoNaNuvem()
+    <Theory>
+    <InlineData("05/03/2019")>
+    <InlineData("04/03/2019")>
+    Public Sub DownloadCat52GravaOArquivoGuardadoNaNuvem(pDataInicial As String)
         Dim lImagem As Byte() = Text.Encoding.ASCII.GetBytes("E01 CAT52 GUARDADO")
         InsereEm("sgp_nuvem", "movimentocat52", "empresa", 151, "codigo da ecf", 1, "data", lDia, "nome do arquivo", "C:\ECF\BEJ40471.53J", "imagem", lImagem)
         ' The class writes into "C:\Arquivos_SpedCerrado\ECF-1\" (upper-case C:), which Mono's CreateDirectory does not make as a path.
         Directory.CreateDirectory("C:/Arquivos_SpedCerrado/ECF-1")
 
         Using lDialogos As New Dialogos("OK")
-            PeloMenu("05/03/2019", "05/03/2019", Sub(f)
+            PeloMenu(pDataInicial, "05/03/2019", Sub(f)
                                                      f.btnDownloadCat52.Focus()
                                                      f.btnDownloadCat52.PerformClick()
                                                  End Sub)

@@ -129,6 +129,17 @@ Public Class EfdPisCofinsTests
     End Sub
 
     <Fact>
+    Public Sub OkGeraM500DaCofinsPelosTotaisDaCofins()
+        ' PIS credit 5,00 above its debit 3,30, COFINS credit 7,60 below its debit 15,20: all of the COFINS credit is used.
+        Executa("UPDATE movimentonotafiscalitem SET ""valor pis"" = 5 WHERE empresa = 111")
+        Using lForm = AbreForm(111), lDialogos As New Dialogos("OK")
+            lForm.btnOk.PerformClick()
+        End Using
+        Dim lM500 = IO.File.ReadAllLines(ArquivosDaMatriz().Single).Single(Function(l) l.StartsWith("|M500|")).Split("|"c)
+        Assert.Equal({"0", "7,60", "0,00"}, {lM500(13), lM500(14), lM500(15)})
+    End Sub
+
+    <Fact>
     Public Sub OkRecusaEmpresaFilial()
         Using lForm = AbreForm(112), lDialogos As New Dialogos("OK")
             lForm.btnOk.PerformClick()

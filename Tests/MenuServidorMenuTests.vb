@@ -113,9 +113,11 @@ Public Class MenuServidorMenuTests
         For Each lData In {#1/10/2024#, #3/10/2024#}
             InsereEm("sfa", "movimento_mesa", "codigo", 16101S, "data", lData, "valor a pagar", 55.5D, "data do pagamento", lData, "codigo da regiao", 3S)
         Next
+        ' A movement not paid yet (no payment date) keeps its own values.
+        InsereEm("sfa", "movimento_mesa", "codigo", 16101S, "data", #1/20/2024#, "valor a pagar", 40D, "codigo da regiao", 4S)
         ClicaMenu(Function(m) m.BILHARImportaMesaToolStripMenuItem, "01/01/2024", "31/01/2024")
         Assert.Equal("MESA SFA 12.5000 30.2500", ExecutaEm("mobile", "SELECT nome || ' ' || desconto || ' ' || percentual_recebimento FROM bi_mesa WHERE id = 16101"))
-        Assert.Equal("2024-01-10 55.5000 3", ExecutaEm("mobile", "SELECT string_agg(data || ' ' || valor_a_pagar || ' ' || id_regiao, ';') FROM bi_movimento_mesa WHERE id_mesa = 16101"))
+        Assert.Equal("2024-01-10 55.5000 3;2024-01-20 40.0000 4", ExecutaEm("mobile", "SELECT string_agg(data || ' ' || valor_a_pagar || ' ' || id_regiao, ';' ORDER BY data) FROM bi_movimento_mesa WHERE id_mesa = 16101"))
     End Sub
 
     <Fact>
