@@ -1,5 +1,5 @@
 ''' <summary>
-''' Issue 3: BrabeRio's classes over the central database (banco_principal) through the SQL Server
+''' BrabeRio's classes over the central database (banco_principal) through the SQL Server
 ''' stand-in, opened as the programs open it. Test codes 90-92.
 ''' </summary>
 Public Class BancoPrincipalTests

@@ -1,7 +1,7 @@
 Imports SpedServidor
 
 ''' <summary>
-''' Issue 13: the jobs of MenuServidor's menu (Processamentos Especiais, Relatórios, Manutenção do BD) on company 161
+''' The jobs of MenuServidor's menu (Processamentos Especiais, Relatórios, Manutenção do BD) on company 161
 ''' (a station on SQL Server, sgp_data) and billiard tables 16101; data written straight to PostgreSQL (DadosNuvem).
 ''' </summary>
 Public Class MenuServidorMenuTests

@@ -1,7 +1,7 @@
 Imports Npgsql
 
 ''' <summary>
-''' Issue 4: BrabeRio's SGP classes over the OLE DB stand-in, with SQLOLEDB strings as SpedServidor
+''' BrabeRio's SGP classes over the OLE DB stand-in, with SQLOLEDB strings as SpedServidor
 ''' builds them from an Empresa row, and the SGP PostgreSQL database. Test codes 95-99.
 ''' </summary>
 Public Class SgpTests
