@@ -120,6 +120,13 @@ Public Class cFuncoesDiversas
         End If
     End Function
 
+    ''' <summary>
+    ''' pTexto trimmed, with each character that a file name cannot hold replaced by "_".
+    ''' </summary>
+    Public Function NomeDeArquivo(pTexto As String) As String
+        Return String.Join("_", pTexto.Trim.Split(System.IO.Path.GetInvalidFileNameChars()))
+    End Function
+
     Public Function PreparaBooleano(pBooleano As Boolean, pTipoBD As lBancoDados) As String
         PreparaBooleano = ""
         If pTipoBD = lBancoDados.Access Then

@@ -175,7 +175,7 @@ Partial Public Class GeraArquivoEfdPisCofins
             If gConexaoAzure.AbreConexao Then
                 ' The sequence number is requested with the original/rectification choice, so the
                 ' two kinds are numbered separately by that call.
-                lNomeArquivo = "c:\Arquivos_FendaNix\" & "Sped_Contribuicoes_" & gFuncoesDiversas.gVersaoSped & "_S" & CInt(lMovimentoUpload.ProximoSequencialUpload(lEmpresa.Codigo, "2", txtDataFinal.Text, rbtArquivoOriginal.Checked)) & "_" & lEmpresa.CNPJ & "_" & vOriginal & "_" & Format(CType(txtDataInicial.Text, Date), "yyyy-MM") & "_" & String.Join("_", lEmpresa.RazaoSocial.Trim.Split(System.IO.Path.GetInvalidFileNameChars())) & ".TXT"
+                lNomeArquivo = "c:\Arquivos_FendaNix\" & "Sped_Contribuicoes_" & gFuncoesDiversas.gVersaoSped & "_S" & CInt(lMovimentoUpload.ProximoSequencialUpload(lEmpresa.Codigo, "2", txtDataFinal.Text, rbtArquivoOriginal.Checked)) & "_" & lEmpresa.CNPJ & "_" & vOriginal & "_" & Format(CType(txtDataInicial.Text, Date), "yyyy-MM") & "_" & gFuncoesDiversas.NomeDeArquivo(lEmpresa.RazaoSocial) & ".TXT"
             End If
         Finally
             gConexaoAzure.FechaConexao()

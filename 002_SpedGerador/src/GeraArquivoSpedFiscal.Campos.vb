@@ -403,7 +403,7 @@ Partial Public Class GeraArquivoSpedFiscal
         ' date>_<razão social>.TXT. The sequence is looked up by the final date and by whether the
         ' file is original. Characters of the razão social that are invalid in a file name become
         ' "_".
-        lNomeArquivo = "c:\Arquivos_SpedCerrado\Sped_" & gFuncoesDiversas.gVersaoSped & "_S" & lMovimentoUpload.ProximoSequencialUpload(lEmpresa.Codigo, CStr(1), CDate(Me.txtDataFinal.Text), Me.rbtArquivoOriginal.Checked) & "_" & lEmpresa.CNPJ & "_" & lTipoDados & "_" & Format(CDate(Me.txtDataInicial.Text), "yyyy-MM") & "_" & String.Join("_", lEmpresa.RazaoSocial.Trim.Split(System.IO.Path.GetInvalidFileNameChars())) & ".TXT"
+        lNomeArquivo = "c:\Arquivos_SpedCerrado\Sped_" & gFuncoesDiversas.gVersaoSped & "_S" & lMovimentoUpload.ProximoSequencialUpload(lEmpresa.Codigo, CStr(1), CDate(Me.txtDataFinal.Text), Me.rbtArquivoOriginal.Checked) & "_" & lEmpresa.CNPJ & "_" & lTipoDados & "_" & Format(CDate(Me.txtDataInicial.Text), "yyyy-MM") & "_" & gFuncoesDiversas.NomeDeArquivo(lEmpresa.RazaoSocial) & ".TXT"
 
         ' Answering No leaves the existing file untouched and returns False without creating
         ' anything.

@@ -347,7 +347,7 @@ Partial Public Class MenuServidor
         If Not System.IO.Directory.Exists("c:\Arquivos_SpedCerrado") Then
             System.IO.Directory.CreateDirectory("c:\Arquivos_SpedCerrado")
         End If
-        lNomeArquivoRelatorio = "c:\Arquivos_SpedCerrado\" & pNome & "_" & lEmpresa.CNPJ & "_" & Format(lDataInicial, "yyyy-MM") & "_" & String.Join("_", lEmpresa.RazaoSocial.Trim.Split(System.IO.Path.GetInvalidFileNameChars())) & ".TXT"
+        lNomeArquivoRelatorio = "c:\Arquivos_SpedCerrado\" & pNome & "_" & lEmpresa.CNPJ & "_" & Format(lDataInicial, "yyyy-MM") & "_" & gFuncoesDiversas.NomeDeArquivo(lEmpresa.RazaoSocial) & ".TXT"
         If System.IO.File.Exists(lNomeArquivoRelatorio) Then
             If MessageBox.Show("O arquivo a ser criado já existe." & vbNewLine & "Deseja substituí-lo?", "Arquivo Existente!", MessageBoxButtons.YesNo, MessageBoxIcon.Question) <> Windows.Forms.DialogResult.Yes Then
                 Exit Function

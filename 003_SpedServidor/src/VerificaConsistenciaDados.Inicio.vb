@@ -141,7 +141,7 @@ Partial Public Class VerificaConsistenciaDados
 
         ' The name holds CNPJ, the year and month of the start date ("yyyy-MM") and the company
         ' name. Any two runs for the same company and month therefore target the same file.
-        lNomeArquivo = "c:\Arquivos_SpedCerrado\" & "Critica de Consistencia" & "_" & lEmpresa.CNPJ & "_" & Format(CDate(txtDataInicial.Text), "yyyy-MM") & "_" & String.Join("_", lEmpresa.RazaoSocial.Trim.Split(System.IO.Path.GetInvalidFileNameChars())) & ".TXT"
+        lNomeArquivo = "c:\Arquivos_SpedCerrado\" & "Critica de Consistencia" & "_" & lEmpresa.CNPJ & "_" & Format(CDate(txtDataInicial.Text), "yyyy-MM") & "_" & gFuncoesDiversas.NomeDeArquivo(lEmpresa.RazaoSocial) & ".TXT"
         If System.IO.File.Exists(lNomeArquivo) Then
             If MessageBox.Show("O arquivo a ser criado já existe." & vbNewLine & _
                                "Deseja substituí-lo?", "Arquivo Existente!", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1) = Windows.Forms.DialogResult.Yes Then
