@@ -450,15 +450,8 @@ Partial Public Class VerificaConsistenciaDados
                     Exit Sub
                 End If
 
-                ' Existing records are checked day by day until one is found in the range, and
-                ' files for the whole range are written below.
-                Dim lDataBusca As Date = lDataInicial
-                Dim lExisteCat52 As Boolean = False
-                While Not lExisteCat52 AndAlso lDataBusca <= lDataFinal
-                    lExisteCat52 = lSgpMovimentoCat52.LocalizarCodigo(gFuncoesDiversas.gEmpresaBD, 0, lDataBusca, "NOT", "MFD")
-                    lDataBusca = lDataBusca.AddDays(1)
-                End While
-                If lExisteCat52 Then
+                ' Files for the whole range are written below when one day of it has a file.
+                If ExisteArquivoNoPeriodo("NOT") Then
                     Me.lblMensagem.Text = "Aguarde... Gravando no computador local os Arquivos Cat52..."
                     Application.DoEvents()
                     If lSgpMovimentoCat52.GravaArquivosNoHD(gFuncoesDiversas.gEmpresaBD, lDataInicial, lDataFinal, "C:\Arquivos_SpedCerrado", "NOT", "MFD") Then
@@ -482,6 +475,20 @@ Partial Public Class VerificaConsistenciaDados
             End Try
         End If
     End Sub
+
+    ''' <summary>
+    ''' True when some day from lDataInicial to lDataFinal has a file stored, looked up day by day
+    ''' with cSgpMovimentoCat52.LocalizarCodigo: pOperador "NOT" finds the Cat52 files, "" the MFD
+    ''' ones.
+    ''' </summary>
+    Private Function ExisteArquivoNoPeriodo(ByVal pOperador As String) As Boolean
+        Dim lDataBusca As Date = lDataInicial
+        While lDataBusca <= lDataFinal
+            If lSgpMovimentoCat52.LocalizarCodigo(gFuncoesDiversas.gEmpresaBD, 0, lDataBusca, pOperador, "MFD") Then Return True
+            lDataBusca = lDataBusca.AddDays(1)
+        End While
+        Return False
+    End Function
 
 #End Region
 

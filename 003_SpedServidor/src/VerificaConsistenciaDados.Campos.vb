@@ -20,14 +20,7 @@ Partial Public Class VerificaConsistenciaDados
                 End If
 
                 'PEGA OS ARQUIVOS MFD'S NO SERVIDOR E GRAVA NO HD
-                ' Existing records are checked day by day until one is found in the range.
-                Dim lDataBusca As Date = lDataInicial
-                Dim lExisteMfd As Boolean = False
-                While Not lExisteMfd AndAlso lDataBusca <= lDataFinal
-                    lExisteMfd = lSgpMovimentoCat52.LocalizarCodigo(gFuncoesDiversas.gEmpresaBD, 0, lDataBusca, , "MFD")
-                    lDataBusca = lDataBusca.AddDays(1)
-                End While
-                If lExisteMfd Then
+                If ExisteArquivoNoPeriodo("") Then
                     lblMensagem.Text = "Aguarde... Gravando no computador local os Arquivos MFD..."
                     Application.DoEvents()
                     If lSgpMovimentoCat52.GravaArquivosNoHD(gFuncoesDiversas.gEmpresaBD, lDataInicial, lDataFinal, "C:\Arquivos_SpedCerrado",, "MFD") Then
