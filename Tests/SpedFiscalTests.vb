@@ -29,7 +29,7 @@ Public Class SpedFiscalTests
     Private Sub Limpa()
         For Each lTabela In {"Fornecedor", "Produto", "MovimentoNotaFiscalCabecalho", "MovimentoNotaFiscalItem", "EquipamentoECF", "MovimentoCupomFiscalCabecalho",
                              "MovimentoCupomFiscalItem", "MovimentoReducaoZ", "MovimentoBico", "MedicaoCombustivel", "EntradaCombustivel", "ProdutoInventario",
-                             "AdministradoraCartao", "MovimentoCartao", "MovimentoApuracaoICMS", "MovimentoUploadSped"}
+                             "AdministradoraCartao", "MovimentoCartao", "MovimentoApuracaoICMS", "MovimentoUploadSped", "MovimentoNotaFiscalAguaEnergia"}
             Executa("DELETE FROM " & lTabela & " WHERE Empresa = 101")
         Next
         Executa("DELETE FROM Empresa WHERE Codigo = 101")
@@ -48,7 +48,8 @@ Public Class SpedFiscalTests
         Executa("INSERT INTO CidadeIBGE (Codigo, Nome, UF) VALUES ('101', 'CIDADE TESTE 101', 'GO')")
         Executa("INSERT INTO UnidadeMedida (Codigo, Descricao) VALUES ('L101', 'LITRO 101'), ('U101', 'UNIDADE 101')")
         Executa("INSERT INTO Fornecedor (Empresa, Codigo, Nome, CNPJ, Estado, Cidade) VALUES (101, 1, 'DISTRIBUIDORA 101', '99888777000101', 'GO', 'CIDADE TESTE 101')")
-        Executa("INSERT INTO Produto (Empresa, Codigo, Nome, Unidade, [Tipo de Combustivel], [Codigo NCM], [Tipo de Produto]) VALUES (101, 1, 'GASOLINA COMUM', 'L101', 'G', '27101259', 0), (101, 2, 'OLEO LUBRIFICANTE', 'U101', '', '27101932', 10)")
+        Executa("INSERT INTO Produto (Empresa, Codigo, Nome, Unidade, [Tipo de Combustivel], [Codigo NCM], [Tipo de Produto]) VALUES (101, 1, 'GASOLINA COMUM', 'L101', 'G', '27101259', 0), (101, 2, 'OLEO LUBRIFICANTE', 'U101', '', '27101932', 10), " &
+                "(101, 3, 'OLEO DIESEL S10', 'L101', 'D', '27101921', 0)")
         ' An entry note (model 55) of two items: oil taxed at 17% and petrol with ICMS ST.
         Executa("INSERT INTO MovimentoNotaFiscalCabecalho (Empresa, Entrada, [Codigo do Participante], [Codigo do Modelo], Serie, Numero, [Chave da NFe], [Data da Emissao], [Data da Entrada ou Saida], " &
                 "[Valor Total], [Forma de Pagamento], [Valor Produtos], [Tipo de Frete], [Valor BC ICMS], [Valor ICMS]) VALUES (101, 1, 1, '55', '1', '1001', '5201', " & D(lDia) & ", " & D(lDia) & ", 150, '0', 150, '9', 100, 17)")
@@ -56,11 +57,23 @@ Public Class SpedFiscalTests
                 "[Valor Unitario], Quantidade, [Valor Total], [CST do ICMS], [Valor BC ICMS], [Aliquota ICMS], [Valor ICMS], [Data da Entrada]) VALUES " &
                 "(101, " & D(lDia) & ", '55', '1', '1001', 1, 1, 1, 1, '1102', 2, 10, 10, 100, 0, 100, 17, 17, " & D(lDia) & "), " &
                 "(101, " & D(lDia) & ", '55', '1', '1001', 1, 2, 1, 1, '1652', 1, 5, 10, 50, 60, 0, 0, 0, " & D(lDia) & ")")
-        ' A cupom of petrol with a surcharge of 2,00, its ECF and its reduction Z.
+        ' A third item refunds 5,00 of ICMS ST (CFOP 1603).
+        Executa("INSERT INTO MovimentoNotaFiscalItem (Empresa, [Data da Emissao], [Codigo do Modelo], Serie, Numero, [Codigo do Participante], Ordem, Entrada, CFOP, [Codigo do Produto], " &
+                "[CST do ICMS], [Valor ICMS ST], [Data da Entrada]) VALUES (101, " & D(lDia) & ", '55', '1', '1001', 1, 3, 1, '1603', 2, 60, 5, " & D(lDia) & ")")
+        ' An outgoing item (model 55) of diesel, a fuel no other movement has, and a gas bill (model 28).
+        Executa("INSERT INTO MovimentoNotaFiscalItem (Empresa, [Data da Emissao], [Codigo do Modelo], Serie, Numero, [Codigo do Participante], Ordem, Saida, CFOP, [Codigo do Produto], " &
+                "Quantidade, [Valor Total], [Data da Entrada]) VALUES (101, " & D(lDia) & ", '55', '1', '3001', 1, 1, 1, '5656', 3, 10, 50, " & D(lDia) & ")")
+        Executa("INSERT INTO MovimentoNotaFiscalCabecalho (Empresa, Entrada, [Codigo do Participante], [Codigo do Modelo], Serie, Numero, [Data da Emissao], [Data da Entrada ou Saida], " &
+                "[Valor Total], [Valor Produtos], [Agua Energia Gas Telefone]) VALUES (101, 1, 1, '28', '1', '2001', " & D(lDia) & ", " & D(lDia) & ", 40, 40, 'G')")
+        Executa("INSERT INTO MovimentoNotaFiscalAguaEnergia (Empresa, [Data da Emissao], [Codigo do Modelo], Serie, Numero, [Codigo do Participante]) VALUES (101, " & D(lDia) & ", '28', '1', '2001', 1)")
+        ' A cupom of petrol with a surcharge of 2,00 (and of oil, below), its ECF and its reduction Z.
         Executa("INSERT INTO EquipamentoECF (Empresa, [Codigo do Modelo], [Modelo do Equipamento], [Numero de Serie], [Numero do Caixa]) VALUES (101, '2D', 'ECF 101', 'SERIE101', 1)")
         Executa("INSERT INTO MovimentoCupomFiscalCabecalho (Empresa, [Codigo da ECF], [Numero do Cupom], Data, [Data do Cupom], [Valor Recebido]) VALUES (101, 1, 501, " & D(lDia) & ", " & D(lDia) & ", 60)")
         Executa("INSERT INTO MovimentoCupomFiscalItem (Empresa, [Codigo da ECF], [Numero do Cupom], Data, Ordem, [Codigo do Produto], [Valor Unitario], Quantidade, [Valor Total], [Tipo de Combustivel], " &
                 "[Unidade de Medida], [CST ICMS], CFOP, [Valor do Acrescimo]) VALUES (101, 1, 501, " & D(lDia) & ", 1, 1, 6, 10, 60, 'G', 'L101', 60, '5656', 2)")
+        ' An item of oil on the same cupom, with its PIS and COFINS bases.
+        Executa("INSERT INTO MovimentoCupomFiscalItem (Empresa, [Codigo da ECF], [Numero do Cupom], Data, Ordem, [Codigo do Produto], [Valor Unitario], Quantidade, [Valor Total], [Unidade de Medida], " &
+                "[CST ICMS], CFOP, [Valor PIS], [Aliquota PIS], [Valor COFINS], [Aliquota COFINS]) VALUES (101, 1, 501, " & D(lDia) & ", 2, 2, 10, 2, 20, 'U101', 60, '5656', 20, 1.65, 20, 7.6)")
         Executa("INSERT INTO MovimentoReducaoZ (Empresa, Data, Numero, [ECF Numero], [Contagem de Operacao Inicial], [Contagem de Operacao Final], [Totalizador Geral Final], [Valor Contabil], " &
                 "[Substituicao Tributaria], [Contador de Reducoes Z]) VALUES (101, " & D(lDia) & ", 1, 1, 501, 501, 1060, 60, 60, 1)")
         ' LMC: a measurement every day through the day after the month, a delivery and two days of sales.
@@ -108,9 +121,15 @@ Public Class SpedFiscalTests
         Assert.StartsWith("|C170|1|2|OLEO LUBRIFICANTE|10,000|U101|100,00|0,00|0|000|1102||100,00|17,00|17,00|", lReg("C170")(0))
         ' TIPO_ITEM has two digits; C490's VL_OPR adds the surcharge as C470's VL_ITEM does.
         Assert.Equal("10", lReg("0200").Single(Function(l) l.Contains("OLEO LUBRIFICANTE")).Split("|"c)(7))
-        Assert.Equal("62,00", Assert.Single(lReg("C470")).Split("|"c)(6))
-        Assert.Equal("62,00", Assert.Single(lReg("C490")).Split("|"c)(5))
-        Assert.Equal({"|C190|000|1102|17,00|100,00|100,00|17,00|0,00|0,00|0,00|0,00||", "|C190|060|1652|0,00|50,00|0,00|0,00|0,00|0,00|0,00|0,00||"}, lReg("C190"))
+        Assert.Equal("82,00", Assert.Single(lReg("C490")).Split("|"c)(5))
+        ' Each C470 item carries its own PIS and COFINS, not the cupom's.
+        Assert.Equal({"62,00|0,00|0,00", "20,00|0,33|1,52"}, lReg("C470").Select(Function(l) String.Join("|", l.Split("|"c)(6), l.Split("|"c)(10), l.Split("|"c)(11))))
+        Assert.Equal({"|C190|000|1102|17,00|100,00|100,00|17,00|0,00|0,00|0,00|0,00||", "|C190|060|1603|0,00|0,00|0,00|0,00|0,00|5,00|0,00|0,00||", "|C190|060|1652|0,00|50,00|0,00|0,00|0,00|0,00|0,00|0,00||"}, lReg("C190"))
+        ' The ST of CFOP 1603 is a refund in E210, and not also another credit.
+        Assert.Equal({"5,00", "0,00"}, Assert.Single(lReg("E210")).Split("|"c).Skip(5).Take(2))
+        ' The diesel of the outgoing model 55 item is listed; the gas bill's C590 has a CFOP.
+        Assert.Contains(lReg("0200"), Function(l) l.Contains("|OLEO DIESEL S10|"))
+        Assert.Equal("1949", Assert.Single(lReg("C590")).Split("|"c)(3))
         ' Card sales of the month: credit, then debit, and the 1010 indicators of fuel and card.
         Assert.Equal("|1600|7|30,00|20,00|", Assert.Single(lReg("1600")))
         Assert.Equal("|1010|N|N|S|N|N|N|S|N|N|", Assert.Single(lReg("1010")))

@@ -8,9 +8,7 @@ Partial Public Class GeraArquivoEfdPisCofins
         'Movimento de Notas - Por Itens
         Dim i As Int16
         Dim lDvMovimentoNotasCabecalho As New DataView
-        ' Declared outside the loop, so a row whose type is neither "E" nor "A" keeps the previous
-        ' row's code. On the first row it stays empty, and an empty code matches none of the
-        ' accumulation branches below.
+        ' Energy ("E") takes 1253; water, gas and telephone take 1949.
         Dim lModeloDocFiscal As String = ""
 
         ' DoEvents lets the label repaint during long work, and other UI events may run here too.
@@ -62,7 +60,7 @@ Partial Public Class GeraArquivoEfdPisCofins
                     lLinha.Append("|")
                     '02 - CST_ICMS: Código da Situação Tributária, conforme a Tabela indicada no item 4.3.1
                     If lDvMovimentoNotasCabecalho(i).Item("Agua Energia Gas Telefone") = "E" Then lModeloDocFiscal = "1253"
-                    If lDvMovimentoNotasCabecalho(i).Item("Agua Energia Gas Telefone") = "A" Then lModeloDocFiscal = "1949"
+                    If lDvMovimentoNotasCabecalho(i).Item("Agua Energia Gas Telefone") <> "E" Then lModeloDocFiscal = "1949"
                     lLinha.Append(lModeloDocFiscal)
                     lLinha.Append("|")
                     '03 - CFOP: Código Fiscal de Operação e Prestação

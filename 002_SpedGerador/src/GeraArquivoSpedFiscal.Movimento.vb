@@ -120,11 +120,8 @@ Partial Public Class GeraArquivoSpedFiscal
                 lSbSQL.Append("   AND [Data da Entrada] <= " & gFuncoesDiversas.PreparaData(CDate(Me.txtDataFinal.Text), gFuncoesDiversas.bdEnumAzure))
             End If
             lSbSQL.Append("   AND [Codigo do Modelo] <> " & gFuncoesDiversas.PreparaTexto("2D", gFuncoesDiversas.bdEnumAzure))
-            ' Outgoing items with model "55" are left out, along with "2D" and the models in the
-            ' NOT IN list.
-            lSbSQL.Append("   AND NOT ( [Codigo do Modelo] = " & gFuncoesDiversas.PreparaTexto("55", gFuncoesDiversas.bdEnumAzure))
-            lSbSQL.Append("             AND Saida = " & gFuncoesDiversas.PreparaBooleano(True, gFuncoesDiversas.bdEnumAzure))
-            lSbSQL.Append("            )")
+            ' Outgoing items with model "55" are read too: the loop below keeps only their fuel
+            ' products. "2D" and the models in the NOT IN list are left out.
             lSbSQL.Append("   AND [Codigo do Modelo] NOT IN ( " & gFuncoesDiversas.PreparaTexto("06", gFuncoesDiversas.bdEnumAzure))
             lSbSQL.Append(", " & gFuncoesDiversas.PreparaTexto("08", gFuncoesDiversas.bdEnumAzure))
             lSbSQL.Append(", " & gFuncoesDiversas.PreparaTexto("21", gFuncoesDiversas.bdEnumAzure))

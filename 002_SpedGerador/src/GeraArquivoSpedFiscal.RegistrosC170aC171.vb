@@ -301,15 +301,15 @@ Partial Public Class GeraArquivoSpedFiscal
                     If Mid(vDt(vIndice)("CFOP"), 1, 1) = "1" Then
 
                         ' Only positive ST values count as other credits. CFOP 1603 and 2603 are
-                        ' not excluded here, so a positive ST value on them is also added to
-                        ' lVlOutCredST.
+                        ' refunds, counted below, so they are left out here.
                         If vDt(vIndice)("CFOP") <> "1410" And
                             vDt(vIndice)("CFOP") <> "1411" And
                             vDt(vIndice)("CFOP") <> "1414" And
                             vDt(vIndice)("CFOP") <> "1415" And
                             vDt(vIndice)("CFOP") <> "1660" And
                             vDt(vIndice)("CFOP") <> "1661" And
-                            vDt(vIndice)("CFOP") <> "1662" Then
+                            vDt(vIndice)("CFOP") <> "1662" And
+                            vDt(vIndice)("CFOP") <> "1603" Then
 
                             If vDt(vIndice)("Valor ICMS ST") > 0 Then
                                 lVlOutCredST(lIndiceUfLocal) += vDt(vIndice)("Valor ICMS ST")
@@ -325,7 +325,8 @@ Partial Public Class GeraArquivoSpedFiscal
                             vDt(vIndice)("CFOP") <> "2415" And
                             vDt(vIndice)("CFOP") <> "2660" And
                             vDt(vIndice)("CFOP") <> "2661" And
-                            vDt(vIndice)("CFOP") <> "2662" Then
+                            vDt(vIndice)("CFOP") <> "2662" And
+                            vDt(vIndice)("CFOP") <> "2603" Then
 
                             If vDt(vIndice)("Valor ICMS ST") > 0 Then
                                 lVlOutCredST(vIndiceUf) += vDt(vIndice)("Valor ICMS ST")

@@ -66,14 +66,14 @@ Partial Public Class GeraArquivoSpedFiscal
                     lLinha.Append("|")
                     lLinha.Append(Format(lDv.Item(lIndice)("Aliquota ICMS"), "#########0.00"))
                     lLinha.Append("|")
-                    ' The result comes back through lVlrPisCupomFiscal and lVlrCofinsCupomFiscal,
-                    ' so they must be read right after this call and before any other call can
-                    ' change them.
-                    CalculaValorPisCofinsCupomFiscal(pEcfNumero, pData, lDv.Item(lIndice)("Numero do Cupom"), "TUDO")
-                    lVlrPIS = Me.lVlrPisCupomFiscal
+                    ' The item's own PIS and COFINS, worked out as CalculaValorPisCofinsCupomFiscal
+                    ' does for each item of the receipt: the Valor column is the base of the rate.
+                    lVlrPIS = 0
+                    If lDv.Item(lIndice)("Valor PIS") > 0 And lDv.Item(lIndice)("Aliquota PIS") > 0 Then lVlrPIS = Convert.ToDecimal(Format((lDv.Item(lIndice)("Valor PIS") * lDv.Item(lIndice)("Aliquota PIS")) / 100, "#########0.00"))
                     lLinha.Append(Format(lVlrPIS, "#########0.00"))
                     lLinha.Append("|")
-                    lvlrcofins = Me.lVlrCofinsCupomFiscal
+                    lvlrcofins = 0
+                    If lDv.Item(lIndice)("Valor COFINS") > 0 And lDv.Item(lIndice)("Aliquota COFINS") > 0 Then lvlrcofins = Convert.ToDecimal(Format((lDv.Item(lIndice)("Valor COFINS") * lDv.Item(lIndice)("Aliquota COFINS")) / 100, "#########0.00"))
                     lLinha.Append(Format(lvlrcofins, "#########0.00"))
                     lLinha.Append("|")
                     lArquivoGravacao.WriteLine(lLinha.ToString)
@@ -375,14 +375,12 @@ Partial Public Class GeraArquivoSpedFiscal
                         lLinha.Append("|")
                     End If
 
-                    ' Only kinds E and A set a code. lCodigoFiscalOperacao is declared outside the
-                    ' loop, so any other kind keeps the previous row's code, or the empty string
-                    ' on the first row.
+                    ' Energy (E) takes 1253; water, gas and telephone take 1949.
                     If lDv.Item(lIndice)("Agua Energia Gas Telefone") = "E" Then
                         lCodigoFiscalOperacao = "1253"
                     End If
 
-                    If lDv.Item(lIndice)("Agua Energia Gas Telefone") = "A" Then
+                    If lDv.Item(lIndice)("Agua Energia Gas Telefone") <> "E" Then
                         lCodigoFiscalOperacao = "1949"
                     End If
 
