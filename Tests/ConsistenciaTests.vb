@@ -115,7 +115,13 @@ Public Class ConsistenciaTests
         For Each lTabela In {"movimento_cupom_fiscal", "movimento_cupom_fiscal_item"}
             InsereEm("sgp_data", lTabela, "empresa", 151, "codigo da ecf", 1, "numero do cupom", 10, "data", lDia, "ordem", 1, "quantidade", 1D,
                      "valor total", If(lTabela.EndsWith("item"), lValorItem, 100D))
+            InsereEm("sgp_data", lTabela, "empresa", 151, "codigo da ecf", 1, "numero do cupom", 12, "data", lDia.AddDays(1), "ordem", 1, "quantidade", 1D, "valor total", 30D)
         Next
+        ' The 6th sells only an exempt item (aliquota code 1); its Redução Z holds 20,00 of exempt sales when inconsistent.
+        InsereEm("banco_principal", "movimentoreducaoz", "empresa", 151, "ecf numero", 1, "data", lDia.AddDays(1), "isentas", If(pConsistente, 30D, 20D))
+        InsereEm("banco_principal", "movimentocupomfiscalcabecalho", "empresa", 151, "codigo da ecf", 1, "numero do cupom", 12, "data", lDia.AddDays(1), "valor recebido", 30D)
+        InsereEm("banco_principal", "movimentocupomfiscalitem", "empresa", 151, "codigo da ecf", 1, "numero do cupom", 12, "data", lDia.AddDays(1), "ordem", 1, "codigo do produto", 1,
+                 "quantidade", 1D, "valor total", 30D, "codigo da aliquota", 1, "codigo do grupo", 1, "cst icms", 0, "cfop", "5405")
         ' Pump 1: 1000 to 1100 on the 4th, then from 1100 (1110 when inconsistent) to 1250 on the 5th; tank measured 5000, 4900 (4800), 4750.
         InsereEm("sgp_data", "movimento_bomba_lmc", "empresa", 151, "data", lDia.AddDays(-1), "codigo da bomba", 1, "tipo de combustivel", "G", "abertura", 1000D, "encerrante", 1100D, "quantidade da saida", 100D)
         InsereEm("sgp_data", "movimento_bomba_lmc", "empresa", 151, "data", lDia, "codigo da bomba", 1, "tipo de combustivel", "G", "abertura", If(pConsistente, 1100D, 1110D),
@@ -133,6 +139,7 @@ Public Class ConsistenciaTests
         Dim lLinhas = Verifica("01/03/2019", "31/03/2019", False)
         Dim lDivergencias As New Dictionary(Of String, Func(Of String, Boolean)) From {
             {"Redução Z", Function(l) l.StartsWith("DIVERGÊNCIA ICMS 17% EM: 05/03/2019")},
+            {"Redução Z isentas", Function(l) l.StartsWith("DIVERGÊNCIA (ISENTAS) EM: 06/03/2019")},
             {"BD Cliente x Azure", Function(l) l.StartsWith("CUPOM FISCAL (CABECALHO)") AndAlso l.EndsWith("*** 1")},
             {"Cartões", Function(l) l.StartsWith("CARTAO: VISA CREDITO 151") AndAlso l.EndsWith("*** -1")},
             {"Cabeçalho x Item", Function(l) l.StartsWith("VALOR TOTAL")},

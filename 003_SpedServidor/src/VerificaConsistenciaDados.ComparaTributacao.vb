@@ -41,7 +41,9 @@ Partial Public Class VerificaConsistenciaDados
         lSbSQL.Append(" FROM MovimentoCupomFiscalItem")
         lSbSQL.Append(" WHERE Empresa = " & gFuncoesDiversas.gEmpresaAzure.ToString)
         lSbSQL.Append("   AND [Codigo da ECF] = " & pNumeroECF.ToString)
-        lSbSQL.Append("   AND [Aliquota ICMS] > 0")
+        ' Rate 0 is read too, so a day with only zero-rate items is still visited by the loop
+        ' below, which compares its zero-rate totals.
+        lSbSQL.Append("   AND [Aliquota ICMS] >= 0")
         lSbSQL.Append("   AND Data >= " & gFuncoesDiversas.PreparaData(lDataInicial, gFuncoesDiversas.bdEnumAzure))
         lSbSQL.Append("   AND Data <= " & gFuncoesDiversas.PreparaData(lDataFinal, gFuncoesDiversas.bdEnumAzure))
         lSbSQL.Append("   AND [Item Cancelado] = " & gFuncoesDiversas.PreparaBooleano(False, gFuncoesDiversas.bdEnumAzure))
@@ -50,8 +52,7 @@ Partial Public Class VerificaConsistenciaDados
 
         lDsCupomFiscalItem = gConexaoAzure.MontaDS(lSbSQL.ToString, "MovimentoCupomFiscalItem")
 
-        ' With no rated items in the period, the method returns before any zero-rate check, so a
-        ' period with only exempt or substitution sales reports nothing.
+        ' With no items in the period there is nothing to compare.
         If lDsCupomFiscalItem.Tables(0).Rows.Count = 0 Then
             Exit Sub
         End If
@@ -187,7 +188,8 @@ Partial Public Class VerificaConsistenciaDados
                         lLinha.Append(Format(lValorCupomFiscal, "##,###,##0.00"))
                         lArquivoGravacao.WriteLine(lLinha.ToString)
                     End If
-
+                ElseIf lDvCupomFiscalItem.Item(lCount)("Aliquota ICMS") = 0 Then
+                    ' Zero-rate items are compared by aliquota code below.
                 Else
                     ' Any rate other than 7, 12, 13, 17, 19 or 25 has no column in the Z row and
                     ' is reported as missing.
