@@ -39,7 +39,7 @@ Public Class ImportaSgpTests
         Next
         ExecutaEm("sgp_data", "DELETE FROM cliente WHERE codigo BETWEEN 12100 AND 12399")
         ExecutaEm("sgp_data", "DELETE FROM produto WHERE codigo BETWEEN 12100 AND 12399")
-        ExecutaEm("sgp", "DELETE FROM cliente WHERE codigo = 16001")
+        ExecutaEm("sgp", "DELETE FROM cliente WHERE codigo IN (16001, 12202)")
         ExecutaEm("sgp", "DELETE FROM fornecedor WHERE codigo = 12201")
         ExecutaEm("sgp", "DELETE FROM produto WHERE subcodigo = 12201")
         ExecutaEm("sgp", "DELETE FROM grupo WHERE codigo = 122")
@@ -113,12 +113,14 @@ Public Class ImportaSgpTests
     <Fact>
     Public Sub PostgreSqlImportaClienteFornecedorProdutoEGrupo()
         InsereEm("sgp", "cliente", "codigo", 16001, "razao_social", "CLIENTE PG", "cgc", "12121212000301", "data_alteracao", #1/5/2019#)
+        InsereEm("sgp", "cliente", "codigo", 12202, "razao_social", "CLIENTE PG 12202", "data_alteracao", #1/5/2019#)
         InsereEm("sgp", "fornecedor", "codigo", 12201, "razao_social", "FORNECEDOR PG", "cgc", "12121212000401")
         InsereEm("sgp", "produto", "subcodigo", 12201, "descricao", "DIESEL PG", "codigo_grupo", 122)
         InsereEm("sgp", "grupo", "codigo", 122, "descricao", "COMBUSTIVEIS PG")
 
         Assert.Contains(Importa(122, "Cliente (Completo)", "Fornecedor (Completo)", "Produto (Completo)", "Grupo"), Function(m) m.Contains("concluída"))
         Assert.Equal("CLIENTE PG", Azure("SELECT nome FROM cliente WHERE codigo = @p1", 122S, 16001))
+        Assert.Equal("CLIENTE PG 12202", Azure("SELECT nome FROM cliente WHERE codigo = @p1", 122S, 12202))
         Assert.Equal("FORNECEDOR PG", Azure("SELECT nome FROM fornecedor WHERE codigo = @p1", 122S, 12201))
         Assert.Equal(122S, CShort(Azure("SELECT ""codigo do grupo"" FROM produto WHERE codigo = @p1", 122S, 12201S)))
         Assert.Equal("COMBUSTIVEIS PG", Azure("SELECT nome FROM produtogrupo WHERE codigo = @p1", 122S, 122S))

@@ -591,9 +591,6 @@ Partial Public Class MenuServidor
                 lSbSQL.Append("SELECT codigo AS Codigo, razao_social AS ""Razao Social"", cgc AS CGC, cgc AS CPF, inscricao_estadual AS ""Inscricao Estadual"", endereco AS Endereco, bairro AS Bairro, cidade AS Cidade, uf AS UF, cep AS CEP, ")
                 lSbSQL.Append("telefone AS Telefone, fax AS Fax, email AS Email, data_alteracao AS ""Data da Alteracao""")
                 lSbSQL.Append(" FROM cliente")
-                ' The PostgreSQL branch reads only codes from 14600 upward, so it copies fewer
-                ' rows than the SQL Server branch.
-                lSbSQL.Append(" WHERE codigo >= 14600")
                 lSbSQL.Append(" ORDER BY codigo")
 
                 lDvCliente = lConexaoPostgre.MontaDS(lSbSQL.ToString).Tables(0).DefaultView
