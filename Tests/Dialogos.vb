@@ -20,7 +20,7 @@ Public Class Dialogos
     End Sub
 
     Private Sub Responde(sender As Object, e As EventArgs)
-        For Each lForm As Form In Application.OpenForms.Cast(Of Form).ToList
+        For Each lForm As Form In Application.OpenForms.Cast(Of Form).Reverse.ToList ' the newest dialog is the one on top
             If Not lForm.Modal OrElse Not lForm.Visible Then Continue For
             Dim lResposta As String = If(lRespostas.Count > 0, lRespostas.Peek, lRespostaPadrao)
             Dim lBotao As Button = Botoes(lForm).FirstOrDefault(Function(b) Mesmo(b.Text, lResposta))

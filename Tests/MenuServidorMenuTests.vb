@@ -183,4 +183,25 @@ Public Class MenuServidorMenuTests
         Assert.Equal(1, lLinhas.Count)
         Assert.Equal("PRODUTO EID 161", lLinhas(0)("nome"))
     End Sub
+
+    <Fact>
+    Public Sub ManutencaoDoBdDeUmPostoNoPostgreSqlAvisaEAbreSemTabelas()
+        InsereEm("banco_principal", "empresa", "codigo", 162, "razao social", "POSTO MENU 162", "nome fantasia", "MENU 162", "cnpj", "16161616000162",
+                 "tipo de empresa posto", True, "codigo bd", 162, "tipo bd", "POSTGRESQL", "ip bd", "127.0.0.1", "porta bd", "5432", "nome bd", "sgp",
+                 "usuario bd", "sped", "senha bd", "sped")
+        Dim lTabelas As Integer = -1
+        ' Only the first OK is clicked: the warning, shown while the form loads.
+        Using lDialogos As New Dialogos("-", {"OK"}), lMenu As New MenuServidor
+            lMenu.Show()
+            lMenu.cboEmpresa.SelectedValue = 162S
+            Using QuandoAbrir(Of ExportaImportaDados)(Sub(f)
+                                                          lTabelas = f.cboTabela.Items.Count
+                                                          f.Close()
+                                                      End Sub)
+                lMenu.ManuteçãoDoBDToolStripMenuItem.PerformClick()
+            End Using
+            Assert.Contains(lDialogos.Mensagens, Function(m) m.Contains("O SGBD=POSTGRESQL"))
+        End Using
+        Assert.Equal(0, lTabelas)
+    End Sub
 End Class

@@ -29,8 +29,7 @@ Public Class ExportaImportaDados
       gString = ""
     End If
 
-    AbreBdSgp()
-    PreencheCboTabela()
+    If AbreBdSgp() Then PreencheCboTabela()
     PreencheOperador()
   End Sub
 
@@ -77,7 +76,7 @@ Public Class ExportaImportaDados
       End If
 
     Catch ex As Exception
-      gFuncoesDiversas.CriaLog(Me.GetType().Name & ".AbreBdSgp Erro desconhecido.", Err.Description, "xStringConexao.ToString=" & xStringConexao.ToString)
+      gFuncoesDiversas.CriaLog(Me.GetType().Name & ".AbreBdSgp Erro desconhecido.", Err.Description, "xStringConexao.ToString=" & System.Text.RegularExpressions.Regex.Replace(xStringConexao.ToString, "(password|pwd)\s*=[^;]*", "$1=***", System.Text.RegularExpressions.RegexOptions.IgnoreCase))
     End Try
 
   End Function
@@ -123,6 +122,8 @@ Public Class ExportaImportaDados
             xDados = "'" & xDados.Replace("'", "''") & "'"
           ElseIf xdt.Columns(xCampoEx).DataType.ToString = "System.DateTime" Then
             xDados = "'" & Format(CDate(xDados), "dd/MM/yyyy") & "'"
+          Else
+            xDados = Decimal.Parse(xDados, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture).ToString(Globalization.CultureInfo.InvariantCulture)
           End If
           Exit For
         End If
