@@ -16,25 +16,41 @@ Public Class BancoPrincipalTests
         Dim lConexao As New cConexaoAzure
         Assert.True(lConexao.AbreConexao())
         Try
-            Dim lCliente As New cCliente With {.Empresa = 90, .Codigo = 1}
+            Dim lCliente As New cCliente With {.Empresa = 90, .Codigo = 32767}
             TextosVazios(lCliente)
-            lCliente.Excluir(90, 1)
+            lCliente.Excluir(90, 32767)
             lCliente.Nome = "Padaria D'Ávila [Centro]"
             lCliente.DataAlteracao = #3/5/2024 2:05:09 PM#
             Assert.True(lCliente.Incluir())
+            ' The next code passes the 16-bit range.
+            Assert.Equal(32768, lCliente.ProximoCodigo(90))
 
             Dim lLido As New cCliente
-            Assert.True(lLido.LocalizarCodigo(90, 1))
+            Assert.True(lLido.LocalizarCodigo(90, 32767))
             Assert.Equal("Padaria D'Ávila [Centro]", lLido.Nome)
             Assert.Equal(#3/5/2024 2:05:09 PM#, lLido.DataAlteracao)
 
             lLido.Cidade = "Niterói"
-            Assert.True(lLido.Alterar(90, 1))
-            Assert.True(lCliente.LocalizarCodigo(90, 1))
+            Assert.True(lLido.Alterar(90, 32767))
+            Assert.True(lCliente.LocalizarCodigo(90, 32767))
             Assert.Equal("Niterói", lCliente.Cidade)
 
-            Assert.True(lCliente.Excluir(90, 1))
-            Assert.False(lCliente.LocalizarCodigo(90, 1))
+            Assert.True(lCliente.Excluir(90, 32767))
+            Assert.False(lCliente.LocalizarCodigo(90, 32767))
+        Finally
+            lConexao.FechaConexao()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub MovimentoDeMesaDoMobileExcluirTodosEsvaziaSuaTabela()
+        Dim lConexao As New cConexaoAzureMobile
+        Assert.True(lConexao.AbreConexao())
+        Try
+            ExecutaEm("mobile", "DELETE FROM bi_movimento_mesa WHERE id_mesa = 90")
+            InsereEm("mobile", "bi_movimento_mesa", "id_mesa", 90, "data", #1/10/2024#)
+            Assert.True(New cSfanMovimentoMesa().ExcluirTodos())
+            Assert.Equal(0L, ExecutaEm("mobile", "SELECT COUNT(*) FROM bi_movimento_mesa"))
         Finally
             lConexao.FechaConexao()
         End Try

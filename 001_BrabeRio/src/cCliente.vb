@@ -156,11 +156,7 @@ Public Class cCliente
             MontaDS = Ds
         End Try
     End Function
-    ''' <summary>
-    ''' The result is Int16 although Codigo is Integer, so a highest code of 32767 or more gives a
-    ''' next code that cannot fit.
-    ''' </summary>
-    Public Function ProximoCodigo(ByVal pEmpresa As Int16) As Int16
+    Public Function ProximoCodigo(ByVal pEmpresa As Int16) As Integer
 
         ' With no customer for the company no row is read and the first code is 1; otherwise it is
         ' the highest code plus one, e.g. 41 gives 42.

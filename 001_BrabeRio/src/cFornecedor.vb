@@ -195,8 +195,8 @@ Public Class cFornecedor
 
     End Function
 
-    Public Function ProximoCodigo(ByVal pEmpresa As Int16) As Int16
-        Dim wRetorno As Int16 = 1
+    Public Function ProximoCodigo(ByVal pEmpresa As Int16) As Integer
+        Dim wRetorno As Integer = 1
 
         sbSQL.Clear()
         sbSQL.Append("SELECT Codigo")

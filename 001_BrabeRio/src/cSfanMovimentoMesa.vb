@@ -87,7 +87,7 @@ Public Class cSfanMovimentoMesa
         ExcluirTodos = False
         Try
             sbSQL.Clear()
-            sbSQL.Append("DELETE FROM Movimento_Mesa")
+            sbSQL.Append("DELETE FROM BI_Movimento_Mesa")
             ExcluirTodos = gBdFuncoesDiversas.ExecutaCmdAzureMobile(sbSQL.ToString, Me.GetType().Name & ":ExcluirTodos")
         Catch
             gFuncoesDiversas.CriaLog(Me.GetType().Name & ":ExcluirTodos - Erro", Err.Description, sbSQL.ToString)
